@@ -1,0 +1,72 @@
+using System;
+
+using LibLorbeto;
+using LibLorbeto.Globals;
+using LibLorbeto.Compat;
+using Foundation;
+using AppKit;
+
+namespace LibLorbetoMac
+{
+    public class clsRTF : LibLorbeto.clsRTF
+    {
+        /// <summary>
+        /// This flag is not read in this class.
+        /// </summary>
+        public bool CharsetInitialised = true;
+
+      
+        public clsRTF() : base() { }
+
+
+        public string PassThroughRichTextBox(string strRTF)
+        {
+            try
+            {
+                // Uses the main window handle. MainWindow is null when no window is main, and that
+                // throws here.
+                clsRichTextBox clsrichtextbox = new clsRichTextBox(NSApplication.SharedApplication.MainWindow.Handle);
+                clsrichtextbox.SetRTF(strRTF);
+                return clsrichtextbox.GetRTF();
+            }
+
+            catch (Exception ex)
+            {
+                throw ex;
+            }
+        }
+
+
+        public NSAttributedString RTFtoNS(string strRTF)
+        {
+            // ASCII encoding suits RTF, which escapes anything outside 7-bit ASCII, but HTML with
+            // raw non-ASCII text may not survive it.
+            NSData NSRTF = NSData.FromString(strRTF, NSStringEncoding.ASCIIStringEncoding);
+            NSDictionary dict = new NSDictionary();
+            NSAttributedString nsString = NSAttributedString.CreateWithRTF(NSRTF, out dict);
+            return nsString;
+        }
+
+        public string NStoRTF(NSData NSRTF)
+        {
+            // Reads RTF bytes that are expected to be ASCII.
+            string sRTF = NSRTF.ToString(NSStringEncoding.ASCIIStringEncoding);
+            return sRTF;
+        }
+
+        public NSAttributedString HTMtoNS(string strHTM)
+        {
+            NSData NSHTM = NSData.FromString(strHTM, NSStringEncoding.ASCIIStringEncoding);
+            NSDictionary dict = new NSDictionary();
+            NSAttributedString nsString = NSAttributedString.CreateWithHTML(NSHTM, out dict);
+            return nsString;
+        }
+
+        public string NStoHTM(NSData NSHTM)
+        {
+            string sHTM = NSHTM.ToString(NSStringEncoding.ASCIIStringEncoding);
+            return sHTM;
+        }
+
+    }
+}

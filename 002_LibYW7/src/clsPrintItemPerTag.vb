@@ -1,0 +1,63 @@
+Imports LibLorbeto
+Imports LibLorbeto.Compat
+Imports LibLorbeto.Globals
+
+Public Class clsPrintItemPerTag
+    Implements IReport
+
+    ''' <summary>
+    ''' Raised once per Print, and only after the report has been created and shown. A run that
+    ''' fails raises nothing.
+    ''' </summary>
+    Public Event PrintProgress(sProgress As String) Implements IReport.PrintProgress
+
+    Public Sub Print(cProject As clsProject, cOpts As clsPickOpts) Implements IReport.Print
+        ' This check runs before the Try, so an empty file name is logged and thrown before the
+        ' busy cursor is set.
+        If cOpts.ReportFile.Length = 0 Then
+            cLog.Add("Report filename not specified in " & Reflection.MethodBase.GetCurrentMethod.Name)
+            Throw New Exception("Report filename not specified in " & Reflection.MethodBase.GetCurrentMethod.Name)
+        End If
+
+        Dim sFilename As String = cOpts.ReportFile
+        Dim colChIDs As clsCollection(Of Integer) = cOpts.colPickedChIDs
+        Dim colTags As clsCollection(Of String) = cOpts.colTags
+
+        Dim nCount As Integer, sTag As String
+        Dim cReport As clsReport, cItem As clsItem
+
+        Try
+            BusyMouse()
+            cReport = New clsReport("Items per Tag")
+            cReport.AddTitle()
+            cReport.AddCentered(cProject.Title & " by " & cProject.AuthorName)
+            cReport.AddBR(2)
+            cReport.SetTableBorder(1)
+            cReport.OpenTable("cellpadding=5")
+            ' Each tag gets a bold header row even when no item matches it. An item that matches
+            ' several tags is listed under each one.
+            For Each sTag In colTags
+                nCount = 0
+                cReport.OpenRow("")
+                cReport.AddCell(cReport.Bold(sTag), "align=left")
+                cReport.CloseRow()
+                For Each cItem In cProject.Items
+                    If cItem.PassesTagFilter(sTag) Then
+                        nCount += 1
+                        cReport.OpenRow("")
+                        cReport.AddCell(cItem.Title, "")
+                        cReport.CloseRow()
+                    End If
+                Next
+            Next
+            cReport.CloseTable()
+            cReport.AddFooter(App.Title)
+            cReport.CreateAndShow(sFilename)
+            RaiseEvent PrintProgress("Printing Complete")
+            NormalMouse()
+        Catch e As Exception
+            Throw e
+        End Try
+    End Sub
+
+End Class

@@ -1,0 +1,6 @@
+''' <summary>
+''' Declares no field names.
+''' </summary>
+Public Class clsSceneFieldNames
+
+End Class

@@ -1,0 +1,13 @@
+Imports LibLorbeto.Globals.modGlobals
+
+Public Module modSorting
+
+    Public Sub ResortChapters(P As clsProject)
+
+        ' This changes the order of P.Chapters itself, so chapter positions read earlier may no
+        ' longer match.
+        P.Chapters.ResortUsingSortOrder()
+
+    End Sub
+
+End Module

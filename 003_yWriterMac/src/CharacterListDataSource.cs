@@ -1,0 +1,190 @@
+using System;
+
+using AppKit;
+using Foundation;
+using CoreGraphics;
+
+using LibLorbeto;
+using LibLorbetoMac;
+using LibYW7;
+
+namespace yWriterMac
+{
+	/// <summary>
+	/// Character table source, used either for all project characters or, with a scene, for that
+	/// scene's characters.
+	/// </summary>
+	public class CharacterListDataSource : NSTableViewDataSource
+	{
+		public clsProject cProject;
+        public clsCollection<clsCharacter> Characters;
+
+        public string CharDropType = typeof(clsCharacter).FullName;
+        private string StringType = typeof(string).FullName;
+
+        /// <summary>
+        /// -1 marks the whole-project list; any other value is the scene shown.
+        /// </summary>
+        int ParentScID = -1;
+
+        public CharacterListDataSource(clsProject ProjectClass)
+        {
+            cProject = ProjectClass;
+            Characters = cProject.Chars.colChars;
+        }
+
+        public CharacterListDataSource(clsProject ProjectClass, clsScene Sc)
+        {
+            CharDropType = typeof(clsCharacter).FullName;
+            StringType = typeof(string).FullName;
+            ParentScID = -1;
+
+            ParentScID = Sc.ID;
+
+            Characters = new clsCollection<clsCharacter>();
+            cProject = ProjectClass;
+            clsCharacter Ch;
+            // Builds a separate collection keyed by character ID, so edits to the scene's list are
+            // not reflected until the source is rebuilt.
+            for (int i = 1; i <= Sc.CharIDs.Count(); i++)
+            {
+                int ChID = Sc.CharIDs.get_ByIndex(i);
+                Ch = cProject.get_CharByID(ChID);
+                Characters.Add(Ch, ChID.ToString());
+            }
+        }
+
+		public override nint GetRowCount(NSTableView tableView)
+		{
+			return (int)Characters.Count();
+		}
+
+        public override bool WriteRows(NSTableView tableView, NSIndexSet rowIndexes, NSPasteboard pboard)
+        {
+            try
+            {
+                System.Console.WriteLine("Items dragged: " + rowIndexes.Count.ToString());
+                // Sized from the table selection, which is assumed to match the dragged rows.
+                int[] intArray = new int[tableView.SelectedRowCount];
+                int Counter = 0;
+                System.Console.Write("Dragging char IDs: ");
+                for (nint i = 0; i <= tableView.RowCount; i++)
+                {
+                    if (rowIndexes.Contains((nuint)i))
+                    {
+                        // Row i is collection index i + 1; the pasteboard carries character IDs,
+                        // not row numbers.
+                        intArray[Counter] = Characters.get_ByIndex((int)i + 1).ID;
+                        System.Console.Write(" " + intArray[Counter].ToString());
+                        Counter++;
+                    }
+                }
+                System.Console.WriteLine("");
+                var selectedLocations = NSIndexSet.FromArray(intArray);
+                var data = NSKeyedArchiver.ArchivedDataWithRootObject(selectedLocations);
+                pboard.DeclareTypes(new string[] { CharDropType }, this);
+                pboard.SetDataForType(data, CharDropType);
+                if (ParentScID != -1)
+                {
+                    // A drag from a scene list also carries that scene's ID so a drop elsewhere
+                    // knows which scene to detach from.
+                    pboard.SetDataForType((NSData)ParentScID.ToString(), StringType);
+                }
+                return true;
+            }
+            catch
+            {
+                return false;
+            }
+        }
+
+        public override NSDragOperation ValidateDrop(NSTableView tableView, NSDraggingInfo info,
+        nint row, NSTableViewDropOperation dropOperation)
+        {
+            try
+            {
+                tableView.SetDropRowDropOperation(row, dropOperation);
+                return NSDragOperation.Move;
+            }
+            catch
+            {
+                return NSDragOperation.None;
+            }
+        }
+
+        public override bool AcceptDrop(NSTableView tableView, NSDraggingInfo info,
+        nint row, NSTableViewDropOperation dropOperation)
+        {
+            bool checkParentScene = false;
+            int intScID;
+            // A whole-project list removes from the scene named on the pasteboard; a scene list
+            // adds to its own scene.
+            if (ParentScID == -1)
+            {
+                NSData tmpData = info.DraggingPasteboard.GetDataForType(StringType);
+                if (tmpData != null)
+                {
+                    intScID = Convert.ToInt32(tmpData.ToString());
+                }
+                else
+                {
+                    return false;
+                }
+            }
+            else
+            {
+                intScID = ParentScID;
+                checkParentScene = true;
+            }
+            NSData data = info.DraggingPasteboard.GetDataForType(CharDropType);
+            if (data == null)
+            {
+                return false;
+            }
+            NSIndexSet selectedObjs = (NSKeyedUnarchiver.UnarchiveObject(data) as NSIndexSet);
+            // For a drop onto a scene list, the source must have as many rows as the project has
+            // characters, i.e. be the whole-project list, else the drop is refused.
+            if (((NSTableView)info.DraggingSource).RowCount != cProject.CharCount)
+            {
+                if (checkParentScene)
+                {
+                    return false;
+                }
+            }
+            clsScene ch = cProject.Scenes.get_ByID(intScID);
+            System.Console.WriteLine("DestScene Title: " + ch.Title);
+            bool UpdateScene = false;
+            if (checkParentScene)
+            {
+                foreach (clsCharacter ThisChar in cProject.Chars)
+                {
+                    // Matches IDs, not positions, against the dragged set.
+                    if (selectedObjs.Contains((nuint)ThisChar.ID))
+                    {
+                        System.Console.WriteLine("Adding character ID " + ThisChar.ID.ToString());
+                        ch.AddCharByID(ThisChar.ID);
+                        UpdateScene = true;
+                    }
+                }
+            }
+            else
+            {
+                foreach (clsCharacter ThisChar in cProject.Chars)
+                {
+                    if (selectedObjs.Contains((nuint)ThisChar.ID))
+                    {
+                        System.Console.WriteLine("Removing character ID " + ThisChar.ID.ToString());
+                        ch.RemoveCharByID(ThisChar.ID);
+                        UpdateScene = true;
+                    }
+                }
+            }
+            // Notifies only when at least one character was added or removed.
+            if (UpdateScene)
+            {
+                cProject.NotifyChanged(eRecord.relationship, ch.ID);
+            }
+            return true;
+        }
+    }
+}

@@ -1,0 +1,12 @@
+using Foundation;
+
+namespace yWriterMac
+{
+	[Register ("EditLocationWindowController")]
+	partial class EditLocationWindowController
+	{
+		void ReleaseDesignerOutlets ()
+		{
+		}
+	}
+}

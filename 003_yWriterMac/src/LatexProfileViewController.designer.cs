@@ -1,0 +1,12 @@
+using Foundation;
+
+namespace yWriterMac
+{
+	[Register("LatexProfileViewController")]
+	partial class LatexProfileViewController
+	{
+		void ReleaseDesignerOutlets()
+		{
+		}
+	}
+}

@@ -1,0 +1,12 @@
+using Foundation;
+
+namespace yWriterMac
+{
+	[Register("LatexProfileWindowController")]
+	partial class LatexProfileWindowController
+	{
+		void ReleaseDesignerOutlets()
+		{
+		}
+	}
+}

@@ -1,0 +1,12 @@
+using Foundation;
+
+namespace yWriterMac
+{
+	[Register ("ListWindowController")]
+	partial class ListWindowController
+	{
+		void ReleaseDesignerOutlets ()
+		{
+		}
+	}
+}

@@ -1,0 +1,12 @@
+using Foundation;
+
+namespace yWriterMac
+{
+	[Register ("MobiEpubWindowController")]
+	partial class MobiEpubWindowController
+	{
+		void ReleaseDesignerOutlets ()
+		{
+		}
+	}
+}

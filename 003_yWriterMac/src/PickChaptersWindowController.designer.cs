@@ -1,0 +1,12 @@
+using Foundation;
+
+namespace yWriterMac
+{
+	[Register ("PickChaptersWindowController")]
+	partial class PickChaptersWindowController
+	{
+		void ReleaseDesignerOutlets ()
+		{
+		}
+	}
+}

@@ -1,0 +1,12 @@
+using Foundation;
+
+namespace yWriterMac
+{
+	[Register ("PresetsWindowController")]
+	partial class PresetsWindowController
+	{
+		void ReleaseDesignerOutlets ()
+		{
+		}
+	}
+}

@@ -1,0 +1,12 @@
+using Foundation;
+
+namespace yWriterMac
+{
+	[Register("ProjectMain")]
+	partial class ProjectMain
+	{
+		void ReleaseDesignerOutlets()
+		{
+		}
+	}
+}

@@ -1,0 +1,12 @@
+using Foundation;
+
+namespace yWriterMac
+{
+	[Register ("ProjectSettingsWindowController")]
+	partial class ProjectSettingsWindowController
+	{
+		void ReleaseDesignerOutlets ()
+		{
+		}
+	}
+}

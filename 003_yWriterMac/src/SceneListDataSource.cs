@@ -1,0 +1,137 @@
+using System;
+using System.Linq;
+using System.Reflection;
+using Foundation;
+using AppKit;
+using LibYW7;
+using LibLorbetoReplace;
+using LibLorbetoMac;
+
+namespace yWriterMac
+{
+	/// <summary>
+	/// Feeds a chapter's scene list to a table and reorders those scenes when rows are dragged
+	/// within it.
+	/// </summary>
+	public class SceneListDataSource : NSTableViewDataSource
+	{
+		public clsProject cProject;
+		public int ChID;
+		public string SceneDropType = typeof(clsScene).FullName;
+		private string StringType = typeof(string).FullName;
+		public SceneListDataSource(clsProject ProjectClass, int ChapterID)
+		{
+			cProject = ProjectClass;
+			ChID = ChapterID;
+		}
+		public override nint GetRowCount(NSTableView tableView)
+		{
+			return cProject.Chapters.ByID(ChID).SceneIDs.Count();
+		}
+
+		public override bool WriteRows(NSTableView tableView, NSIndexSet rowIndexes, NSPasteboard pboard)
+		{
+			try
+			{
+				if (rowIndexes.Count == 0)
+				{
+					return false;
+				}
+				System.Console.WriteLine("Items dragged: " + rowIndexes.Count);
+				//Archive Row Ids
+				var indata = NSKeyedArchiver.ArchivedDataWithRootObject(rowIndexes);
+				// declare our use (owner gets called to supply data)
+				pboard.DeclareTypes(new string[] { this.SceneDropType, this.StringType }, this);
+				// place our id information on the pasteboard
+				pboard.SetDataForType(indata, this.SceneDropType);
+				pboard.SetDataForType(this.ChID.ToString(), this.StringType);
+				System.Console.WriteLine("Source ChID: " + this.ChID);
+				return true;
+			}
+			catch (Exception ex)
+			{
+				modGlobals.cLog.AddAction(ex, MethodBase.GetCurrentMethod());
+				return false;
+			}
+		}
+		public override NSDragOperation ValidateDrop(NSTableView tableView, NSDraggingInfo info, nint row,
+						NSTableViewDropOperation dropOperation)
+		{
+			try
+			{
+				// setup drop on UI
+				tableView.SetDropRowDropOperation(row, dropOperation);
+				// Every drop position is offered as a move.
+				return NSDragOperation.Move;
+			}
+			catch
+			{
+				return NSDragOperation.None;
+			}
+		}
+
+		public override bool AcceptDrop(NSTableView tableView, NSDraggingInfo info, nint row,
+					NSTableViewDropOperation dropOperation)
+		{
+			try
+			{
+				var data = info.DraggingPasteboard.GetDataForType(this.SceneDropType);
+				if (data == null)
+				{
+					return false;
+				}
+				var ctype = 0;
+				var sourceIdData = info.DraggingPasteboard.GetDataForType(this.StringType);
+				if (sourceIdData == null)
+				{
+					return false;
+				}
+				ctype = Convert.ToInt32(sourceIdData.ToString());
+				//Unarchive the rows being dragged
+				var rowIndexes = NSKeyedUnarchiver.UnarchiveObject(data) as NSIndexSet;
+				var sourceChapter = cProject.ChapterByID(ctype);
+				int sourcefirstindex = (int)rowIndexes.FirstIndex;
+				int destrow = (int)row;
+				// Table rows are zero-based while chapter scene indexes are one-based, so row 2
+				// becomes index 3.
+				int destrowheba = destrow + 1;
+				if (destrow == sourcefirstindex)
+				{
+					return true;
+				}
+				tableView.BeginUpdates();
+				var firstNewIndex = 0;
+				for (int cIndex = 0; cIndex < sourceChapter.SceneIDs.Count(); cIndex++)
+				{
+					if (rowIndexes.Contains((nuint)cIndex))
+					{
+						// Each dragged scene is removed and then reinserted before the drop index,
+						// or appended when that index is past the last scene.
+						firstNewIndex = cIndex + 1;
+						var gScene = cProject.SceneByChIDAndIndex(ctype, firstNewIndex);
+						modChapterScenes.RemoveSceneFromChapter(cProject, sourceChapter, gScene.ID);
+						if (destrowheba > sourceChapter.SceneCount)
+						{
+							modChapterScenes.AddSceneToChapter(cProject, sourceChapter, gScene.ID);
+						}
+						else
+						{
+							modChapterScenes.InsertSceneIDBeforeIndex(cProject, sourceChapter, gScene.ID, destrowheba);
+						}
+					}
+				}
+				tableView.ReloadData();
+				tableView.EndUpdates();
+				// Notifying the project lets other views of this chapter refresh after the
+				// reorder.
+				cProject.NotifyChanged(eRecord.Scenes, sourceChapter.ID);
+				return true;
+			}
+			catch (Exception ex)
+			{
+				modGlobals.cLog.AddAction(ex, MethodBase.GetCurrentMethod());
+				return false;
+			}
+		}
+    }
+}

@@ -1,0 +1,9 @@
+namespace yWriterMac
+{
+	partial class clsDatePicker
+	{
+		void ReleaseDesignerOutlets ()
+		{
+		}
+	}
+}

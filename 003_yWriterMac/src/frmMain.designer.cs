@@ -1,0 +1,12 @@
+using Foundation;
+
+namespace yWriterMac
+{
+	[Register("frmMain")]
+	partial class frmMain
+	{
+		void ReleaseDesignerOutlets()
+		{
+		}
+	}
+}
