@@ -26,12 +26,21 @@ namespace LibLorbetoMac
 
 		public string GenDetailsLink(string Progname, bool Beta)
 		{
-			return LorbetoComURL + "versions/" + Progname + BetaString(Beta) + "_details.txt";
+			return UpdateBaseURL() + "versions/" + Progname + BetaString(Beta) + "_details.txt";
 		}
 
 		public string GenVersionLink(string Progname, bool Beta)
 		{
-			return LorbetoComURL + "versions/" + Progname + BetaString(Beta) + "_current.txt";
+			return UpdateBaseURL() + "versions/" + Progname + BetaString(Beta) + "_current.txt";
+		}
+
+		// The environment variable UPDATE_SERVER or the setting UpdateServer, when present, replaces the vendor's address.
+		string UpdateBaseURL()
+		{
+			string URL = System.Environment.GetEnvironmentVariable("UPDATE_SERVER");
+			if (string.IsNullOrEmpty(URL)) URL = modGlobals.cSettings.sGet("UpdateServer", "");
+			if (string.IsNullOrEmpty(URL)) return LorbetoComURL;
+			return URL.EndsWith("/") ? URL : URL + "/";
 		}
 
 		string BetaString(bool Beta)

@@ -32,6 +32,31 @@ Public Class clsChapter
         End Set
     End Property
 
+    Public Property SuppressChapterBreak As Boolean
+        Get
+            Return Bools(ChapterFieldNames.SuppressChapterBreak)
+        End Get
+        Set(value As Boolean)
+            Bools(ChapterFieldNames.SuppressChapterBreak) = value
+        End Set
+    End Property
+
+    Public Property SuppressChapterTitle As Boolean
+        Get
+            Return Bools(ChapterFieldNames.SuppressChapterTitle)
+        End Get
+        Set(value As Boolean)
+            Bools(ChapterFieldNames.SuppressChapterTitle) = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' A used chapter of normal type: the one the exports write.
+    ''' </summary>
+    Public Function RegularChapter() As Boolean
+        Return Not Unused And Type = ChapterTypes.ChapterNormal
+    End Function
+
     Public Event DidSomething(DidWhat As eDidWhat, ToWhat As eRecord, ID As Integer)
 
     ''' <summary>

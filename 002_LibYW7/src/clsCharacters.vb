@@ -57,7 +57,7 @@ Public Class clsCharacters
             RemoveHandler CharByID(ID).Saved, AddressOf Handle_DidSomething
             MyBase.RemoveByID(ID)
         Else
-            modGlobals.cLog.AddAction("Tried to remove character ID " & CStr(ID) & " but it's not in the project.")
+            cLog.AddAction("Tried to remove character ID " & CStr(ID) & " but it's not in the project.")
         End If
     End Sub
     Public Sub RemoveCharByIndex(Index As Integer)
@@ -66,7 +66,7 @@ Public Class clsCharacters
             RemoveHandler CharByIndex(Index).Saved, AddressOf Handle_DidSomething
             MyBase.RemoveByIndex(Index)
         Catch ex As Exception
-            modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
+            cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
         End Try
     End Sub
 
@@ -87,7 +87,7 @@ Public Class clsCharacters
             SBP.AppendLine(vbTab & "</CHARACTERS>")
             SelectedCharsAsXML = SBP.ToString
         Catch ex As Exception
-            modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
+            cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
         End Try
 
     End Function
@@ -108,7 +108,7 @@ Public Class clsCharacters
             SBP.AppendLine(vbTab & "</CHARACTERS>")
         Catch ex As Exception
             WriteXML = False
-            modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
+            cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
         End Try
     End Function
 
@@ -153,7 +153,7 @@ Public Class clsCharacters
                         ThisChar.SortOrder = (MyBase.Count + 1)
                     End If
                     If Not AddChar(ThisChar) Then
-                        modGlobals.cLog.AddAction("Unable to add character " & ThisChar.Title & " to project.")
+                        cLog.AddAction("Unable to add character " & ThisChar.Title & " to project.")
                         UpdateFromXML = False
                         Exit Function
                     End If
@@ -165,7 +165,7 @@ Public Class clsCharacters
             ChunkArray = Nothing
 
         Catch ex As Exception
-            modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
+            cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
             UpdateFromXML = False
         End Try
     End Function
@@ -200,7 +200,7 @@ Public Class clsCharacters
                         MyBase.RemoveByID(cChar2.ID)
                         If Not MyBase.Inserted(cChar2, I) Then
                             AddChar(cChar2)
-                            modGlobals.cLog.AddAction("Error while sorting characters - could not put " & cChar2.Title & " back.")
+                            cLog.AddAction("Error while sorting characters - could not put " & cChar2.Title & " back.")
                             Exit Function
                         End If
                     End If
@@ -214,7 +214,7 @@ Public Class clsCharacters
             Next
             Resort = True
         Catch ex As Exception
-            modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
+            cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
         End Try
     End Function
 
@@ -252,7 +252,7 @@ Public Class clsCharacters
             End If
 
         Catch ex As Exception
-            modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
+            cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
         End Try
     End Function
     ''' <summary>
@@ -277,7 +277,7 @@ Public Class clsCharacters
                         MyBase.RemoveByID(cChar2.ID)
                         If Not MyBase.Inserted(cChar2, I) Then
                             AddChar(cChar2)
-                            modGlobals.cLog.AddAction("Error while sorting characters - could not put " & cChar2.Title & " back.")
+                            cLog.AddAction("Error while sorting characters - could not put " & cChar2.Title & " back.")
                             Exit Function
                         End If
                     End If
@@ -290,7 +290,7 @@ Public Class clsCharacters
             Next
             AlphaSortHidden = True
         Catch ex As Exception
-            modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
+            cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
         End Try
     End Function
 

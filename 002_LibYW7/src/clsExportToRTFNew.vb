@@ -99,7 +99,7 @@ Public Class clsExportToRTFNew
                 strExportFile.AppendLine()
 
                 For intCurScene = 1 To CurChapter.SceneCount
-                    CurSceneID = CurChapter.Item(intCurScene)
+                    CurSceneID = CurChapter.SceneIDByIndex(intCurScene)
                     SceneClass = cProject.SceneByID(CurSceneID)
                     ' Unused scenes are only exported when SaveUnused is set.
                     If SaveUnused = True Or SceneClass.Unused = False Then

@@ -66,7 +66,7 @@ Public Class clsItem
             DataAsXML = SBP.ToString
 
         Catch ex As Exception
-            modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
+            cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
         End Try
     End Function
 
@@ -77,7 +77,7 @@ Public Class clsItem
             CreateFromXML = MyBase.BaseCreateFromXML(XMLData)
 
         Catch ex As Exception
-            modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
+            cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
         End Try
     End Function
 
@@ -162,7 +162,7 @@ Public Class clsItems
                         ItemRecord.SortOrder = MyBase.Count + 1
                     End If
                     If Not AddItem(ItemRecord) Then
-                        modGlobals.cLog.AddAction("Unable to add item " & ItemRecord.Title & " to project.")
+                        cLog.AddAction("Unable to add item " & ItemRecord.Title & " to project.")
                         UpdateFromXML = False
                         Exit Function
                     End If
@@ -173,7 +173,7 @@ Public Class clsItems
             ChunkArray = Nothing
 
         Catch ex As Exception
-            modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
+            cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
             UpdateFromXML = False
         End Try
     End Function
@@ -194,7 +194,7 @@ Public Class clsItems
             SBP.AppendLine(vbTab + "</ITEMS>")
             SelectedItemsAsXML = SBP.ToString
         Catch ex As Exception
-            modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
+            cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
         End Try
     End Function
     ''' <summary>
@@ -213,7 +213,7 @@ Public Class clsItems
             SBP.AppendLine(vbTab + "</ITEMS>")
         Catch ex As Exception
             WriteXML = False
-            modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
+            cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
         End Try
     End Function
 
@@ -242,7 +242,7 @@ Public Class clsItems
                         MyBase.RemoveByID(ThisItem2.ID)
                         If Not MyBase.Inserted(ThisItem2, I) Then
                             AddItem(ThisItem2)
-                            modGlobals.cLog.AddAction("Error while sorting Items - could not put " & ThisItem2.Title & " back.")
+                            cLog.AddAction("Error while sorting Items - could not put " & ThisItem2.Title & " back.")
                             Exit Function
                         End If
                     End If
@@ -255,7 +255,7 @@ Public Class clsItems
             Next
             AlphaSort = True
         Catch ex As Exception
-            modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
+            cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
         End Try
     End Function
 
@@ -281,7 +281,7 @@ Public Class clsItems
                     MyBase.RemoveByID(ItemRecord2.ID)
                     If Not MyBase.Inserted(ItemRecord2, I) Then
                         AddItem(ItemRecord2)
-                        modGlobals.cLog.AddAction("Error while sorting - could not put " & ItemRecord2.Title & " back.")
+                        cLog.AddAction("Error while sorting - could not put " & ItemRecord2.Title & " back.")
                         Exit Sub
                     End If
                 End If

@@ -86,7 +86,7 @@ Public Class clsPickOpts
             ' or unused preset chapters are dropped. Blank entries are skipped.
             colPickedChIDs.Clear()
             Dim cExport As clsExport
-            Dim ExportID As Integer = cProject.cExports.IDByTitle(ExportSettings.PresetName)
+            Dim ExportID As Integer = cProject.cExports.IDByTitle(ExportSettings.PresetName, False)
             cExport = cProject.cExports.ByID(ExportID)
             For Each ch In cExport.AKAArray
                 If ch.Trim <> "" Then

@@ -67,7 +67,7 @@ Public Class clsPrintBriefSynopsis
                 ' shows it. Filtering can therefore leave gaps, such as 1, 3, 4.
                 For iSc = 1 To cChapter.SceneCount
                     Dim cScene As clsScene
-                    cScene = cProject.SceneByID(cChapter.SChID(iSc))
+                    cScene = cProject.SceneByID(cChapter.SceneIDByIndex(iSc))
                     If cOpts.WithUnused Or cScene.Unused = False Then
                         If cOpts.VPID <= 0 Or cOpts.VPID = cScene.ViewPointID Then
                             If cOpts.colTags.Count = 0 Or cScene.PassesTagFilter(cOpts.Tags) Then

@@ -75,7 +75,7 @@ Public Class clsPrintChapter
             Report.OpenRow()
             Report.OpenCell()
             For i = 1 To cChapter.SceneCount()
-                SID = cChapter.SChID(i)
+                SID = cChapter.SceneIDByIndex(i)
                 cScene = ProjectClass.SceneByID(SID)
                 If cScene.PassesTagFilter(cOpts.Tags) Then
                     If cOpts.VPID <= 0 Or cScene.ViewPointID = cOpts.VPID Then

@@ -35,7 +35,7 @@ Public Class clsProject
 	''' </summary>
 	Private strSaveToken As String = "Token"
 	' To track any lock file we have open
-	Private LockStream As Stream
+	Friend LockStream As Stream
 	
 	Public cVars As New clsVars
 	Public cExports As New clsExports
@@ -120,6 +120,10 @@ Public Class clsProject
 	
 	Public Sub NotifyChanged(ByVal What As eRecord, ByVal ChID As Integer)
 		RaiseEvent DidSomething(eDidWhat.Changed, What, ChID)
+	End Sub
+	
+	Public Sub RaiseProgress(ByVal ProgressString As String)
+		RaiseEvent Progress(ProgressString)
 	End Sub
 	
 	''' <summary>
@@ -592,7 +596,7 @@ Public Class clsProject
 			End If
 		Else
 			Dim AboveScene As Integer
-			AboveScene = cThisChapter.ByIndex(lngThisSceneIndex - 1)
+			AboveScene = cThisChapter.SceneIDByIndex(lngThisSceneIndex - 1)
 			cThisChapter.RemoveSceneByID(ScID)
 			cThisChapter.InsertSceneBeforeID(ScID, AboveScene)
 		End If
@@ -641,7 +645,7 @@ Public Class clsProject
 			End If
 		Else
 			Dim BelowScene As Integer
-			BelowScene = cThisChapter.ByIndex(lngThisSceneIndex + 1)
+			BelowScene = cThisChapter.SceneIDByIndex(lngThisSceneIndex + 1)
 			cThisChapter.RemoveSceneByID(ScID)
 			cThisChapter.AppendSceneAfterID(ScID, BelowScene)
 		End If
@@ -706,7 +710,7 @@ Public Class clsProject
 			Else
 				ChapterSceneCount = 0
 				For lngIDX = 1 To cChapter.SceneCount
-					ThisSceneID = cChapter.ByIndex(lngIDX)
+					ThisSceneID = cChapter.SceneIDByIndex(lngIDX)
 					
 					If Not Me.SceneByID(ThisSceneID).Unused Then
 						ChapterSceneCount = ChapterSceneCount + 1
@@ -752,7 +756,7 @@ Public Class clsProject
 			Dim lngIDX As Integer
 			ChapterWordcount = 0
 			For lngIDX = 1 To Chapter.SceneCount
-				cScene = Me.SceneByID(Chapter.ByIndex(lngIDX))
+				cScene = Me.SceneByID(Chapter.SceneIDByIndex(lngIDX))
 				If WithUnused Then
 					ChapterWordcount = ChapterWordcount + cScene.Wordcount
 				Else
@@ -882,7 +886,7 @@ Public Class clsProject
 	End Property
 	
 	Public Function SceneByChIDAndIndex(ByVal ChID As Integer, ByVal IDX As Integer) As clsScene
-		Return Me.SceneByID(Me.ChapterByID(ChID).ByIndex(IDX))
+		Return Me.SceneByID(Me.ChapterByID(ChID).SceneIDByIndex(IDX))
 	End Function
 
 	Public ReadOnly Property NoteByID(ByVal ID As Integer) As clsNote
@@ -942,6 +946,26 @@ Public Class clsProject
 		End Get
 		Set(ByVal Value As String)
 			mvarLatexHeaderFile = Value
+		End Set
+	End Property
+	
+	''' <summary>
+	''' The title of the LaTeX profile saved last.
+	''' </summary>
+	Public Property CurrentLatexExporter() As String = ""
+	
+	Public ReadOnly Property LatexExporters() As clsCollection(Of String)
+		Get
+			Return cFields.Collection(ProjectFieldNames.LatexExporters)
+		End Get
+	End Property
+	
+	Public Property AppendToEbookPath() As String
+		Get
+			Return cFields.Field(ProjectFieldNames.AppendToEbookPath)
+		End Get
+		Set(ByVal Value As String)
+			cFields.Field(ProjectFieldNames.AppendToEbookPath) = Value
 		End Set
 	End Property
 	
@@ -1016,8 +1040,8 @@ Public Class clsProject
 		
 		cChapter = cChapters.ChapterByID(ChapterID)
 		
-		For lngIDX = 1 To cChapter.SceneCount
-			SceneID = cChapter.ByIndex(lngIDX)
+		For lngIDX = cChapter.SceneCount To 1 Step -1
+			SceneID = cChapter.SceneIDByIndex(lngIDX)
 			
 			' Remove the scene unless if it is in the trash already
 			If ChapterID <> TrashID() Then
@@ -1291,7 +1315,7 @@ Public Class clsProject
 				Dim cSc As clsScene
 				For Each cCH In Me.Chapters
 					For lngSceneIDX As Integer = 1 To cCH.SceneCount()
-						cSc = Me.SceneByID(cCH.ByIndex(lngSceneIDX))
+						cSc = Me.SceneByID(cCH.SceneIDByIndex(lngSceneIDX))
 						If cSc.ID > 0 Then
 							If cSc.BelongsToChID <> cCH.ID Then
 								cLog.AddAction("Scene ID " & cSc.ID & " says it belongs to chapter ID " & cSc.BelongsToChID & " but should be " & cCH.ID & ". Fixed")
@@ -2093,7 +2117,7 @@ Public Class clsProject
 			For lngChapterIDX = 1 To cChapters.Count
 				lngCharIDX = Me.ChapterByIndex(lngChapterIDX).SceneCount
 				For lngSceneIDX = 1 To lngCharIDX
-					lngSceneID = Me.ChapterByIndex(lngChapterIDX).ByIndex(lngSceneIDX)
+					lngSceneID = Me.ChapterByIndex(lngChapterIDX).SceneIDByIndex(lngSceneIDX)
 					' Trash chapters may list scenes that no longer exist, so they are not
 					' checked.
 					If Me.ChapterByIndex(lngChapterIDX).IsTrash Then
@@ -2445,12 +2469,12 @@ Public Class clsProject
 		For Each ch As clsChapter In colChapters
 			If WithUnused = True Then
 				For lngID As Integer = 1 To ch.SceneCount()
-					intID = ch.ByIndex(lngID)
+					intID = ch.SceneIDByIndex(lngID)
 					SceneIDsInOrder.Add(intID)
 				Next
 			ElseIf ch.Unused = False Then 
 				For lngID As Integer = 1 To ch.SceneCount()
-					intID = ch.ByIndex(lngID)
+					intID = ch.SceneIDByIndex(lngID)
 					If Me.SceneByID(intID).Unused = False Then
 						SceneIDsInOrder.Add(intID)
 					End If
@@ -2528,7 +2552,7 @@ Public Class clsProject
 		Try
 			For Each ch As clsChapter In Me.Chapters
 				For lngSceneIDX = 1 To ch.SceneCount()
-					With Me.SceneByID(ch.ByIndex(lngSceneIDX))
+					With Me.SceneByID(ch.SceneIDByIndex(lngSceneIDX))
 						strText = .ConvertedToPlainText
 						For Each cItem In Me.Items
 							If Not .ContainsItemID(cItem.ID) Then
@@ -2561,7 +2585,7 @@ Public Class clsProject
 		Try
 			For Each ch As clsChapter In Me.Chapters
 				For lngSceneIDX = 1 To ch.SceneCount()
-					With Me.SceneByID(ch.ByIndex(lngSceneIDX))
+					With Me.SceneByID(ch.SceneIDByIndex(lngSceneIDX))
 						strText = .ConvertedToPlainText
 						For Each cLocation In Me.Locations
 							If Not .ContainsLocID(cLocation.ID) Then
@@ -2596,7 +2620,7 @@ Public Class clsProject
 		Try
 			For Each ch As clsChapter In Me.Chapters
 				For lngSceneIDX = 1 To ch.SceneCount()
-					With Me.SceneByID(ch.ByIndex(lngSceneIDX))
+					With Me.SceneByID(ch.SceneIDByIndex(lngSceneIDX))
 						strText = .ConvertedToPlainText
 						For Each cCharacter In Me.Chars
 							If Not .ContainsCharID(cCharacter.ID) Then
@@ -2779,7 +2803,7 @@ Public Class clsProject
 				cCh = Me.ChapterByID(intChID)
 				cCh.DataAsXML()
 				For lngSceneIDX As Integer = 1 To cCh.SceneCount
-					colSc.Add(cCh.ByIndex(lngSceneIDX))
+					colSc.Add(cCh.SceneIDByIndex(lngSceneIDX))
 				Next
 				strChapters.AppendLine(cCh.DataAsXML)
 			Next
@@ -2907,7 +2931,7 @@ Public Class clsProject
 					' receives from cScenes.AddScene.
 					colSceneIDs.Clear()
 					For lngSceneIDX As Integer = 1 To cC.SceneCount
-						colSceneIDs.Add(cC.ByIndex(lngSceneIDX))
+						colSceneIDs.Add(cC.SceneIDByIndex(lngSceneIDX))
 					Next
 					cC.RemoveAllScenes()
 
@@ -3320,7 +3344,7 @@ Public Class clsProject
 				xml.AppendLine("")
 				xml.AppendLine("")
 				For lngSceneIDX As Integer = 1 To cChapter.SceneCount()
-					intSceneID = cChapter.ByIndex(lngSceneIDX)
+					intSceneID = cChapter.SceneIDByIndex(lngSceneIDX)
 					cScene = Me.SceneByID(intSceneID)
 					If (Not (cScene.ExportCondSpecific And Not cScene.ExportWhenText)) _
 					 AndAlso (SaveUnused Or (Not cScene.Unused)) Then
@@ -3516,12 +3540,12 @@ Public Class clsProject
 		End Try
 	End Function
 	
-	Public Function ScenesInChapter(ByVal ChID As Integer) As clsCollection(Of clsScene)
+	Public Function ScenesInChapter(ByVal ChID As Integer, Optional ByVal WithUnused As Boolean = True) As clsCollection(Of clsScene)
 		Dim cSC As clsScene
 		Dim colReturn As New clsCollection(Of clsScene)
 		For Each intScID As Integer In Me.ChapterByID(ChID).SceneIDs
 			cSC = Me.SceneByID(intScID)
-			colReturn.Add(cSC)
+			If WithUnused Or Not cSC.Unused Then colReturn.Add(cSC)
 		Next
 		ScenesInChapter = colReturn
 	End Function

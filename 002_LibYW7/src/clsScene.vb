@@ -11,6 +11,7 @@ Public Class clsScene
     Dim strMarkup As String = ""
 
     Public Property TempRTFFile As String = ""
+    Public Property Type As ChapterOrSceneType
 
     Public AddedToProject As Boolean
     Dim UpdateCount As Boolean

@@ -125,7 +125,7 @@ Public Class clsScenes
             For lngCount = 0 To strData.Length - 1
                 ' Fragments without an opening Scene tag are skipped. LoadingNum reports the
                 ' fragment position plus one, so reported numbers may skip values.
-                If Instr(1, strData(lngCount), "<Scene>") > 0 Then
+                If Instr(1, strData(lngCount), "<Scene>", CompareMethod.Text) > 0 Then
                     RaiseEvent LoadingNum(lngCount + 1)
 
                     Dim Scene As New clsScene

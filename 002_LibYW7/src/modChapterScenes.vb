@@ -15,7 +15,7 @@ Public Module modChapterScenes
             ' The scene is not deleted. It is handed to the project's trash chapter, so it still
             ' has an owner.
             Sc.BelongsToChID = P.TrashChapter.ID
-            P.RaiseDidSomething(eDidWhat.Changed, eRecord.eChapter, cCh.ID)
+            P.NotifyChanged(eRecord.eChapter, cCh.ID)
             Return True
         Else
             ' False means the scene was not in this chapter and nothing was changed.
@@ -47,7 +47,7 @@ Public Module modChapterScenes
                     SetBelongsTo(P, cCh.ID, ScID)
                     ' Set scene's type to be the same as the chapter's
                     SetSceneToParentType(P, cCh.ID, ScID)
-                    P.RaiseDidSomething(eDidWhat.Changed, eRecord.eChapter, cCh.ID)
+                    P.NotifyChanged(eRecord.eChapter, cCh.ID)
                     Return True
                 Else
                     Return False
@@ -134,7 +134,7 @@ Public Module modChapterScenes
 
             ' The change event is raised only when the add succeeded.
             If InsertSceneIDBeforeIndex Then
-                P.RaiseDidSomething(eDidWhat.Changed, eRecord.eChapter, cCh.ID)
+                P.NotifyChanged(eRecord.eChapter, cCh.ID)
             Else
                 Return False
             End If
@@ -169,7 +169,7 @@ Public Module modChapterScenes
             ' Change scene's BelongsToId value
             SetBelongsTo(P, cCh.ID, ScID)
 
-            P.RaiseDidSomething(eDidWhat.Changed, eRecord.eChapter, cCh.ID)
+            P.NotifyChanged(eRecord.eChapter, cCh.ID)
             Return AppendSceneIDAfterIndex
         Catch ex As Exception
             cLog.AddAction(ex, System.Reflection.MethodInfo.GetCurrentMethod)

@@ -51,7 +51,7 @@ Public Module modExportProjectToText
                                     sb.AppendLine("")
                                     sb.AppendLine("")
                                 End If
-                                sb.AppendLine(sSc.PlainText)
+                                sb.AppendLine(sSc.ConvertedToPlainText)
                                 sb.AppendLine("")
                                 ' This gets the "* * *" between scenes
                                 ' when the next scene is not unused.

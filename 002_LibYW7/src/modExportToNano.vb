@@ -25,7 +25,7 @@ Public Module modExportToNano
                     ChapterText = ""
                     For intScene = 1 To CurChapter.SceneCount
                         ' Despite its name, intChapID holds a scene ID here.
-                        intChapID = CurChapter.Item(intScene)
+                        intChapID = CurChapter.SceneIDByIndex(intScene)
                         If cOpts.WithUnused = True Or cProject.SceneByID(intChapID).Unused = False Then
                             ChapterText &= cProject.SceneByID(intChapID).ConvertedToPlainText & vbCrLf
                         End If

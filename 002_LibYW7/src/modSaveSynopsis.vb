@@ -28,7 +28,7 @@ Public Module modSaveSynopsis
             strText.AppendLine(CurChapter.Title)
             strText.AppendLine("")
             For intScene = 1 To CurChapter.SceneCount
-                CurScene = cProject.SceneByID(CurChapter.Item(intScene))
+                CurScene = cProject.SceneByID(CurChapter.SceneIDByIndex(intScene))
                 If cOpt.WithUnused = True Or CurScene.Unused = False Then
                     ' The scene number is its position in the chapter, so skipped scenes still
                     ' take up a number.
@@ -36,7 +36,7 @@ Public Module modSaveSynopsis
                     ' The separator is written only when the next scene will also be written. The
                     ' 40-space indent pushes it roughly towards the centre.
                     If intScene < CurChapter.SceneCount Then
-                        NextScene = cProject.SceneByID(CurChapter.Item(intScene + 1))
+                        NextScene = cProject.SceneByID(CurChapter.SceneIDByIndex(intScene + 1))
                         If cOpt.WithUnused = True Or NextScene.Unused = False Then
                             strText.AppendLine("")
                             strText.AppendLine(CompatStd.Space(40) & "* * *")

@@ -6,7 +6,7 @@ Public Module modSorting
 
         ' This changes the order of P.Chapters itself, so chapter positions read earlier may no
         ' longer match.
-        P.Chapters.ResortUsingSortOrder()
+        P.Chapters.Resort()
 
     End Sub
 

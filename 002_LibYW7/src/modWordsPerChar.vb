@@ -53,7 +53,7 @@ Public Module modWordsPerChar
                 If cCr.Unused = False And cCr.Type = ChapterTypes.ChapterNormal Then
                     For i = 1 To cCr.SceneCount
                         Dim cScene As clsScene
-                        cScene = cProject.SceneByID(cCr.SChID(i))
+                        cScene = cProject.SceneByID(cCr.SceneIDByIndex(i))
                         If cScene.Unused = False Then
                             cCh = cProject.CharByID(cScene.ViewPointID)
                             cCh.WordCount += cScene.Wordcount

@@ -1,0 +1,12 @@
+Namespace Compat
+
+' Cursor helpers the reports call around long jobs; the library has no UI, so they do nothing.
+Public Module cSubs
+	Public Sub BusyMouse()
+	End Sub
+
+	Public Sub NormalMouse()
+	End Sub
+End Module
+
+End Namespace

@@ -1,0 +1,7 @@
+Namespace Compat
+
+Public Module modCompatGlobals
+	Public Const vbCrLf As String = ControlChars.CrLf
+End Module
+
+End Namespace

@@ -1,0 +1,31 @@
+' Namespaces that the parts import and that hold nothing they use. C# `using` needs a namespace to
+' hold a type, so each gets an empty internal marker.
+Namespace Crypto
+	Friend Module modNamespace
+	End Module
+End Namespace
+
+Namespace Settings
+	Friend Module modNamespace
+	End Module
+End Namespace
+
+Namespace SJExport
+	Friend Module modNamespace
+	End Module
+End Namespace
+
+Namespace SJString
+	Friend Module modNamespace
+	End Module
+End Namespace
+
+Namespace SJLatex
+	Public Module modLatex
+	End Module
+End Namespace
+
+Namespace Global.LibLorbetoReplace
+	Friend Module modNamespace
+	End Module
+End Namespace

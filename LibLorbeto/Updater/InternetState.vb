@@ -1,0 +1,9 @@
+Namespace Updater
+
+Public Enum InternetState
+	Busy
+	Done
+	Failed
+End Enum
+
+End Namespace

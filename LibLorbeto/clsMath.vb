@@ -1,0 +1,3 @@
+' Held by 001 as cMath; no member of it is called.
+Public Class clsMath
+End Class

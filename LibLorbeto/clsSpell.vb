@@ -1,0 +1,6 @@
+Namespace SJSpell
+
+Public Class clsSpell
+End Class
+
+End Namespace
