@@ -6,7 +6,7 @@ namespace LibLorbetoMac
     public enum DialogResult : int
     {
         None = 0,
-        Ok = 1,
+        OK = 1,
         Cancel = 2,
     }
 

@@ -49,7 +49,7 @@ namespace LibLorbetoMac
 
         partial void cmdOk_Clicked(NSButton sender)
         {
-            dialogResult = DialogResult.Ok;
+            dialogResult = DialogResult.OK;
             strEntry = txtEntry.StringValue;
             View.Window.Close();
         }

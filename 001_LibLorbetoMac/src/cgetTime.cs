@@ -36,7 +36,7 @@ namespace LibLorbetoMac
             // window controller, whenever the window closes.
             NSApplication.SharedApplication.RunModalForWindow(Controller.Window);
 
-            if (viewController.dialogResult == DialogResult.Ok)
+            if (viewController.dialogResult == DialogResult.OK)
             {
                 return viewController.EnteredTime;
 
@@ -115,7 +115,7 @@ namespace LibLorbetoMac
             EnteredTime = DateTimeExtensions.NSDateToDateTime(TimePicker.DateValue);
 
 
-            dialogResult = DialogResult.Ok;
+            dialogResult = DialogResult.OK;
 
             View.Window.Close();
         }

@@ -85,7 +85,7 @@ namespace LibLorbetoMac
 			{
 				modGlobals.cSettings.sSet("RegName", modGlobals.cEncrypt.EncryptThenWrapW(txtName.StringValue));
 				modGlobals.cSettings.sSet("RegSer", modGlobals.cEncrypt.EncryptThenWrapW(txtSerial.StringValue));
-				dialogResult = DialogResult.Ok;
+				dialogResult = DialogResult.OK;
 				this.View.Window.Close();
 			}
 		}

@@ -65,7 +65,7 @@ namespace LibLorbetoMac
 				var frmInputView = frmInput.ContentViewController as InputBoxViewController;
 				frmInputView.Init(Prompt, Title, DefaultResponse);
 				NSApplication.SharedApplication.RunModalForWindow(frmInput.Window);
-				if ( frmInputView.dialogResult == DialogResult.Ok )
+				if ( frmInputView.dialogResult == DialogResult.OK )
 				{
 					return frmInputView.strEntry;
 				}

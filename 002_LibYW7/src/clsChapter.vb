@@ -16,7 +16,7 @@ Public Class clsChapter
     ''' </summary>
     Public SceneIDs As New clsCollection(Of Integer)
     Public Const ObjectName As String = "Chapter"
-    Private mvarType As ChapterTypes
+    Private mvarType As ChapterOrSceneType
     Private mvarSectionStart As Boolean
     Public AddedToProject As Boolean
     Public ProgressiveCount As Integer
@@ -62,11 +62,11 @@ Public Class clsChapter
     ''' <summary>
     ''' The setter raises DidSomething even when the new value equals the old one.
     ''' </summary>
-    Public Property Type As ChapterTypes
+    Public Property Type As ChapterOrSceneType
         Get
             Return mvarType
         End Get
-        Set(value As ChapterTypes)
+        Set(value As ChapterOrSceneType)
             mvarType = value
             RaiseEvent DidSomething(eDidWhat.Changed, eRecord.eChapter, mvarID)
         End Set

@@ -970,6 +970,44 @@ Public Class clsProject
 	End Property
 	
 	''' <summary>
+	''' Kept in cFields, so it is saved with the project fields.
+	''' </summary>
+	Public Property StartBackmatterChID() As Integer
+		Get
+			Return Val(cFields.Field("StartBackmatterChID"))
+		End Get
+		Set(ByVal Value As Integer)
+			cFields.Field("StartBackmatterChID") = CStr(Value)
+		End Set
+	End Property
+	
+	''' <summary>
+	''' Gives the chapter the type and hands it on to each of its scenes.
+	''' </summary>
+	Public Sub SetChapterTypeWithScenes(ByVal ChID As Integer, ByVal NewType As ChapterOrSceneType)
+		Dim cCh As clsChapter = ChapterByID(ChID)
+		cCh.Type = NewType
+		For i As Integer = 1 To cCh.SceneCount
+			SceneByID(cCh(i)).Type = NewType
+		Next
+	End Sub
+	
+	''' <summary>
+	''' Regular chapters whose titles start with "Chapter" are numbered again in project order,
+	''' as AddMultipleChaptersToProject names them.
+	''' </summary>
+	Public Sub RenumberChapters()
+		Dim intNum As Integer = 0
+		For Each ch As clsChapter In cChapters
+			If ch.RegularChapter Then
+				intNum += 1
+				If ch.Title.StartsWith(clsChapter.ObjectName) Then ch.Title = clsChapter.ObjectName & " " & intNum
+			End If
+		Next
+		NotifyChanged(eRecord.eChapter, 0)
+	End Sub
+	
+	''' <summary>
 	''' The scene leaves its chapter before the trash check. The trash chapter is created on demand
 	''' by TrashChapter, and Unused keeps the scene out of word counts.
 	''' </summary>

@@ -27,6 +27,7 @@ Public Module modGlobals
 
     Public Const ZIPPED_SCENES_FILENAME As String = "SequentialSceneBackups.zip"
     Public Const Default_Latex_File As String = "LaTeXDefaultHeader.txt"
+    Public ReadOnly DEFAULT_PROJECT_CSS As String = My.Resources.CSSEbook
 
     ''' <summary>
     ''' Builds an in-memory sample. The chapter comes first because AddNewScene needs its ID, and

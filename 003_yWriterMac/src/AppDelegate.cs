@@ -88,20 +88,7 @@ namespace yWriterMac
                     return;
                 }
 
-                if (filename.ToLower().EndsWith(".txt"))
-                {
-                    string imports = cFile.ReadAsciiForcedF(filename);
-                    ImportWIP.ExtractWorkInProgress(Project, imports, chapterheading, scenebreaksymbol, true);
-                }
-                else
-                {
-                    string imports = cFile.ReadAsciiForcedF(filename);
-                    // Anything other than a .txt file is read as rich text and goes through
-                    // cRTF.PassThroughRichTextBox before extraction, and the extractor gets false
-                    // as its last argument.
-                    imports = cRTF.PassThroughRichTextBox(imports);
-                    ImportWIP.ExtractWorkInProgress(Project, imports, chapterheading, scenebreaksymbol, false);
-                }
+                ImportWIP.ImportWorkInProgress(Project, filename, chapterheading);
 
                 Project.FileWithPath = newproject;
                 // The imported project is saved and then cleared from this temporary clsProject.
@@ -199,7 +186,7 @@ namespace yWriterMac
             StringBuilder sPath = new StringBuilder();
             // The global variables are written back to GLOBALS_FILE however the dialog was closed.
             // Any edit made in the window is kept, and there is no cancel path.
-            cVarsGlobal.WriteXML(sPath);
+            cVarsGlobal.WriteXML(ref sPath);
             cFile.WriteTextFile(GLOBALS_FILE, sPath.ToString(), false);
         }
 

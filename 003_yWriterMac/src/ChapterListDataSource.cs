@@ -127,7 +127,7 @@ namespace yWriterMac
                         Counter = i + 1;
                         clsChapter ThisCh = cProject.Chapters.ChapterByIndex(Counter);
 
-                        cProject.Chapters.ChangeSortOrder(ThisCh.ID, DropCh.ID);
+                        cProject.ChangeChapterSortOrder(ThisCh.ID, DropCh.ID);
                       }
                     }
                   }
@@ -142,7 +142,7 @@ namespace yWriterMac
                         Counter = i + 1;
                         clsChapter ThisCh = cProject.Chapters.ChapterByIndex(Counter);
 
-                        cProject.Chapters.ChangeSortOrder(ThisCh.ID, DropCh.ID);
+                        cProject.ChangeChapterSortOrder(ThisCh.ID, DropCh.ID);
                       }
                     }
                   }
@@ -151,7 +151,7 @@ namespace yWriterMac
                   // back as a clean sequence.
                   modSorting.ResortChapters(cProject);
 
-                  cProject.NotifyChanged(eRecord.all, DropCh.ID);
+                  cProject.NotifyChanged(eRecord.eChapter, DropCh.ID);
 
                   tableView.ReloadData();
 
@@ -200,8 +200,8 @@ namespace yWriterMac
                 }
 
                 // Both chapters are notified because each one's scene list changed.
-                cProject.NotifyChanged(eRecord.all, SourceCh.ID);
-                cProject.NotifyChanged(eRecord.all, DestCh.ID);
+                cProject.NotifyChanged(eRecord.eChapter, SourceCh.ID);
+                cProject.NotifyChanged(eRecord.eChapter, DestCh.ID);
 
                 tableView.ReloadData();
 

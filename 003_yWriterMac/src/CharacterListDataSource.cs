@@ -182,7 +182,7 @@ namespace yWriterMac
             // Notifies only when at least one character was added or removed.
             if (UpdateScene)
             {
-                cProject.NotifyChanged(eRecord.relationship, ch.ID);
+                cProject.NotifyChanged(eRecord.eScene, ch.ID);
             }
             return true;
         }

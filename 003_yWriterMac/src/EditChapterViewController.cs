@@ -3,6 +3,7 @@ using System;
 using AppKit;
 using Foundation;
 using LibLorbetoMac;
+using modGlobals = LibLorbetoMac.modGlobals;
 using LibYW7;
 using LibLorbeto;
 using LibLorbeto.XMLClasses;
@@ -81,7 +82,7 @@ namespace yWriterMac
                 dialogResult = DialogResult.OK;
 
             }
-            this.cProject.FinishedEditing(LibYW7.eRecord.Character, cCh.ID);
+            this.cProject.FinishedEditing(LibYW7.eRecord.eChapter, cCh.ID);
 
         }
 

@@ -98,7 +98,7 @@ namespace yWriterMac
                 dialogResult = DialogResult.OK;
 
             }
-            this.cProject.FinishedEditing(LibYW7.eRecord.Character, cChar.ID);
+            this.cProject.FinishedEditing(LibYW7.eRecord.eCharacter, cChar.ID);
 
 
         }

@@ -67,7 +67,7 @@ namespace yWriterMac
                 dialogResult = DialogResult.OK;
 
             }
-            this.cProject.FinishedEditing(LibYW7.eRecord.Item, cItem.ID);
+            this.cProject.FinishedEditing(LibYW7.eRecord.eItem, cItem.ID);
 
 
         }

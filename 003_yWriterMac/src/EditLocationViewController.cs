@@ -71,7 +71,7 @@ namespace yWriterMac
 				FormToData();
 				dialogResult = DialogResult.OK;
 			}
-			cProject.FinishedEditing(eRecord.reLocation, cLoc.ID);
+			cProject.FinishedEditing(eRecord.eLocation, cLoc.ID);
 		}
 		#endregion
 

@@ -54,7 +54,7 @@ namespace yWriterMac
             int nIndex = (int) cmbViewpoint.SelectedIndex;
             // The combo index is 0-based and the character list 1-based. Combo item 0 maps to
             // character 1.
-            LibYW7.clsCharacter Vpc = this.cProject.get_CharByIndex(nIndex + 1);
+            LibYW7.clsCharacter Vpc = this.cProject.Chars.CharByIndex(nIndex + 1);
             this.Sc.SetViewpointByID(Vpc.ID);
         }
         /// <summary>
@@ -171,7 +171,7 @@ namespace yWriterMac
                     LibYW7.clsChapter chapter = this.cProject.get_ChapterByID(nChapterID);
                     for (int it = 1; it <= chapter.SceneCount; it++)
                     {
-                        int nRefScID = chapter.get_SceneIDByIndex(it);
+                        int nRefScID = chapter[it];
                         // This scene is skipped here because its live count is already in the
                         // total. Its stored count may be out of date.
                         if (nRefScID != this.ScID)
@@ -221,7 +221,7 @@ namespace yWriterMac
             // Goal, conflict, outcome and title are reloaded only for changes to this scene. The
             // lists are reloaded for every project change, because characters, items and locations
             // may have changed.
-            if (DidWhat == LibYW7.eDidWhat.Changed && ToWhat == LibYW7.eRecord.Scene && ID == this.Sc.ID)
+            if (DidWhat == LibYW7.eDidWhat.Changed && ToWhat == LibYW7.eRecord.eScene && ID == this.Sc.ID)
             {
                 this.txtOutcome.StringValue = this.Sc.Outcome;
                 this.txtGoal.StringValue = this.Sc.Goal;
@@ -382,14 +382,14 @@ namespace yWriterMac
                 // A field value of 0 means no rating, and the combo is left unselected.
                 // FormToScene writes SelectedIndex + 1, which maps an unselected combo (-1) back
                 // to 0.
-                if (this.Sc.get_Field(1) > 0)
-                    this.cmbRatings1.SelectItem(this.Sc.get_Field(1) - 1);
-                if (this.Sc.get_Field(2) > 0)
-                    this.cmbRatings2.SelectItem(this.Sc.get_Field(2) - 1);
-                if (this.Sc.get_Field(3) > 0)
-                    this.cmbRatings3.SelectItem(this.Sc.get_Field(3) - 1);
-                if (this.Sc.get_Field(4) > 0)
-                    this.cmbRatings4.SelectItem(this.Sc.get_Field(4) - 1);
+                if (this.Sc[1] > 0)
+                    this.cmbRatings1.SelectItem(this.Sc[1] - 1);
+                if (this.Sc[2] > 0)
+                    this.cmbRatings2.SelectItem(this.Sc[2] - 1);
+                if (this.Sc[3] > 0)
+                    this.cmbRatings3.SelectItem(this.Sc[3] - 1);
+                if (this.Sc[4] > 0)
+                    this.cmbRatings4.SelectItem(this.Sc[4] - 1);
             }
             catch (Exception ex)
             {
@@ -429,7 +429,7 @@ namespace yWriterMac
                 // The flag is raised only around the programmatic selection. If anything throws
                 // before it is cleared, it stays set and user viewpoint changes are ignored.
                 SuppressComboChange = true;
-                int nIndex = this.cProject.Chars.IndexFromID(this.Sc.ViewPointID());
+                int nIndex = this.cProject.Chars.IndexFromID(this.Sc.ViewPointID);
                 // An index outside 1..Count, such as a scene with no viewpoint, leaves the combo
                 // unselected.
                 if ((nIndex > 0) & (nIndex <= this.cProject.Chars.Count))
@@ -478,10 +478,10 @@ namespace yWriterMac
             this.Sc.ExportWhenRTFChapters = LibLorbetoMac.modGlobals.IsChecked(this.chkOnlyWhenRTFChapters);
             this.Sc.ExportWhenText = LibLorbetoMac.modGlobals.IsChecked(this.chkExportWhenText);
             this.Sc.AppendToPrevious = LibLorbetoMac.modGlobals.IsChecked(this.chkAppendToPrevious);
-            this.Sc.set_Field(1, (int) this.cmbRatings1.SelectedIndex + 1);
-            this.Sc.set_Field(2, (int) this.cmbRatings2.SelectedIndex + 1);
-            this.Sc.set_Field(3, (int) this.cmbRatings3.SelectedIndex + 1);
-            this.Sc.set_Field(4, (int) this.cmbRatings4.SelectedIndex + 1);
+            this.Sc[1] = (int) this.cmbRatings1.SelectedIndex + 1;
+            this.Sc[2] = (int) this.cmbRatings2.SelectedIndex + 1;
+            this.Sc[3] = (int) this.cmbRatings3.SelectedIndex + 1;
+            this.Sc[4] = (int) this.cmbRatings4.SelectedIndex + 1;
             // An unselected status combo (-1) writes 0. SceneToForm turns that back into 1 on the
             // next load.
             this.Sc.Status = (int) this.cmbStatus.SelectedIndex + 1;
@@ -608,17 +608,17 @@ namespace yWriterMac
         [Action("ViewEditCharacters:")]
         public void ViewEditCharacters (NSObject sender)
         {
-            this.cProject.ShowCharLocItemList(LibYW7.eRecord.Character);
+            this.cProject.ShowCharLocItemList(LibYW7.eRecord.eCharacter);
         }
         [Action("ViewEditLocations:")]
         public void ViewEditLocations(NSObject sender)
         {
-            this.cProject.ShowCharLocItemList(LibYW7.eRecord.Location);
+            this.cProject.ShowCharLocItemList(LibYW7.eRecord.eLocation);
         }
         [Action("ViewEditItems:")]
         public void ViewEditItems(NSObject sender)
         {
-            this.cProject.ShowCharLocItemList(LibYW7.eRecord.Item);
+            this.cProject.ShowCharLocItemList(LibYW7.eRecord.eItem);
         }
 
         public override void ViewDidAppear()
@@ -741,7 +741,7 @@ namespace yWriterMac
                     if (chapter.SceneCount == 0)
                     {
                         var Sc = new LibYW7.clsScene();
-                        this.cProject.AddSceneToProjectAndChapter(Sc, chapter.ID);
+                        this.cProject.AddSceneToProjectAndChapter(ref Sc, chapter.ID);
                         nIndex = 1;
                     }
                     else
@@ -781,7 +781,7 @@ namespace yWriterMac
                     if (nIndex == 0)
                     {
                         var Sc = new LibYW7.clsScene();
-                        this.cProject.AddSceneToProjectAndChapter(Sc, chapter.ID);
+                        this.cProject.AddSceneToProjectAndChapter(ref Sc, chapter.ID);
                         nIndex = 1;
                     }
                 }
@@ -868,7 +868,7 @@ namespace yWriterMac
                 if (chapter.SceneCount == 0)
                 {
                     var Sc = new LibYW7.clsScene();
-                    cProject.AddSceneToProjectAndChapter(Sc, chapter.ID);
+                    cProject.AddSceneToProjectAndChapter(ref Sc, chapter.ID);
                 }
                 // The target scene is resolved before the current scene is stored, so adding a
                 // blank scene happens before the save.

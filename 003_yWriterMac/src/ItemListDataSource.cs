@@ -183,7 +183,7 @@ namespace yWriterMac
             tableView.EndUpdates();
 
             // Notified even when nothing in the set matched.
-            cProject.NotifyChanged(eRecord.relationship, ch.ID);
+            cProject.NotifyChanged(eRecord.eScene, ch.ID);
 
             return true;
         }

@@ -27,7 +27,7 @@ namespace yWriterMac
         public ListViewController(IntPtr handle) : base(handle)
         {
             // Characters is the default list until Init picks another.
-            this.ShowingWhat = LibYW7.eRecord.Characters;
+            this.ShowingWhat = LibYW7.eRecord.eCharacter;
         }
 		#endregion
 
@@ -67,7 +67,7 @@ namespace yWriterMac
             this.ShowingWhat = RecordType;
 			NSTableColumn[] Columns = this.ListView.TableColumns();
             switch (ShowingWhat) {
-				case LibYW7.eRecord.Characters:
+				case LibYW7.eRecord.eCharacter:
                     Columns[0].Title = "Character";
                     Columns[1].Title = "Full Name";
                     Columns[2].Title = "AKA";
@@ -77,7 +77,7 @@ namespace yWriterMac
 					// now in use.
 					this.ListView.Delegate = new CharacterListDelegate(this.CharListSource);
 					break;
-                case LibYW7.eRecord.Items:
+                case LibYW7.eRecord.eItem:
                     Columns[0].Title = "Item";
                     Columns[1].Title = "AKA";
                     Columns[2].Title = "Tags";
@@ -85,7 +85,7 @@ namespace yWriterMac
                     this.ListView.DataSource = this.ItemListSource;
                     this.ListView.Delegate = new ItemListDelegate(this.ItemListSource);
                     break;
-                case LibYW7.eRecord.Locations:
+                case LibYW7.eRecord.eLocation:
                     Columns[0].Title = "Location";
                     Columns[1].Title = "AKA";
                     Columns[2].Title = "Tags";
@@ -121,14 +121,14 @@ namespace yWriterMac
         {
             switch (ShowingWhat)
             {
-                case LibYW7.eRecord.Characters:
+                case LibYW7.eRecord.eCharacter:
                     // ByIndex is one-based, so table row 0 maps to index 1; GetID reads
                     // ShowingWhat rather than its Showing argument, so the current list decides
                     // which collection is used.
                     return (cProject.Chars.ByIndex(SelectedRow + 1)).ID;
-                case LibYW7.eRecord.Items:
+                case LibYW7.eRecord.eItem:
                     return (cProject.Items.ByIndex(SelectedRow + 1)).ID;
-                case LibYW7.eRecord.Locations:
+                case LibYW7.eRecord.eLocation:
                     return (cProject.Locations.ByIndex(SelectedRow + 1)).ID;
                 default:
                     return -1;
@@ -148,13 +148,13 @@ namespace yWriterMac
         {
             switch (ShowingWhat)
             {
-                case LibYW7.eRecord.Characters:
+                case LibYW7.eRecord.eCharacter:
                     cProject.EditChar(ID);
                     break;
-                case LibYW7.eRecord.Items:
+                case LibYW7.eRecord.eItem:
                     cProject.EditItem(ID);
 					break;
-                case LibYW7.eRecord.Locations:
+                case LibYW7.eRecord.eLocation:
                     cProject.EditLoc(ID);
                     break;
             }
@@ -168,15 +168,15 @@ namespace yWriterMac
         {
             switch (this.ShowingWhat)
             {
-                case LibYW7.eRecord.Characters:
+                case LibYW7.eRecord.eCharacter:
                     int Ch = cProject.AddNewChar();
                     cProject.EditChar(Ch);
                     break;
-                case LibYW7.eRecord.Locations:
+                case LibYW7.eRecord.eLocation:
                     int Loc = cProject.AddNewLocation(false);
                     cProject.EditLoc(Loc);
                     break;
-                case LibYW7.eRecord.Items:
+                case LibYW7.eRecord.eItem:
                     int Item = cProject.AddNewItem(false);
                     cProject.EditItem(Item);
                     break;
@@ -194,7 +194,7 @@ namespace yWriterMac
 
         partial void cmdCharList_Clicked(NSButton sender)
         {
-            this.ShowList(eRecord.Characters);
+            this.ShowList(eRecord.eCharacter);
         }
 
         partial void cmdDelete_Clicked(NSButton sender)
@@ -213,7 +213,7 @@ namespace yWriterMac
             int ID = GetID(ShowingWhat, ListView, Row);
             switch (ShowingWhat)
             {
-                case LibYW7.eRecord.Characters:
+                case LibYW7.eRecord.eCharacter:
                     // A character that is a viewpoint in any scene stays in the project; only
                     // non-viewpoint characters are removed.
                     if (LibYW7.modViewpoints.IsViewpointSomewhere(cProject, ID))
@@ -225,10 +225,10 @@ namespace yWriterMac
                         cProject.Chars.RemoveByID(ID);
                     }
                     break;
-                case LibYW7.eRecord.Locations:
+                case LibYW7.eRecord.eLocation:
                     cProject.Locations.RemoveByID(ID);
                     break;
-                case LibYW7.eRecord.Items:
+                case LibYW7.eRecord.eItem:
                     cProject.Items.RemoveByID(ID);
                     break;
             }
@@ -249,12 +249,12 @@ namespace yWriterMac
 
         partial void cmdItemList_Clicked(NSButton sender)
         {
-            this.ShowList(LibYW7.eRecord.Items);
+            this.ShowList(LibYW7.eRecord.eItem);
         }
 
         partial void cmdLocationList_Clicked(NSButton sender)
         {
-            this.ShowList(LibYW7.eRecord.Locations);
+            this.ShowList(LibYW7.eRecord.eLocation);
         }
 
         partial void cmdOk_Clicked(NSButton sender)

@@ -185,7 +185,7 @@ namespace yWriterMac
             tableView.EndUpdates();
 
             // Always notifies the scene's relationships, even if no location changed.
-            cProject.NotifyChanged(eRecord.relationship, ch.ID);
+            cProject.NotifyChanged(eRecord.eScene, ch.ID);
 
             return true;
         }

@@ -4,6 +4,7 @@ using Foundation;
 using LibLorbeto.RTB;
 using LibLorbeto.XMLClasses;
 using LibLorbetoMac;
+using modGlobals = LibLorbetoMac.modGlobals;
 using LibYW7;
 
 namespace yWriterMac
@@ -80,8 +81,8 @@ namespace yWriterMac
             // notes, to-do or unused. The colour is set on every call, so a recycled cell never
             // keeps an old colour.
             if (cChapter.IsTrash) View.TextColor = cLocalVar.TrashColour;
-            else if (cChapter.Type == ChapterOrSceneType.Notes) View.TextColor = cLocalVar.NoteColour;
-            else if (cChapter.Type == ChapterOrSceneType.ToDo) View.TextColor = cLocalVar.TodoColour;
+            else if (cChapter.Type == ChapterOrSceneType.Note) View.TextColor = cLocalVar.NoteColour;
+            else if (cChapter.Type == ChapterOrSceneType.Todo) View.TextColor = cLocalVar.TodoColour;
             else if (cChapter.Unused) View.TextColor = cLocalVar.UnusedChapterColour;
             else View.TextColor = cLocalVar.DefaultChapterColour;
             // The tag carries the chapter ID, so the cell stays tied to its record whatever its
@@ -150,8 +151,8 @@ namespace yWriterMac
             clsChapter cChapter = cProject.Chapters.ChapterByID(ChID);
             clsScene cScene = cProject.Scenes.get_ByID(cChapter.SceneIDs.get_ByIndex((int)row + 1));
             // Scenes have no trash case. Notes beats to-do, and to-do beats unused.
-            if (cScene.Type == ChapterOrSceneType.Notes) View.TextColor = cLocalVar.NoteColour;
-            else if (cScene.Type == ChapterOrSceneType.ToDo) View.TextColor = cLocalVar.TodoColour;
+            if (cScene.Type == ChapterOrSceneType.Note) View.TextColor = cLocalVar.NoteColour;
+            else if (cScene.Type == ChapterOrSceneType.Todo) View.TextColor = cLocalVar.TodoColour;
             else if (cScene.Unused) View.TextColor = cLocalVar.UnusedSceneColour;
             else View.TextColor = cLocalVar.DefaultSceneColour;
             View.Tag = (nint)cScene.ID;
@@ -166,7 +167,7 @@ namespace yWriterMac
                     break;
 
                 case "Viewpoint":
-                    View.StringValue = cProject.get_CharByID(cScene.ViewPointID()).Title;
+                    View.StringValue = cProject.get_CharByID(cScene.ViewPointID).Title;
                     break;
 
                 case "Status":
@@ -181,7 +182,7 @@ namespace yWriterMac
                     break;
 
                 case "Letters":
-                    View.StringValue = cScene.Lettercount().ToString();
+                    View.StringValue = cScene.Lettercount.ToString();
                     break;
 
                 case "Characters":

@@ -6,6 +6,7 @@ using AppKit;
 using LibYW7;
 using LibLorbeto;
 using LibLorbetoMac;
+using modGlobals = LibLorbetoMac.modGlobals;
 
 namespace yWriterMac
 {
@@ -173,7 +174,7 @@ namespace yWriterMac
 			// and shows "all presets" even when EnableAllPresets was false.
 			if (cOpt.UsePreset)
 			{
-				this.SetCurrentPreset(cOpt.SelectedEbookPreset);
+				this.SetCurrentPreset(cOpt.SelectedPresetName);
 				optPresets.Checked = true;
 				EnableAllPresets();
             }
@@ -659,7 +660,7 @@ namespace yWriterMac
 			cOpt.DoEpub = chkExportEpub.Checked;
 			if (cOpt.EnableLatexSelect)
 			{
-				cOpt.SelectedLatexProfile = cmbLatexHeaderFile.StringValue;
+				cOpt.SelectedLatexExporter = cmbLatexHeaderFile.StringValue;
 			}
 			cOpt.SaveSummaries = chkIncludeSummaries.Checked;
 			cOpt.SaveComments = chkIncludeComments.Checked;

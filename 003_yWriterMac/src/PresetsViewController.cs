@@ -4,6 +4,7 @@ using AppKit;
 using System.Drawing.Printing;
 using LibYW7;
 using LibLorbetoMac;
+using modGlobals = LibLorbetoMac.modGlobals;
 using LibLorbeto;
 using ObjCRuntime;
 using System.Reflection;
@@ -288,7 +289,7 @@ namespace yWriterMac
                 // present in rowIndexes are copied.
                 for (nint i = 0; i <= tableView.RowCount; i++)
                 {
-                    if (rowIndexes.Contains((System.nuint)i))
+                    if (rowIndexes.Contains((nuint)i))
                     {                        
                         // Table rows are 0 based while the collections are 1 based, so row 0 reads
                         // item 1. What gets stored is the chapter ID, not the row number.
@@ -423,9 +424,9 @@ namespace yWriterMac
             clsChapter cChapter = DataSource.colChapters.ByIndex(Convert.ToInt32(row) + 1);
             if (cChapter.IsTrash)
                 view.TextColor = cLocalVar.TrashColour;
-            else if (cChapter.Type == ChapterOrSceneType.cNote)
+            else if (cChapter.Type == ChapterOrSceneType.Note)
                 view.TextColor = cLocalVar.NoteColour;
-            else if (cChapter.Type == ChapterOrSceneType.cTodo)
+            else if (cChapter.Type == ChapterOrSceneType.Todo)
                 view.TextColor = cLocalVar.TodoColour;
             else if (cChapter.Unused)
                 view.TextColor = cLocalVar.UnusedChapterColour;

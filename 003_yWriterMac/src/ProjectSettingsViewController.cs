@@ -169,7 +169,7 @@ namespace yWriterMac
 				for (int i = 0;i <= 4;i++)
 				{
 					DlStart[i].DateTime = cProject.get_DeadlineStartDate(i+1);
-					DlEnd[i].DateTime = cProject.get_DeadlineDate(i+1);
+					DlEnd[i].DateTime = cProject[i+1];
 				}
 			}
 			catch(Exception ex)
@@ -255,7 +255,7 @@ namespace yWriterMac
 				for (int i = 0;i <= 4;i++)
 				{
 					cProject.set_DeadlineStartDate(i+1,DlStart[i].DateTime);
-					cProject.set_DeadlineDate(i + 1,DlEnd[i].DateTime);
+					cProject[i + 1] = DlEnd[i].DateTime;
 				}
 			}
 			catch(Exception ex)

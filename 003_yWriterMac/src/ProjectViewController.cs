@@ -5,6 +5,7 @@ using System.Text;
 using System.Linq;
 using System.IO;
 using LibLorbetoMac;
+using modGlobals = LibLorbetoMac.modGlobals;
 using LibLorbeto;
 using LibLorbeto.Compat;
 using LibLorbeto.SJFile;
@@ -77,7 +78,7 @@ namespace yWriterMac
                 cProject.ShowCharLocItemListEvent += cProject_ShowCharLocItemList;
                 // The list window is created here so that cProject_ShowCharLocItemList always has
                 // a ListWindow to test, even before the user opens it.
-                CreateListForm(eRecord.Characters);
+                CreateListForm(eRecord.eCharacter);
                 txtConflict.Changed += txtGoals_Changed;
                 txtGoal.Changed += txtGoals_Changed;
                 txtOutcome.Changed += txtGoals_Changed;
@@ -179,7 +180,7 @@ namespace yWriterMac
                 N = new clsNote();
                 N.DescText = txtNoteBody.StringValue;
                 N.Title = txtNoteEntry.StringValue;
-                cProject.Notes.AddNote(N);
+                cProject.Notes.AddNote(ref N);
             }
             else
             {
@@ -363,19 +364,19 @@ namespace yWriterMac
             RefreshLists(ToWhat);
             try
             {
-                if (ToWhat == eRecord.Chapters)
+                if (ToWhat == eRecord.eChapter)
                 {
                     if (ID == mvarSelectedChapterID)
                         DisplaySceneList(mvarSelectedChapterID);
                 }
 
-                if (ToWhat == eRecord.Scenes)
+                if (ToWhat == eRecord.eScene)
                 {
                     if (ID == mvarSelectedSceneID)
                         DisplayScene(CurrentScene());
                 }
 
-                if (ToWhat == eRecord.Notes)
+                if (ToWhat == eRecord.eNote)
                 {
                     RefreshList(ListNotes);
                 }
@@ -553,7 +554,7 @@ namespace yWriterMac
         {
             try
             {
-                if (UpdatedWhat == eRecord.Chapters)
+                if (UpdatedWhat == eRecord.eChapter)
                     RefreshList(ListChapters);
 
                 RefreshList(ListScenes);
@@ -649,15 +650,15 @@ namespace yWriterMac
             eRecord RecType = (eRecord)sender;
             switch (RecType)
             {
-                case eRecord.Characters:
+                case eRecord.eCharacter:
                     clsPrintCharList cPrintChar = new clsPrintCharList();
                     DoReport(cPrintChar, new clsPickOpts());
                     break;
-                case eRecord.Locations:
+                case eRecord.eLocation:
                     clsPrintLocationList cPrintLoc = new clsPrintLocationList();
                     DoReport(cPrintLoc, new clsPickOpts());
                     break;
-                case eRecord.Items:
+                case eRecord.eItem:
                     clsPrintItemList cPrintItem = new clsPrintItemList();
                     DoReport(cPrintItem, new clsPickOpts());
                     break;
@@ -813,7 +814,7 @@ namespace yWriterMac
                     PickChapView.LoadView();
                     PickChapView.Init(cProject, cOpt);
                     NSApplication.SharedApplication.RunModalForWindow(PickChaptersCtrl.Window);
-                    if (PickChapView.dialogResult != DialogResult.Yes)
+                    if (PickChapView.dialogResult != DialogResult.OK)
                         return;
 
                 }
@@ -968,7 +969,7 @@ namespace yWriterMac
                     CurrentScene().Goal = this.txtGoal.StringValue;
                     CurrentScene().Outcome = this.txtOutcome.StringValue;
                     CurrentScene().Conflict = this.txtConflict.StringValue;
-                    cProject.NotifyChanged(eRecord.Scenes, mvarSelectedSceneID);
+                    cProject.NotifyChanged(eRecord.eScene, mvarSelectedSceneID);
                 }
             }
             catch (Exception ex)
@@ -1188,10 +1189,10 @@ namespace yWriterMac
                 if (ListChapters.IsRowSelected(i))
                 {
                     clsChapter ch = cProject.Chapters.ChapterByIndex((int)i + 1);
-                    if (ch.Type == ChapterOrSceneType.Other)
+                    if (ch.Type == ChapterOrSceneType.Note)
                         ch.Type = ChapterOrSceneType.Normal;
                     else
-                        ch.Type = ChapterOrSceneType.Other;
+                        ch.Type = ChapterOrSceneType.Note;
                 }
             }
             ListChapters.ReloadData();
@@ -1366,7 +1367,7 @@ namespace yWriterMac
                 int ChID = this.CurrentChapter().ID;
                 if (ChID <= 0)
                     return;
-                cProject.EndFrontMatterChID = ChID;
+                cProject.EndFrontmatterChID = ChID;
             }
             catch (Exception e)
             {
@@ -1383,7 +1384,7 @@ namespace yWriterMac
                 int ChID = this.CurrentChapter().ID;
                 if (ChID <= 0)
                     return;
-                cProject.StartMiddleChID = ChID;
+                cProject.EndBeginningChID = ChID;
             }
             catch (Exception e)
             {
@@ -1400,7 +1401,7 @@ namespace yWriterMac
                 int ChID = this.CurrentChapter().ID;
                 if (ChID <= 0)
                     return;
-                this.cProject.StartEndChID = ChID;
+                this.cProject.EndMiddleChID = ChID;
             }
             catch (Exception e)
             {
@@ -1631,7 +1632,7 @@ namespace yWriterMac
             for (nint i = 0; i < ListScenes.RowCount; i++)
             {
                 if (ListScenes.IsRowSelected(i))
-                    Coll.Add(ch.get_SceneIDByIndex((int)i + 1));
+                    Coll.Add(ch[(int)i + 1]);
             }
             return Coll;
         }
@@ -1695,7 +1696,7 @@ namespace yWriterMac
         [Action("mnuChapterTypeNotes:")]
         void mnuChapterTypeNotes(NSObject sender)
         {
-            SetSelectedChapterType(ChapterOrSceneType.Other);
+            SetSelectedChapterType(ChapterOrSceneType.Note);
         }
 
         [Action("mnuChapterTypeTodo:")]

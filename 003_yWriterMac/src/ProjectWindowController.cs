@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using LibLorbeto;
 using LibYW7;
 using LibLorbetoMac;
+using modGlobals = LibLorbetoMac.modGlobals;
 using AppKit;  
 using Foundation;
 using ObjCRuntime;
@@ -255,27 +256,27 @@ namespace yWriterMac
 
 			switch (ToWhat) {
 
-			case eRecord.CHARREC:
+			case eRecord.eCharacter:
 				{
 					EditChar (ID);
 					break;
 				}
-			case eRecord.LOCREC:
+			case eRecord.eLocation:
 				{
 					EditLocation (ID);
 					break;
 				}
-			case eRecord.ITEMREC:
+			case eRecord.eItem:
 				{
 					EditItem (ID);
 					break;
 				}
-			case eRecord.CHAPTERREC:
+			case eRecord.eChapter:
 				{
 					EditChapter (ID);
 					break;
 				}
-			case eRecord.SCENEREC:
+			case eRecord.eScene:
 				{
 					EditScene (ID);
 					break;
@@ -654,27 +655,27 @@ namespace yWriterMac
 
 
 				switch (EditingWhat) {
-				case eRecord.CHARREC:
+				case eRecord.eCharacter:
 				 {
 						prefix = PrefixChar;
 						break;
 					}
-				case eRecord.ITEMREC:
+				case eRecord.eItem:
 					{
 						prefix = PrefixItem;
 						break;
 					}
-				case eRecord.LOCREC:
+				case eRecord.eLocation:
 					{
 						prefix = PrefixLoc;
 						break;
 					}
-				case eRecord.CHAPTERREC:
+				case eRecord.eChapter:
 					{
 						prefix = PrefixChapter;
 						break;
 					}
-				case eRecord.SCENEREC:
+				case eRecord.eScene:
 					{
 						prefix = PrefixScene;
 						break;
@@ -1256,7 +1257,7 @@ namespace yWriterMac
 			try
 			{
 			
-				cProject.ShowCharLocItemList(eRecord.CHARREC);
+				cProject.ShowCharLocItemList(eRecord.eCharacter);
 			}
 			catch (Exception ex)
 			{
@@ -1271,7 +1272,7 @@ namespace yWriterMac
 		{
 			try
 			{
-				cProject.ShowCharLocItemList(eRecord.LOCREC);
+				cProject.ShowCharLocItemList(eRecord.eLocation);
 			}
 			catch (Exception ex)
 			{
@@ -1285,7 +1286,7 @@ namespace yWriterMac
 		{
 			try
 			{
-				cProject.ShowCharLocItemList(eRecord.ITEMREC);
+				cProject.ShowCharLocItemList(eRecord.eItem);
 			}
 			catch (Exception ex)
 			{

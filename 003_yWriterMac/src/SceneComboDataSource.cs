@@ -59,7 +59,7 @@ namespace yWriterMac
                 // there is a first scene to show; this changes project data.
                 if (Ch.SceneCount == 0) {
                     clsScene PlaceHolderScene = new clsScene();
-                    cProject.AddSceneToProjectAndChapter(PlaceHolderScene, Ch.ID);
+                    cProject.AddSceneToProjectAndChapter(ref PlaceHolderScene, Ch.ID);
                 }
                 ThisID = Ch.SceneIDs.get_ByIndex(1);
             }

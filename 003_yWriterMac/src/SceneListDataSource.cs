@@ -6,6 +6,7 @@ using AppKit;
 using LibYW7;
 using LibLorbetoReplace;
 using LibLorbetoMac;
+using modGlobals = LibLorbetoMac.modGlobals;
 
 namespace yWriterMac
 {
@@ -89,7 +90,7 @@ namespace yWriterMac
 				ctype = Convert.ToInt32(sourceIdData.ToString());
 				//Unarchive the rows being dragged
 				var rowIndexes = NSKeyedUnarchiver.UnarchiveObject(data) as NSIndexSet;
-				var sourceChapter = cProject.ChapterByID(ctype);
+				var sourceChapter = cProject.get_ChapterByID(ctype);
 				int sourcefirstindex = (int)rowIndexes.FirstIndex;
 				int destrow = (int)row;
 				// Table rows are zero-based while chapter scene indexes are one-based, so row 2
@@ -124,7 +125,7 @@ namespace yWriterMac
 				tableView.EndUpdates();
 				// Notifying the project lets other views of this chapter refresh after the
 				// reorder.
-				cProject.NotifyChanged(eRecord.Scenes, sourceChapter.ID);
+				cProject.NotifyChanged(eRecord.eScene, sourceChapter.ID);
 				return true;
 			}
 			catch (Exception ex)

@@ -4,6 +4,7 @@ using AppKit;
 using LibYW7;
 using LibLorbeto.Compat;
 using LibLorbetoMac;
+using modGlobals = LibLorbetoMac.modGlobals;
 
 namespace yWriterMac
 {

@@ -7,6 +7,7 @@ using LibLorbeto;
 using LibLorbetosReplace;
 using LibLorbetosReplace.SJRTF;
 using LibLorbetoMac;
+using modGlobals = LibLorbetoMac.modGlobals;
 using Foundation;
 using System.Reflection;
 

@@ -1,0 +1,31 @@
+using System.IO;
+using AppKit;
+using LibLorbetoMac;
+using Xunit;
+
+// The host stand-in is one application per process: its tests run one at a time.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace Mac.Tests
+{
+	public class InputBoxTests
+	{
+		[Theory]
+		[InlineData("set txtEntry typed words\nclick cmdOk_Clicked", "typed words")]
+		[InlineData("click cmdOk_Clicked:", "default")]
+		[InlineData("set txtEntry typed words\nclick cmdCancel_Clicked", "")]
+		[InlineData("set txtEntry typed words\nclose", "")]
+		[InlineData("", "")]
+		public void InputBoxReturnsTypedTextOrEmptyOnCancel(string events, string expected)
+		{
+			var shown = new StringWriter();
+			NSApplication.Input = new StringReader(events);
+			NSApplication.Output = shown;
+
+			string result = modGlobals.InputBox("Your name?", "Who", "default");
+
+			Assert.Equal(expected, result);
+			Assert.Contains("window: Who", shown.ToString());
+		}
+	}
+}
