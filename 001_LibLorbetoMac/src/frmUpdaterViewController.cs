@@ -156,9 +156,10 @@ namespace LibLorbetoMac
 					CurrentVersion = cSubs.AppVersion();
 				}
 				lblProgram.StringValue = mvarAppName + " version " + CurrentVersion;
-				cmdCheckAgain.Enabled = false;
-				cmdShowDetail.Enabled = false;
-				return true;
+				bool Newer = cUpdater.NewVersionAvailable(SuppressForm, UpdateURL, DetailsURL, UpdateFilename, SaveToFolder, CurrentVersion, CurrentAppName);
+				cmdCheckAgain.Enabled = true;
+				cmdShowDetail.Enabled = true;
+				return Newer;
 
 			}
 			catch (Exception E)

@@ -72,11 +72,11 @@ Public Class clsExportToEbook
                     '   Enforce tags "epub" and "mobi"
                     If cE.Tags.IndexOf("mobi", IgnoreCase) >= 0 Then
                         cE.ExportMobi = True
-                        cE.Tags.Remove("mobi")
+                        cE.Tags = Replace(cE.Tags, "mobi", "", , , CompareMethod.Text)
                     End If
                     If cE.Tags.IndexOf("epub", IgnoreCase) >= 0 Then
                         cE.ExportEpub = True
-                        cE.Tags.Remove("epub")
+                        cE.Tags = Replace(cE.Tags, "epub", "", , , CompareMethod.Text)
                     End If
 
                     '   Export

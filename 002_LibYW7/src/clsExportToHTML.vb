@@ -104,8 +104,8 @@ Public Class clsExportToHTML
                                         ' These patterns are matched after conversion, so the
                                         ' markup is searched in its escaped &lt; form.
                                         sHtml = cXML.StripBetweenTagsF(sHtml, "&lt;TEX ", " /TEX&gt;")
-                                        sHtml = cXML.StripBetweenTagsF(sHtml, "&lt;epub", "/epub&lt;")
-                                        sHtml = cXML.StripBetweenTagsF(sHtml, "&lt;mobi", "/mobi&lt;")
+                                        sHtml = cXML.StripBetweenTagsF(sHtml, "&lt;epub", "/epub&gt;")
+                                        sHtml = cXML.StripBetweenTagsF(sHtml, "&lt;mobi", "/mobi&gt;")
                                         sHtml = cXML.StripBetweenTagsF(sHtml, "[epub_", "]")
                                         sHtml = cXML.StripBetweenTagsF(sHtml, "[mobi_", "]")
                                         If cOpt.SaveComments = False Then
@@ -124,7 +124,7 @@ Public Class clsExportToHTML
                                         ' pass the same unused and export-condition tests, so no
                                         ' divider is written before a scene that will be skipped.
                                         If iSce < cCh.SceneCount Then
-                                            cSceNext = cProject.SceneByID(cCh(iSce))
+                                            cSceNext = cProject.SceneByID(cCh(iSce + 1))
                                             If cSceNext.Unused = False Or cOpt.WithUnused = True Then
                                                 If cSceNext.ExportCondSpecific = False Or cSceNext.ExportWhenHTML = True Then
                                                     sb.AppendLine(sDivider) 'divider

@@ -42,6 +42,8 @@ Public Class clsImportWorkInProgress
                     strHTML = cPreserve.PreserveAll(strHTML)        'retain bulleted lists, line break, paragraph and div tags
                     strMarkup = cRTF.HTMLToMarkupNew(strHTML)    'delete the rest of the markup
                     strMarkup = cPreserve.RestoreAll(strMarkup)     'restore everything except div tags
+                ElseIf cFile.ExtOnly(ImportFilename).ToLower = "txt" Then
+                    strMarkup = strFileContent
                 Else
                     'it's already HTML
                     strMarkup = cRTF.HTMLToMarkupNew(strFileContent)
@@ -76,8 +78,8 @@ Public Class clsImportWorkInProgress
                         strContent = straChapters(intChapterIndex)
                     End If
 
-                    ' Piece 0 always becomes the Prologue, even when the file starts with a
-                    ' heading.
+                    ' Piece 0 becomes the Prologue, unless the file starts with a heading.
+                    If intChapterIndex = 0 AndAlso strContent.Trim = "" Then Continue For
                     If intChapterIndex = 0 Then
                         cCpt.Title = cLang.GetTranslation("Prologue")
                         cCpt.DescText = cLang.GetTranslation("This 'chapter' contains everything before the first '" & ChapterHeading & "' heading")
@@ -99,7 +101,8 @@ Public Class clsImportWorkInProgress
                     For x = straScenes.Length - 1 To 0 Step -1
 
                         Dim cSc As New clsScene
-                        cSc.Markup = Cleanup(x, straScenes(x))
+                        ' Piece 0 has no heading line for Cleanup to drop.
+                        cSc.Markup = Cleanup(If(intChapterIndex = 0, -1, x), straScenes(x))
 
                         ' For "Book " headings, the first scene's text up to its first line feed
                         ' becomes the chapter title. For example, "Two" followed by a line feed

@@ -3356,7 +3356,7 @@ Public Class clsProject
 	End Function
 
 	''' <summary>
-	''' A chapter is skipped only when it is both unused and not a normal chapter, unless SaveUnused
+	''' A chapter is written only when it is used and of normal type, unless SaveUnused
 	''' is set. A scene is skipped when ExportCondSpecific is set without ExportWhenText.
 	''' </summary>
 	Public Function ExportAsText(ByVal SaveSummaries As Boolean, ByVal SaveUnused As Boolean) As String
@@ -3367,7 +3367,7 @@ Public Class clsProject
 
 		xml = New System.Text.StringBuilder
 		For Each cChapter In Me.Chapters
-			If (Not cChapter.Unused) Or (cChapter.Type = ChapterTypes.ChapterNormal) Or SaveUnused Then
+			If (Not cChapter.Unused) And (cChapter.Type = ChapterTypes.ChapterNormal) Or SaveUnused Then
 				xml.AppendLine("")
 				xml.AppendLine("")
 				xml.AppendLine("[PB]")

@@ -11,7 +11,17 @@ Public Class clsScene
     Dim strMarkup As String = ""
 
     Public Property TempRTFFile As String = ""
+    ''' <summary>
+    ''' Kept in the fields bag, so it is saved with the scene.
+    ''' </summary>
     Public Property Type As ChapterOrSceneType
+        Get
+            Return Val(Fields("Type"))
+        End Get
+        Set(value As ChapterOrSceneType)
+            Fields("Type") = CStr(CInt(value))
+        End Set
+    End Property
 
     Public AddedToProject As Boolean
     Dim UpdateCount As Boolean

@@ -8,7 +8,7 @@ Public Module modWordUsageCount
     Public Function ShowWordUsageCount(P As clsProject) As clsCollection(Of HashRec)
         Dim dCounts As New Dictionary(Of String, Integer)(StringComparer.CurrentCultureIgnoreCase)
         For Each ScID As Integer In P.SceneIDsInOrder(False)
-            For Each M As Match In Regex.Matches(P.SceneByID(ScID).ConvertedToPlainText(), "[\p{L}\p{N}']+")
+            For Each M As Match In Regex.Matches(P.SceneByID(ScID).ConvertedToPlainText(), "[\p{L}\p{N}]+(['’][\p{L}\p{N}]+)*")
                 dCounts(M.Value) = If(dCounts.ContainsKey(M.Value), dCounts(M.Value), 0) + 1
             Next
         Next

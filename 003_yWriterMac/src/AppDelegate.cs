@@ -78,9 +78,9 @@ namespace yWriterMac
                 // A folder is requested rather than a file. An empty result counts as a cancel,
                 // but it is only checked after the target path has been built.
                 string folder = GetFolder("", "", true);
-                // Path.Combine treats ".yw7" as a separate path segment, not an extension. With a
-                // folder "F" and a title "T" the result is "F/T/.yw7".
-                string newproject = Path.Combine(folder, Project.Title, ".yw7");
+                // The project takes the imported file's name: folder "F" and file "T.rtf" give "F/T.yw7".
+                Project.Title = Path.GetFileNameWithoutExtension(filename);
+                string newproject = GetYw7FileNameFromDirectory(folder, Project.Title);
 
                 if (folder.Length == 0)
                 {
@@ -398,8 +398,8 @@ namespace yWriterMac
             if (filename.Length > 0)
             {
                 // CreateNew is true here because the save dialog named a file that should not
-                // exist yet.
-                CreateOrLoadOrDisplayProject(filename, true);
+                // exist yet. The project is saved as .yw7 whichever extension the panel gave.
+                CreateOrLoadOrDisplayProject(Path.ChangeExtension(filename, ".yw7"), true);
             }
         }
 
@@ -450,9 +450,8 @@ namespace yWriterMac
 
         private string GetYw7FileNameFromDirectory(string directory, string title)
         {
-            // As in the import path, ".yw7" becomes a path segment and not an extension, so "D"
-            // and "T" give "D/T/.yw7".
-            return Path.Combine(directory, title, ".yw7");
+            // "D" and "T" give "D/T.yw7".
+            return Path.Combine(directory, title + ".yw7");
         }
 
         [Export("mnuViewLogFile:")]

@@ -39,13 +39,8 @@ namespace yWriterMac
             modGlobals.SetState(chkSuppressChapterBreak, cCh.SuppressChapterBreak);
             modGlobals.SetState(chkSuppressChapterTitle, cCh.SuppressChapterTitle);
             modGlobals.SetState(chkBeginsNewSection, cCh.SectionStart);
-            // Only a non-regular chapter forces the "do not export" box on. For a regular chapter
-            // the box is never reset, so after moving to another chapter it can keep the previous
-            // chapter's state.
-            if (!cCh.RegularChapter())
-            {
-                modGlobals.SetState(this.chkDoNotExport, true);
-            }
+            // The "do not export" box is on for an unused or non-normal chapter.
+            modGlobals.SetState(this.chkDoNotExport, !cCh.RegularChapter());
 
             UpdateTitle();
         }
@@ -59,11 +54,10 @@ namespace yWriterMac
             cCh.SuppressChapterBreak = modGlobals.IsChecked(chkSuppressChapterBreak);
             cCh.SuppressChapterTitle = modGlobals.IsChecked(chkSuppressChapterTitle);
             cCh.SectionStart = modGlobals.IsChecked(chkBeginsNewSection);
-            // Checking the box only ever sets Unused on a regular chapter. Unchecking it never
-            // clears the flag.
-            if (modGlobals.IsChecked(chkDoNotExport) && cCh.RegularChapter())
+            // Only a change of the box sets or clears Unused.
+            if (modGlobals.IsChecked(chkDoNotExport) == cCh.RegularChapter())
             {
-                cCh.Unused = true;
+                cCh.Unused = modGlobals.IsChecked(chkDoNotExport);
             }
 
             UpdateTitle();
@@ -72,7 +66,7 @@ namespace yWriterMac
 
         /// <summary>
         /// As in the character editor, closing without a button copies the form but does not save.
-        /// FinishedEditing is reported with the Character record kind and the chapter's ID.
+        /// FinishedEditing is reported with the chapter's ID.
         /// </summary>
         public override void ViewWillDisappear()
         {

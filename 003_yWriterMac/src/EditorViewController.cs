@@ -98,14 +98,14 @@ namespace yWriterMac
         }
         private void StartWCTimer()
         {
+            // The word count is refreshed with each backup tick, on the main thread.
+            BeginInvokeOnMainThread(this.ShowWordcount);
         }
         public ViewController ContentController { 
             get { return View.Window.ContentViewController as ViewController; } 
         }
         private void CloseEditor()
         {
-            // The scene ID is passed as the event sender, not this controller.
-            this.DismissEditor(this.ScID, EventArgs.Empty);
             View.Window.Close();
         }
         public bool StoreSceneInProject()
@@ -464,6 +464,7 @@ namespace yWriterMac
         public LibYW7.clsScene FormToScene()
         {
             this.Sc.Markup = this.txtMain.GetMarkup();
+            this.txtMain.Dirty = false;
             this.Sc.Title = this.txtTitle.StringValue;
             this.Sc.DescText = this.txtDescEditor.Value;
             this.Sc.Goal = this.txtGoal.StringValue;
@@ -693,6 +694,8 @@ namespace yWriterMac
             this.BackupTimer.Stop();
             // Releases the scene so it can be opened in another editor window.
             this.Sc.Unlock();
+            // The scene ID is passed as the event sender, not this controller.
+            this.DismissEditor(this.ScID, EventArgs.Empty);
             base.ViewWillDisappear();
         }
 

@@ -12,6 +12,7 @@ namespace yWriterMac
     {
 		clsProject cProject;
 		LibYW7.eRecord ShowingWhat;
+		bool OnlyMajor;
 
 		public CharacterListDataSource CharListSource;
 		public CharacterListDataSource CharListSourceForScene;
@@ -53,6 +54,7 @@ namespace yWriterMac
 		#region Project Events
 		private void cProject_DidSomething(LibYW7.eDidWhat DidWhat, LibYW7.eRecord ToWhat, int ID)
 		{
+			FilterChars();
 			this.ListView.ReloadData();
         }
         #endregion
@@ -125,7 +127,7 @@ namespace yWriterMac
                     // ByIndex is one-based, so table row 0 maps to index 1; GetID reads
                     // ShowingWhat rather than its Showing argument, so the current list decides
                     // which collection is used.
-                    return (cProject.Chars.ByIndex(SelectedRow + 1)).ID;
+                    return CharListSource.Characters.get_ByIndex(SelectedRow + 1).ID;
                 case LibYW7.eRecord.eItem:
                     return (cProject.Items.ByIndex(SelectedRow + 1)).ID;
                 case LibYW7.eRecord.eLocation:
@@ -185,6 +187,20 @@ namespace yWriterMac
 
         partial void chkOnlyMajor(NSButton sender)
         {
+            OnlyMajor = sender.State == NSCellStateValue.On;
+            FilterChars();
+            this.ShowList(eRecord.eCharacter);
+        }
+
+        /// <summary>
+        /// With only-major ticked, the character list holds a copy of the major characters.
+        /// </summary>
+        private void FilterChars()
+        {
+            CharListSource.Characters = OnlyMajor ? new LibLorbeto.clsCollection<clsCharacter>() : cProject.Chars.colChars;
+            if (OnlyMajor)
+                foreach (clsCharacter Ch in cProject.Chars)
+                    if (Ch.Major) CharListSource.Characters.Add(Ch);
         }
 
         partial void cmdCancel_Clicked(NSButton sender)
@@ -216,20 +232,20 @@ namespace yWriterMac
                 case LibYW7.eRecord.eCharacter:
                     // A character that is a viewpoint in any scene stays in the project; only
                     // non-viewpoint characters are removed.
-                    if (LibYW7.modViewpoints.IsViewpointSomewhere(cProject, ID))
+                    if (cProject.IsViewpointSomewhere(ID))
                     {
                         LibLorbetoMac.modGlobals.MsgBox("You can't delete viewpoint characters. Change them to non-viewpoint first.");
                     }
                     else
                     {
-                        cProject.Chars.RemoveByID(ID);
+                        cProject.RemoveCharByID(ID);
                     }
                     break;
                 case LibYW7.eRecord.eLocation:
-                    cProject.Locations.RemoveByID(ID);
+                    cProject.RemoveLocationByID(ID);
                     break;
                 case LibYW7.eRecord.eItem:
-                    cProject.Items.RemoveByID(ID);
+                    cProject.RemoveItemByID(ID);
                     break;
             }
             // The reload runs even when the delete was refused, so the table always matches the

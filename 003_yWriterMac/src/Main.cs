@@ -97,7 +97,7 @@ namespace yWriterMac
                     break;
 
                 case "W":
-                    View.StringValue = modChapterCounts.ChapterWordcount(cProject, cChapter.ID, false).ToString();
+                    View.StringValue = cProject.get_ChapterWordcount(cChapter.ID, false).ToString();
                     break;
 
                 case "S":
@@ -186,7 +186,7 @@ namespace yWriterMac
                     break;
 
                 case "Characters":
-                    View.StringValue = modLists.CharacterList(cProject, cScene.ID, ",");
+                    View.StringValue = cProject.CharacterList(cScene.ID, ",");
                     break;
 
                 case "ID":

@@ -189,7 +189,7 @@ namespace yWriterMac
 
 		public void DisableComments()
 		{
-			chkIncludeComments.Visible = true;
+			chkIncludeComments.Visible = false;
 		}
 
 		public void EnableSceneSummaries()
@@ -413,16 +413,11 @@ namespace yWriterMac
 			chkExportEpub.Checked = pr.ExportEpub;
 		}
 
-		/// <summary>
-		/// LastFile is exclusive here. For example, FirstFile 2 and LastFile 5 pick indexes 2, 3
-		/// and 4. When the two are equal, nothing is picked.
-		/// </summary>
 		void FillSelectedIDs()
 		{
 			int ch_id;
-            // The list is cleared first, so this overwrites anything UsePreset added.
             cOpt.colPickedChIDs.Clear();
-			for (int i = cOpt.FirstFile; i < cOpt.LastFile; i++)
+			for (int i = cOpt.FirstFile; i <= cOpt.LastFile; i++)
 			{
 				ch_id = cProject.Chapters.ChapterByIndex(i).ID;
 				if (cOpt.WithUnused || !cProject.get_ChapterByID(ch_id).Unused)
@@ -711,14 +706,11 @@ namespace yWriterMac
 					cOpt.RunCalibre = false;
 					cOpt.EbookProfileName = "";
 				}
+				FillSelectedIDs();
 			}
-			// This runs in every mode, so the chapter range replaces the IDs a preset put in
-			// colPickedChIDs.
-			FillSelectedIDs();
-			cOpt.colTags = modGlobals.cCol.ArrayToCollection(txtTags.StringValue.Split(" "));
-			// The character ID is read at list position plus one, so this assumes character IDs
-			// start at 1 and follow the combo order.
-			cOpt.VPID = cProject.get_CharByID((int)cmbViewPoint.SelectedIndex + 1).ID;
+			cOpt.Tags = txtTags.StringValue;
+			if (cOpt.EnableVPFilter)
+				cOpt.VPID = cProject.Chars.CharByIndex((int)cmbViewPoint.SelectedIndex + 1).ID;
 			dialogResult = DialogResult.OK;
 			this.View.Window.Close();
 		}

@@ -99,7 +99,7 @@ namespace yWriterMac
                 return;
             }
 
-            modExp.DeleteCustomExport(cProject, txtExportName.StringValue);
+            cProject.DeleteCustomExport(txtExportName.StringValue);
             FillCombo();
         }
 
@@ -196,7 +196,7 @@ namespace yWriterMac
 
             // The preset is saved from cExp as it currently stands; the exporter name picked above
             // is not written into it here.
-            modExp.AddExport(cProject, cExp);
+            cProject.AddExport(ref cExp);
             FillCombo();
         }
 

@@ -219,7 +219,7 @@ namespace yWriterMac
 			// includesthe owner of the lock, which should have been sent as a parameter
 			// to this app.
 
-			if (modLockUnlock.ProjectIsLocked(cProject,FileWithPath))
+			if (cProject.ProjectIsLocked(FileWithPath))
 			{
 				modGlobals.MsgBox("There is an existing LOCK file for this " +
 					"project, which means it\'s already open." +
@@ -972,9 +972,9 @@ namespace yWriterMac
 		[Action("mnuExportToText:")]
 		public void ExportToText(NSObject sender)
 		{
-			// A file name is requested before the two questions; the shown code does not check it
-			// for empty.
+			// A file name is requested before the two questions; a cancelled panel ends the export.
 			string s = cFileSel.GetNewFilename(new string[]{"txt"});
+			if (s.Length == 0) return;
 
 			bool summaries = false;
 

@@ -152,11 +152,11 @@ namespace yWriterMac
         }
 
         /// <summary>
-        /// Copies the value, condition flag and condition text from the form into cVar. The name
-        /// field is not written here.
+        /// Copies the name, value, condition flag and condition text from the form into cVar.
         /// </summary>
         private void SaveVar(clsVar cVar)
         {
+            cVar.Title = txtVarName.StringValue;
             cVar.Value = txtValue.Value;
             cVar.Conditional = chkConditional.Checked;
             cVar.ConditionString = cmbCondition.StringValue;

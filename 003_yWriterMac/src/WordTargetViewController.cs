@@ -90,9 +90,7 @@ namespace yWriterMac
 				// project.
 				cProject.WordTargetEndDate = dtpEndDate.DateTime;
 				cProject.WordTargetStartDate = dtpStartDate.DateTime;
-                // The stored start count is taken from the current project total shown in
-                // lblProjCount, not from the start-count field.
-                cProject.WordCountStart = Convert.ToInt32(lblProjCount.StringValue);
+                cProject.WordCountStart = Convert.ToInt32(txtStartCount.StringValue);
 				cProject.WordTarget = Convert.ToInt32(txtWordsToWrite.StringValue);
 				return true;
 			}
@@ -216,9 +214,9 @@ namespace yWriterMac
 
 				lblNumDays.StringValue = days_left.ToString();
 
-                // A zero project count stops here, before the per-day and percentage figures are
+                // A zero target stops here, before the per-day and percentage figures are
                 // worked out.
-                if (Convert.ToInt32(lblProjCount.StringValue) == 0)
+                if (Convert.ToInt32(txtWordsToWrite.StringValue) == 0)
                 {
                     lblStatus.StringValue = "Need a TARGET word count";
                     Calculating = false;

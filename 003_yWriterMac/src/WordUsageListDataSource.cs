@@ -72,7 +72,7 @@ namespace yWriterMac
 			}
 			else
 			{
-				this.Sort(oldDescriptors[0].Key, oldDescriptors[0].Ascending);
+				this.Sort(tableView.SortDescriptors[0].Key, tableView.SortDescriptors[0].Ascending);
 			}
 
 			// Force a redraw:

@@ -33,9 +33,7 @@ namespace yWriterMac
 
 			HashRec hrCur;
 			int intTot=0;
-			// The total starts at index 1, so whether the first record is counted depends on
-			// clsCollection being 1-based, while Unique is the full Count.
-			for (int i=1;i<colHash.Count();i++)
+			for (int i=1;i<=colHash.Count();i++)
 			{
 				hrCur = colHash.get_ByIndex(i);
 				intTot += hrCur.Count;

@@ -25,14 +25,11 @@ namespace yWriterMac
         public txtEditorMain(IntPtr handle) : base(handle)
         {
         }
-        /// <summary>
-        /// The getter passes the property itself to NStoHTM as NSData, so reading it recurses.
-        /// </summary>
         private string HTML {
             get
             {
                 var nsr = new Foundation.NSRange(0, Value.Length);
-                Foundation.NSData htmldata = HTML;
+                Foundation.NSData htmldata = RtfFromRange(nsr);
                 var txt = modGlobals.cRTF.NStoHTM(htmldata);
                 return txt;
             }
@@ -82,15 +79,13 @@ namespace yWriterMac
 
 
         /// <summary>
-        /// The Regex.Replace result is discarded. Only the Replace call has effect, and it turns an
-        /// existing "\r\n" into "\r\r\n". Null or empty input returns "" before stripping, and
-        /// stripping errors are logged and rethrown.
+        /// Line ends become "\r\n". Empty input returns "" before stripping, and stripping errors
+        /// are logged and rethrown.
         /// </summary>
         public string RTFToMarkup(string strRTF)
         {
             // Removes RTF codes and replaces their values with markup codes.
-            System.Text.RegularExpressions.Regex.Replace(strRTF, "((?<!\r)\n|\r(?!\n))", "\r\n");
-            strRTF = strRTF.Replace("\n", "\r\n");
+            strRTF = System.Text.RegularExpressions.Regex.Replace(strRTF, "((?<!\r)\n|\r(?!\n))", "\r\n");
             if (string.IsNullOrEmpty(strRTF))
             {
                 return "";

@@ -330,10 +330,10 @@ namespace AppKit
 		public NSTextStorage TextStorage { get { return Storage; } }
 		public virtual void DidChangeText() { }
 
-		// What typing does: the text changes, then DidChangeText runs.
+		// What typing does: the text changes, then DidChangeText runs. Text given as RTF is typed with its formatting.
 		internal void UserEdit(string text)
 		{
-			Value = text;
+			Storage.SetString(Rtf.Read(text) ?? new NSAttributedString(text));
 			DidChangeText();
 		}
 	}

@@ -95,6 +95,7 @@ namespace Foundation
 				if (c == '}')
 				{
 					if (stack.Count == 0) break;
+					if (stack.Count == 1) EndPara();
 					(cur, uc, skip) = stack.Pop();
 					i++; groupStart = false; continue;
 				}

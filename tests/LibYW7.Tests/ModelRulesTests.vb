@@ -68,4 +68,18 @@ Public Class ModelRulesTests
 		Assert.Equal(3, P.Wordcount)
 		Assert.Equal(5, P.WordcountWithUnused)
 	End Sub
+	<Fact>
+	Public Sub ChapterTypeReachesItsScenesAndIsSaved()
+		Dim P As clsProject = ProjectTests.SavedSample()
+		Dim ChID As Integer = P.Chapters.ChapterByIndex(1).ID
+		P.SetChapterTypeWithScenes(ChID, ChapterOrSceneType.Todo)
+		Assert.False(P.ChapterByID(ChID).RegularChapter)
+		Assert.True(P.CriticalSave())
+		P.UnlockProject(P.FileWithPath)
+		Dim Q As New clsProject
+		Assert.True(Q.LoadProjV7(P.FileWithPath))
+		Assert.Equal(ChapterOrSceneType.Todo, Q.ChapterByID(ChID).Type)
+		Assert.Equal(ChapterOrSceneType.Todo, Q.SceneByID(2).Type)
+		Q.UnlockProject(P.FileWithPath)
+	End Sub
 End Class

@@ -1,0 +1,221 @@
+Imports LibYW7
+Imports LibLorbeto
+
+Public Class OutputTests
+	' The sample project, with bold and italic text, blocks meant for other outputs, an unused
+	' scene at the end of chapter 1, an unused chapter and a Note chapter.
+	Private Shared Function Sample() As clsProject
+		Dim P As clsProject = ProjectTests.SavedSample()
+		Dim Ch1 As Integer = P.Chapters.ChapterByIndex(1).ID
+		P.SceneByID(P.ChapterByID(Ch1)(1)).Markup = "Plain [b]bold words[/b] and [i]italic words[/i] end. <epub EpubOnly /epub><mobi MobiOnly /mobi><TEX TexOnly /TEX>"
+		Dim S As Integer = P.AddNewScene(Ch1)
+		P.SceneByID(S).Markup = "UnusedSceneText"
+		P.SceneByID(S).Unused = True
+		Dim C As Integer = P.AddNewChapter
+		P.ChapterByID(C).Title = "Unused Chapter"
+		P.ChapterByID(C).Unused = True
+		P.SceneByID(P.AddNewScene(C)).Markup = "UnusedChapterText"
+		C = P.AddNewChapter
+		P.ChapterByID(C).Title = "Notes Chapter"
+		P.ChapterByID(C).Type = ChapterOrSceneType.Note
+		P.SceneByID(P.AddNewScene(C)).Markup = "NoteChapterText"
+		P.HtmlSceneDivider = "~DIV~"
+		Assert.True(P.CriticalSave())
+		Return P
+	End Function
+
+	' The chapters as the picker or a preset gives them: unused ones only WithUnused.
+	Private Shared Function Opts(P As clsProject, Optional WithUnused As Boolean = False) As clsPickOpts
+		Dim O As New clsPickOpts With {.WithUnused = WithUnused}
+		Dim IDs As String = ""
+		For Each C As clsChapter In P.Chapters
+			IDs &= C.ID & ";"
+		Next
+		O.colPickedChIDs = P.SelectedChapterIDs(IDs, WithUnused)
+		Return O
+	End Function
+
+	Private Shared Function Rtf(P As clsProject, O As clsPickOpts) As String
+		O.ExportFilename = Path.Combine(P.ProjectPath, "Book.rtf")
+		Call New clsExportToRTFNew().ExportToRTF(P, O)
+		Return New clsRTF().RTFToMarkup(File.ReadAllText(O.ExportFilename))
+	End Function
+
+	Private Shared Function Text(P As clsProject, WithUnused As Boolean) As String
+		Dim F As String = Path.Combine(P.ProjectPath, "Book.txt")
+		Call New clsExportToText().ExportToText(P, F, False, WithUnused)
+		Return File.ReadAllText(F)
+	End Function
+
+	Private Shared Function Html(P As clsProject, O As clsPickOpts) As String
+		O.ExportFilename = Path.Combine(P.ProjectPath, "Book.html")
+		Call New clsExportToHTML().ExportToHTML(P, O)
+		Return File.ReadAllText(O.ExportFilename)
+	End Function
+
+	Private Shared Function Ebook(P As clsProject, O As clsPickOpts) As String
+		Call New clsExportToEbook().ExportToEbook(P, New clsEbookExportSettings, O, P.ProjectPath)
+		Return File.ReadAllText(Path.Combine(P.ExportFolder, "Sample.html"))
+	End Function
+
+	<Fact>
+	Public Sub RtfExportKeepsHeadingsAndMarkup()
+		Dim P As clsProject = Sample()
+		Dim M As String = Rtf(P, Opts(P))
+		Assert.Contains("[c][b]Chapter 1[/b][/c]", M)
+		Assert.Contains("Plain [b]bold words[/b] and [i]italic words[/i] end.", M)
+		Assert.Contains("[c]* * *[/c]", M)
+		Assert.Contains("And the content of scene 2", M)
+	End Sub
+
+	<Fact>
+	Public Sub TextExportWritesPlainText()
+		Dim T As String = Text(Sample(), False)
+		Assert.Contains("<center>*Chapter 1*", T)
+		Assert.Contains("Plain bold words and italic words end.", T)
+		Assert.Contains("<center>* * *", T)
+	End Sub
+
+	<Fact>
+	Public Sub LatexExportWritesChaptersAndCommands()
+		Dim P As clsProject = Sample()
+		Dim F As String = New clsExportToLaTeX().Export(P, Opts(P))
+		Assert.Equal(Path.Combine(P.LatexFolder, "Sample ().tex"), F)
+		Dim T As String = File.ReadAllText(F)
+		Assert.Contains("\title{Sample Project}", T)
+		Assert.Contains("\chapter{Chapter 1}", T)
+		Assert.Contains("Plain \textbf{bold words} and \emph{italic words} end.", T)
+		Assert.EndsWith("\end{document}", T.TrimEnd)
+	End Sub
+
+	<Fact>
+	Public Sub HtmlExportWritesChaptersAndMarkup()
+		Dim P As clsProject = Sample()
+		Dim H As String = Html(P, Opts(P))
+		Assert.Contains("<p class='chapter'><b>Chapter 1</b></p>", H)
+		Assert.Contains("Plain <b>bold words</b> and <i>italic words</i> end.", H)
+		Assert.EndsWith("</html>", H.TrimEnd)
+	End Sub
+
+	' Calibre is not installed: the HTML book is written, then the converter's own message shows.
+	<Fact>
+	Public Sub EbookExportWritesHtmlThenNamesTheMissingConverter()
+		Dim P As clsProject = Sample()
+		Dim O As clsPickOpts = Opts(P)
+		O.RunCalibre = True
+		O.DoEpub = True
+		O.EbookProfileName = "Default"
+		Dim Ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() Ebook(P, O))
+		Assert.Contains("ebook-convert not found", Ex.Message)
+		Dim H As String = File.ReadAllText(Path.Combine(P.ExportFolder, "Sample.html"))
+		Assert.Contains("<TITLE>Sample Project by Author Name</TITLE>", H)
+		Assert.Contains("<p class='chapter'>Chapter 1</p>", H)
+		Assert.Contains("<b>bold words</b>", H)
+	End Sub
+
+	<Fact>
+	Public Sub SummaryReportIsWrittenAsHtml()
+		Dim P As clsProject = Sample()
+		Dim O As clsPickOpts = Opts(P)
+		O.ReportFile = Path.Combine(P.ProjectPath, "Summary.html")
+		Call New clsPrintSummary().Print(P, O)
+		Dim H As String = File.ReadAllText(O.ReportFile)
+		Assert.Contains("<title>Summary of Sample Project</title>", H)
+		Assert.Contains("Scene 1 Title", H)
+		Assert.Contains("Sc 2<br /><I>Bob</i>", H)
+		Assert.DoesNotContain("Unused Chapter", H)
+	End Sub
+
+	<Fact>
+	Public Sub FullBackupZipHoldsTheProjectFile()
+		Dim P As clsProject = Sample()
+		Dim Settings As String = Path.Combine(P.ProjectPath, "settings.xml")
+		File.WriteAllText(Settings, "<Settings/>")
+		Assert.True(New clsBackupProject().BackupProject(P, Settings))
+		Assert.StartsWith(Path.Combine(P.ProjectPath, "Autobackups"), P.LastFullBackupFilename)
+		Using Z = IO.Compression.ZipFile.OpenRead(P.LastFullBackupFilename)
+			Using R As New StreamReader(Z.GetEntry("Sample.yw7").Open())
+				Assert.Contains("NoteChapterText", R.ReadToEnd)
+			End Using
+			Assert.NotNull(Z.GetEntry("settings.xml"))
+		End Using
+	End Sub
+
+	' Text before the first heading becomes the Prologue; without any, no Prologue is made.
+	<Theory, InlineData("Opening words" & vbCrLf, "Prologue|Chapter 1|Chapter 2"), InlineData("", "Chapter 1|Chapter 2")>
+	Public Sub WorkInProgressIsSplitIntoChaptersAndScenes(Before As String, Titles As String)
+		Dim P As New clsProject
+		P.FileWithPath = ProjectTests.NewProjectFile("Wip")
+		Dim F As String = Path.Combine(P.ProjectPath, "Draft.txt")
+		File.WriteAllText(F, Before & Join({"Chapter 1", "First scene text.", "* * *", "Second [b]scene[/b] text.", "Chapter 2", "Third scene."}, vbCrLf))
+		Assert.True(New clsImportWorkInProgress().ImportWorkInProgress(P, F, "Chapter"))
+		Assert.Equal(Titles, String.Join("|", P.Chapters.Cast(Of clsChapter).Select(Function(C) C.Title)))
+		If Before <> "" Then Assert.Equal("Opening words", P.SceneByID(P.Chapters.ChapterByIndex(1)(1)).Markup)
+		Dim Ch1 As clsChapter = P.Chapters.ChapterByIndex(P.ChapterCount - 1)
+		Assert.Equal(2, Ch1.SceneCount)
+		Assert.Equal("First scene text.", P.SceneByID(Ch1(1)).Markup)
+		Assert.Equal("Second [b]scene[/b] text.", P.SceneByID(Ch1(2)).Markup)
+		Assert.Equal("Third scene.", P.SceneByID(P.Chapters.ChapterByIndex(P.ChapterCount)(1)).Markup)
+	End Sub
+
+	<Fact>
+	Public Sub ProofedChapterReadsBackIntoItsScenes()
+		Dim P As clsProject = Sample()
+		Dim Ch As clsChapter = P.Chapters.ChapterByIndex(1)
+		Dim F As String = Path.Combine(P.ExportFolder, "Exported Chapters.rtf")
+		Directory.CreateDirectory(P.ExportFolder)
+		File.WriteAllText(F, New clsRTF().MarkupToRTF(modProofing.ChapterProofAsMarkup(P, Ch.ID, False), New RTB.Font("Arial", 12)))
+		Dim Before As String = P.SceneByID(Ch(1)).Markup
+		P.SceneByID(Ch(1)).Markup = "changed"
+		P.SceneByID(Ch(2)).Markup = "changed"
+		Assert.Equal(2, modProofing.ExtractProofedChapters(P, File.ReadAllText(F)))
+		Assert.Equal(Before, P.SceneByID(Ch(1)).Markup.TrimEnd)
+		Assert.StartsWith("And the content of scene 2", P.SceneByID(Ch(2)).Markup)
+		Assert.Equal("UnusedSceneText", P.SceneByID(Ch(3)).Markup)
+	End Sub
+
+	<Theory, InlineData(False), InlineData(True)>
+	Public Sub UnusedScenesAndChaptersFollowTheOption(WithUnused As Boolean)
+		Dim P As clsProject = Sample()
+		For Each Out As String In {Rtf(P, Opts(P, WithUnused)), Text(P, WithUnused), Html(P, Opts(P, WithUnused))}
+			Assert.Equal(WithUnused, Out.Contains("UnusedSceneText"))
+			Assert.Equal(WithUnused, Out.Contains("UnusedChapterText"))
+		Next
+		' No divider is left before a scene that is skipped.
+		Assert.Equal(If(WithUnused, 2, 1), Html(P, Opts(P, WithUnused)).Split("~DIV~").Length - 1)
+	End Sub
+
+	' A Note chapter is left out unless unused and other chapters are asked for; the ebook always leaves it out.
+	<Theory, InlineData(False), InlineData(True)>
+	Public Sub NoteChapterIsLeftOutOfExports(WithUnused As Boolean)
+		Dim P As clsProject = Sample()
+		Assert.Equal(WithUnused, Rtf(P, Opts(P, WithUnused)).Contains("NoteChapterText"))
+		Assert.Equal(WithUnused, Text(P, WithUnused).Contains("NoteChapterText"))
+		Assert.DoesNotContain("NoteChapterText", Ebook(P, Opts(P, WithUnused)))
+	End Sub
+
+	<Fact>
+	Public Sub BlocksForOtherOutputsAreStripped()
+		Dim P As clsProject = Sample()
+		For Each Out As String In {Rtf(P, Opts(P)), Html(P, Opts(P)), Ebook(P, Opts(P))}
+			Assert.DoesNotContain("EpubOnly", Out)
+			Assert.DoesNotContain("MobiOnly", Out)
+			Assert.DoesNotContain("TexOnly", Out)
+		Next
+		Dim T As String = File.ReadAllText(New clsExportToLaTeX().Export(P, Opts(P)))
+		Assert.Contains("TexOnly", T)
+		Assert.DoesNotContain("EpubOnly", T)
+	End Sub
+
+	' Each preset writes its own book; an "epub" tag turns into the preset's epub flag.
+	<Fact>
+	Public Sub AllPresetsEbookExportWritesEachPreset()
+		Dim P As clsProject = Sample()
+		Dim E As New clsExport With {.Title = "Book", .Tags = "epub", .ExporterFilename = "MyBook"}
+		E.ChIDsSemiColonSeparated = P.Chapters.ChapterByIndex(1).ID & ";"
+		P.cExports.Added(E)
+		Call New clsExportToEbook().ExportToEbook(P, New clsEbookExportSettings, New clsPickOpts With {.UseAllPresets = True}, P.ProjectPath)
+		Assert.True(E.ExportEpub)
+		Assert.Contains("<p class='chapter'>Chapter 1</p>", File.ReadAllText(Path.Combine(P.ExportFolder, "MyBook.html")))
+	End Sub
+End Class
