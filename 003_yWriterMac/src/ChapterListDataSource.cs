@@ -113,7 +113,8 @@ namespace yWriterMac
                   int Counter = (int)selectedObjs.FirstIndex + 1;
 
                   int DropListID = DropListIdx + 1;
-                  clsChapter DropCh = cProject.Chapters.ChapterByIndex(DropListID);
+                  // Moving down, the chapters go after the row above the drop line.
+                  clsChapter DropCh = cProject.Chapters.ChapterByIndex(DropListIdx > FirstObjList ? DropListIdx : DropListID);
 
                   // Positions are 1-based here; Counter is the first dragged chapter and
                   // DropListID the target.

@@ -908,13 +908,13 @@ namespace yWriterMac
         {
             var oMenu = sender as NSMenuItem;
             var oSelectedTab = this.tabViewMain.Selected;
-            // The menu item's Tag holds the record ID to edit, not a row index.
+            // Edits the record selected in the tab's full list, as a double-click does.
             if (oSelectedTab.Equals(this.tabViewChar))
-                this.cProject.EditChar((int) oMenu.Tag);
+                this.ListChar_DoubleClick(this.ListCharAll, EventArgs.Empty);
             else if (oSelectedTab.Equals(this.tabViewItems))
-                this.cProject.EditItem((int) oMenu.Tag);
+                this.ListItems_DoubleClick(this.ListItemsAll, EventArgs.Empty);
             else if (oSelectedTab.Equals(this.tabViewLoc))
-                this.cProject.EditLoc((int) oMenu.Tag);
+                this.ListLoc_DoubleClick(this.ListLocationsAll, EventArgs.Empty);
         }
     }
 }

@@ -49,6 +49,8 @@ namespace yWriterMac
             lblCalibre.Activated += lblCalibre_Click;
             cmdTitleToSort.Activated += cmdTitleSort_Click;
             cmdPickCover.Activated += cmdPickCover_Click;
+            cmdAuthorToSort.Activated += cmdAuthorSort_Click;
+            cmdPickCalibre.Activated += cmdCalibrePath_Click;
 		}
 
 		/// <summary>
@@ -226,6 +228,7 @@ namespace yWriterMac
 
         private void FormToData()
         {
+            cExporter.sSet("ExportName", txtExportName.StringValue);
             cExporter.sSet("Title", txtTitle.StringValue);
             cExporter.sSet("TitleSort", txtTitleSort.StringValue);
             cExporter.sSet("Author", txtAuthor.StringValue);

@@ -625,6 +625,8 @@ namespace yWriterMac
 				MobiEpubViewController MobiEpubView = myWindow.ContentViewController as MobiEpubViewController;
 				MobiEpubView.Init(cProject, cmbEbookExporters.StringValue);
 				NSApplication.SharedApplication.RunModalForWindow(myWindow.Window);
+				cmbEbookExporters.RemoveAll();
+				FillEbookExporterCombo();
 			}
 			catch (Exception e)
 			{

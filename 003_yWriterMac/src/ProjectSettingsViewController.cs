@@ -63,7 +63,7 @@ namespace yWriterMac
 
 			try
 			{
-				string cssPath = Path.Combine(projectPath, "Project.css");
+				string cssPath = Path.Combine(projectPath, "project.css");
 
 				// If the file exists ask, else hit it.
 				bool Doit = true;
@@ -104,8 +104,10 @@ namespace yWriterMac
 		partial void cmdLatexEdit_Clicked(NSButton sender)
 		{
 			// Run the latex txt file
-			if (cFile.FileExists(txtLatexHeaderFile.StringValue))
-				cFile.RunFile(txtLatexHeaderFile.StringValue);
+			// A bare file name is in the project folder, as the LaTeX export reads it.
+			string HeaderFile = Path.Combine(cProject.ProjectPath(), txtLatexHeaderFile.StringValue);
+			if (cFile.FileExists(HeaderFile))
+				cFile.RunFile(HeaderFile);
 		}
 
 		partial void cmdLatexHelp_Clicked(NSButton sender)
@@ -160,6 +162,8 @@ namespace yWriterMac
 			txtTitle.StringValue = cProject.Title;
 			txtAuthorName.StringValue = cProject.AuthorName;
 			txtAuthorBio.StringValue = cProject.AuthorBio;
+			txtLatexHeaderFile.StringValue = cProject.LatexHeaderFile;
+			txtPassword.StringValue = txtPassword2.StringValue = cProject.Password;
 
 		
 			try
@@ -249,6 +253,8 @@ namespace yWriterMac
 			cProject.Title = txtTitle.StringValue;
 			cProject.AuthorName = txtAuthorName.StringValue;
 			cProject.AuthorBio = txtAuthorBio.StringValue;
+			cProject.LatexHeaderFile = txtLatexHeaderFile.StringValue;
+			cProject.Password = txtPassword.StringValue;
 
 			try
 			{

@@ -716,9 +716,9 @@ namespace yWriterMac
             bool CanPrint = false;
             if (cProject.WordTarget > 0)
             {
-                if (cProject.WordTargetEndDate.Day > 0)
+                if (cProject.WordTargetEndDate.Year > 1)
                 {
-                    if (cProject.WordTargetStartDate.Day > 0)
+                    if (cProject.WordTargetStartDate.Year > 1)
                     {
                         clsPrintDailyWritingTarget cTarget = new clsPrintDailyWritingTarget();
                         DoReport(cTarget, new clsPickOpts());
@@ -1237,7 +1237,7 @@ namespace yWriterMac
                 }
                 for (int i = 1; i <= ToRemove.Count(); i++)
                 {
-                    cProject.Chapters.RemoveByID(ToRemove.get_ByIndex(i));
+                    cProject.RemoveChapterANDScenesByID(ToRemove.get_ByIndex(i));
                 }
 
                 ListChapters.ReloadData();
@@ -1271,7 +1271,7 @@ namespace yWriterMac
                 }
                 for (int i = 1; i <= ToRemove.Count(); i++)
                 {
-                    cProject.Scenes.RemoveByID(ToRemove.get_ByIndex(i));
+                    cProject.RemoveSceneByID(ToRemove.get_ByIndex(i));
                 }
 
                 ListChapters.ReloadData();
@@ -1510,16 +1510,38 @@ namespace yWriterMac
         [Action("mnuPrintSceneCards:")]
         void PrintSceneCards(NSObject sender)
         {
+            // clsPrintScene sets each selected scene in its own box, one card a scene.
+            PrintSelectedScenes(sender);
         }
 
         [Action("mnuPrintScenesPerTag:")]
         void PrintScenesPerTag(NSObject sender)
         {
+            try
+            {
+                clsPickOpts Opt = new clsPickOpts();
+                Opt.EnableTagFilter = true;
+                DoReport(new clsPrintScenesPerTag(), Opt, true);
+            }
+            catch (Exception e)
+            {
+                modGlobals.cLog.AddAction(e, System.Reflection.MethodInfo.GetCurrentMethod());
+                modGlobals.MsgBox(e.Message);
+            }
         }
 
         [Action("mnuPrintSceneList:")]
         void PrintSceneList(NSObject sender)
         {
+            try
+            {
+                DoReport(new clsPrintSceneList(), new clsPickOpts(), true);
+            }
+            catch (Exception e)
+            {
+                modGlobals.cLog.AddAction(e, System.Reflection.MethodInfo.GetCurrentMethod());
+                modGlobals.MsgBox(e.Message);
+            }
         }
 
         /// <summary>
@@ -1796,6 +1818,7 @@ namespace yWriterMac
             {
                 this.SaveProject(true);
                 modGlobals.cFile.AddToRecentDocuments(cProject.FileWithPath);
+                cProject.UnlockProject(cProject.FileWithPath);
             }
             catch (Exception e)
             {

@@ -101,25 +101,31 @@ namespace yWriterMac
 					return true;
 				}
 				tableView.BeginUpdates();
-				var firstNewIndex = 0;
+				// The dragged scenes are all taken out first; each one above the drop row moves the
+				// drop index up by one. They then go back in their order before the drop index,
+				// or are appended when that index is past the last scene.
+				var draggedIDs = new System.Collections.Generic.List<int>();
 				for (int cIndex = 0; cIndex < sourceChapter.SceneIDs.Count(); cIndex++)
 				{
 					if (rowIndexes.Contains((nuint)cIndex))
 					{
-						// Each dragged scene is removed and then reinserted before the drop index,
-						// or appended when that index is past the last scene.
-						firstNewIndex = cIndex + 1;
-						var gScene = cProject.SceneByChIDAndIndex(ctype, firstNewIndex);
-						modChapterScenes.RemoveSceneFromChapter(cProject, sourceChapter, gScene.ID);
-						if (destrowheba > sourceChapter.SceneCount)
-						{
-							modChapterScenes.AddSceneToChapter(cProject, sourceChapter, gScene.ID);
-						}
-						else
-						{
-							modChapterScenes.InsertSceneIDBeforeIndex(cProject, sourceChapter, gScene.ID, destrowheba);
-						}
+						draggedIDs.Add(cProject.SceneByChIDAndIndex(ctype, cIndex + 1).ID);
+						if (cIndex < destrow) destrowheba--;
 					}
+				}
+				foreach (int ScID in draggedIDs)
+					modChapterScenes.RemoveSceneFromChapter(cProject, sourceChapter, ScID);
+				foreach (int ScID in draggedIDs)
+				{
+					if (destrowheba > sourceChapter.SceneCount)
+					{
+						modChapterScenes.AddSceneToChapter(cProject, sourceChapter, ScID);
+					}
+					else
+					{
+						modChapterScenes.InsertSceneIDBeforeIndex(cProject, sourceChapter, ScID, destrowheba);
+					}
+					destrowheba++;
 				}
 				tableView.ReloadData();
 				tableView.EndUpdates();

@@ -217,7 +217,7 @@ namespace AppKit
 						foreach (var s in e.Descendants("objectValues").Elements()) cb.Add(new NSString(s.Value));
 						break;
 					case NSTableView t:
-						t.AllowsMultipleSelection = A(e, "allowsMultipleSelection") == "YES";
+						t.AllowsMultipleSelection = A(e, "multipleSelection") == "YES";
 						break;
 					case NSTableColumn col:
 						col.Title = (string)e.Attribute("title") ?? (string)e.Element("tableHeaderCell")?.Attribute("title") ?? "";
