@@ -433,7 +433,7 @@ Public Class clsExportToEbook
 
             '   Get EXE Path for creation utility and verify it exists
             CalibreFolder = cSettings.sGet("CalibrePath", "")
-            MobiExePath = IO.Path.Combine(CalibreFolder, "ebook-convert")
+            MobiExePath = CalibreFolder
             If App.IsWindows Then MobiExePath &= ".exe"
 
             If cFile.FileExists(MobiExePath) = False Then

@@ -528,9 +528,8 @@ namespace yWriterMac
         {
             try
             {
-                // Projects are keyed by filename, so the sender's ToString() has to equal the
-                // Filename used in colProjects.Add. Otherwise the entry stays and the file can't
-                // be reopened in a new window.
+                // Projects are keyed by the Filename used in colProjects.Add, which is the sender
+                // here; the project's own path changes when a version change saves it as .yw6 or .yw5.
                 string Key = sender.ToString();
                 if (colProjects.Contains(Key))
                 {
@@ -585,7 +584,7 @@ namespace yWriterMac
                         // A project is only registered after a successful load or create. A failed
                         // attempt leaves colProjects unchanged and its window unregistered.
                         colProjects.Add(Controller, Filename);
-                        Controller.DismissProject += DismissProjectHandler;
+                        Controller.DismissProject += delegate { DismissProjectHandler(Filename, EventArgs.Empty); };
                         Controller.ShowWindow(this);
                         cFile.AddToRecentDocuments(Filename);
                         // The most recent project is saved here, and startup reopens it when

@@ -66,7 +66,8 @@ namespace yWriterMac
 
         /// <summary>
         /// As in the character editor, closing without a button copies the form but does not save.
-        /// FinishedEditing is reported with the chapter's ID.
+        /// FinishedEditing is reported with the ID the window was opened for, its key in the
+        /// project window, even after Prev or Next moved it to another chapter.
         /// </summary>
         public override void ViewWillDisappear()
         {
@@ -76,7 +77,7 @@ namespace yWriterMac
                 dialogResult = DialogResult.OK;
 
             }
-            this.cProject.FinishedEditing(LibYW7.eRecord.eChapter, cCh.ID);
+            this.cProject.FinishedEditing(LibYW7.eRecord.eChapter, (View.Window.WindowController as EditChapterWindowController).ID);
 
         }
 

@@ -10,7 +10,7 @@ namespace yWriterMac
     public class EditChapterWindowController : NSWindowController
     {
         private clsProject cProject;
-        private int ID;
+        public int ID;
         public EditChapterWindowController(IntPtr handle) : base(handle)
         {
         }

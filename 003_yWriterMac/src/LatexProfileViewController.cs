@@ -28,16 +28,39 @@ namespace yWriterMac
 		}
 
 		/// <summary>
-		/// Returns an empty string.
+		/// The profile XML: its Title, which names the .ybtex file.
 		/// </summary>
 		public string FormToData()
 		{
-			string strOut = "";
+			string strOut = modGlobals.cXML.EncloseString(txtTitle.StringValue, "Title") + "\n";
 			return strOut;
 		}
 
 		private void DataToForm(string strXML)
 		{
+			txtTitle.StringValue = modGlobals.cXML.ExtractString(strXML, "Title");
+		}
+
+		[Action("cmdOk_Clicked:")]
+		void cmdOk_Clicked(NSButton sender)
+		{
+			dialogResult = DialogResult.OK;
+			View.Window.Close();
+		}
+
+		[Action("cmdCancel_Clicked:")]
+		void cmdCancel_Clicked(NSButton sender)
+		{
+			dialogResult = DialogResult.Cancel;
+			View.Window.Close();
+		}
+
+		/// <summary>
+		/// Ends the modal session the picker started, however the window closes.
+		/// </summary>
+		public override void ViewDidDisappear()
+		{
+			NSApplication.SharedApplication.StopModal();
 		}
 	}
 }

@@ -5,6 +5,9 @@ namespace yWriterMac
 	[Register("LatexProfileViewController")]
 	partial class LatexProfileViewController
 	{
+		[Outlet]
+		AppKit.NSTextField txtTitle { get; set; }
+
 		void ReleaseDesignerOutlets()
 		{
 		}

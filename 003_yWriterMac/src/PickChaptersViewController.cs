@@ -397,12 +397,12 @@ namespace yWriterMac
 				}
 			}
 			cOpt.PickedFilename = pr.ExporterFilename;
-			// A non-empty ImageFile is what turns on Calibre for the preset and names its ebook
+			// A non-empty EpubExporter is what turns on Calibre for the preset and names its ebook
 			// profile.
-			if (pr.ImageFile.Length > 0)
+			if (pr.EpubExporter.Length > 0)
 			{
 				cOpt.RunCalibre = true;
-				cOpt.EbookProfileName = pr.ImageFile;
+				cOpt.EbookProfileName = pr.EpubExporter;
 			}
 			else
 			{
@@ -583,10 +583,8 @@ namespace yWriterMac
 		{
             try
             {
-				// An empty result means no exporter could be read, and then the editor is not
-				// opened.
+				// An empty result means no profile of that name yet: the editor starts a new one.
 				string CurrentExporter = LibYW7.modLatex.ReadLatexExporter(cProject, cmbLatexHeaderFile.StringValue);
-				if (CurrentExporter.Length > 0)
 				{
 					LatexProfileWindowController myWindow = modGlobals.GetWindowController("frmLatexProfile", "LatexProfile") as LatexProfileWindowController;
 					LatexProfileViewController latexView = myWindow.ContentViewController as LatexProfileViewController;
@@ -635,12 +633,16 @@ namespace yWriterMac
         }
 
 		/// <summary>
-		/// The presets are reloaded from the project and the selection is restored by name; a
-		/// preset that no longer exists leaves the default first item.
+		/// After the presets editor closes, the presets are reloaded from the project and the
+		/// selection is restored by name; a preset that no longer exists leaves the default first item.
 		/// </summary>
 		[Action("cmdEditPresets_Clicked:")]
 		void cmdEditPresets_Clicked(NSButton sender)
 		{
+			PresetsWindowController myWindow = modGlobals.GetWindowController("frmPresets", "Presets") as PresetsWindowController;
+			PresetsViewController PresetsView = myWindow.ContentViewController as PresetsViewController;
+			PresetsView.Init(cProject, new clsExport());
+			NSApplication.SharedApplication.RunModalForWindow(myWindow.Window);
 			string CurrentPreset = cmbPresets.StringValue;
 			LoadPresets();
 			SetCurrentPreset(CurrentPreset);

@@ -1,4 +1,5 @@
 using System;
+using System.Linq;
 using Foundation;
 using AppKit;
 using System.Drawing.Printing;
@@ -44,6 +45,7 @@ namespace yWriterMac
             cExp = ExportClass;
             FillCombo();
             FillLists();
+            FillEbookExporterCombo();
         }
 
         public override void ViewDidLoad()
@@ -81,7 +83,7 @@ namespace yWriterMac
             // The group follows the checkbox's current state, not a value taken from the preset.
             groupMobiEpub.Hidden = !chkCreateMobiEpub.Checked;
             FillLists();
-            SetMobiEpubIndex(cExp.ImageFile);
+            SetMobiEpubIndex(cExp.EpubExporter);
         }
 
         private void chkCreateMobiEpub_Activated(object sender, EventArgs e)
@@ -106,13 +108,16 @@ namespace yWriterMac
         private void FillCombo()
         {
             SuppressUpdate = true;
+            cmbFilter.UsesDataSource = true;
+            cmbFilter.DataSource = new PresetComboDataSource(cProject);
+            SetCurrentFilter(cExp.Title);
             SuppressUpdate = false;
         }
         /// <summary>
         /// New data sources and delegates are created each time so that both lists reflect the
-        /// current cExp. A failure is logged, and the exporter combo is filled anyway.
+        /// current cExp. A failure is logged.
         /// </summary>
-        private void FillLists()
+        internal void FillLists()
         {
             try
             {
@@ -122,14 +127,13 @@ namespace yWriterMac
                 NoExportListSource = new ChapterExportListDataSource(cProject, cExp, true);
                 ListNoExport.DataSource = NoExportListSource;
                 ListNoExport.Delegate = new ChapterExportListDelegate(NoExportListSource);
-                
+                ListExport.RegisterForDraggedTypes(new string[] { ExportListSource.ChapterDropType });
+                ListNoExport.RegisterForDraggedTypes(new string[] { NoExportListSource.ChapterDropType });
             }
             catch (Exception ex)
             {
                 modGlobals.cLog.AddAction(ex, MethodBase.GetCurrentMethod());
             }
-
-            FillEbookExporterCombo();
         }
 
         public void FillEbookExporterCombo()
@@ -145,8 +149,6 @@ namespace yWriterMac
                 // skipped.
                 if (cSet.LoadSettings(System.IO.Path.Combine(cProject.EBKFolder, File)))
                 {
-                    // Items are added to the combo without clearing it first, so every call
-                    // appends the exporter names again.
                     cmbEbookExporters.Add(NSObject.FromObject(modGlobals.cFile.FileWithoutExt(modGlobals.cFile.FileOnly(File))));
                 }
                 else
@@ -174,12 +176,22 @@ namespace yWriterMac
 
         private void SetCurrentFilter(string FilterString)
         {
-
+            nint SelectedIndex = cmbFilter.DataSource.IndexOfItem(cmbFilter, FilterString);
+            if (SelectedIndex >= 0)
+                cmbFilter.SelectItem(SelectedIndex);
         }
 
+        /// <summary>
+        /// Edits the chosen ebook exporter, then lists the exporters again.
+        /// </summary>
         void cmdEdit_Clicked(object sender, EventArgs e)
         {
-
+            MobiEpubWindowController myWindow = modGlobals.GetWindowController("frmMobiEpub", "MobiEpub") as MobiEpubWindowController;
+            MobiEpubViewController MobiEpubView = myWindow.ContentViewController as MobiEpubViewController;
+            MobiEpubView.Init(cProject, cmbEbookExporters.StringValue);
+            NSApplication.SharedApplication.RunModalForWindow(myWindow.Window);
+            cmbEbookExporters.RemoveAll();
+            FillEbookExporterCombo();
         }
 
         void cmdSave_Clicked(object sender, EventArgs e)
@@ -194,8 +206,11 @@ namespace yWriterMac
             if (chkCreateMobiEpub.Checked)
                 ExporterName = cmbEbookExporters.StringValue;
 
-            // The preset is saved from cExp as it currently stands; the exporter name picked above
-            // is not written into it here.
+            cExp.Title = txtExportName.StringValue;
+            cExp.ExporterFilename = txtExportFilename.StringValue;
+            cExp.ExportMobi = chkExportToMobi.Checked;
+            cExp.ExportEpub = chkExportToEpub.Checked;
+            cExp.EpubExporter = ExporterName;
             cProject.AddExport(ref cExp);
             FillCombo();
         }
@@ -210,9 +225,7 @@ namespace yWriterMac
 
         private void SetMobiEpubIndex(string strExporterName)
         {
-            // The lookup goes through the combo's DataSource, so this relies on the combo being
-            // bound to one; items added directly with Add are not searched here.
-            nint intIndex = cmbEbookExporters.DataSource.IndexOfItem(cmbEbookExporters, strExporterName);
+            nint intIndex = cmbEbookExporters.IndexOf(NSObject.FromObject(strExporterName));
             if (intIndex >= 0)
             {
                 cmbEbookExporters.SelectItem(intIndex);
@@ -249,7 +262,11 @@ namespace yWriterMac
             // and FillLists logs it.
             colMatchesID.Clear();
             cExp = ExportClass;
-            foreach (String str in cExp.AKAArray)
+            string[] IDs = cExp.AKAArray;
+            // The "don't export" list holds the project's chapters that the preset leaves out.
+            if (IsDoNotExportList)
+                IDs = Enumerable.Range(1, cProject.ChapterCount).Select(i => cProject.Chapters.ChapterByIndex(i).ID.ToString()).Except(cExp.AKAArray).ToArray();
+            foreach (String str in IDs)
             {
                 if(str.Length > 0)
                 {
@@ -360,7 +377,6 @@ namespace yWriterMac
                 nint SelectedStartingIndex = (nint)indexSet.FirstIndex + 1; //1 based
                 nint droppedStartingIndex = (nint)indexDropped + 1; //1 based
                 clsChapter Selected;
-                clsChapter Dropped = cProject.Chapters.ChapterByID(colMatchesID.ByIndex(Convert.ToInt32(droppedStartingIndex)));
                 for (int i = 1; i <= cProject.ChapterCount; i++)
                 {
                     Selected = cProject.Chapters.ChapterByIndex(i);
@@ -377,8 +393,8 @@ namespace yWriterMac
                             cExp.AddChID(Selected.ID);
                     }
                 }
-                // Only this table is reloaded. This source's colMatchesID was filled in its
-                // constructor and is not rebuilt here.
+                // Both lists are rebuilt from the changed preset.
+                (tableView.Window.ContentViewController as PresetsViewController).FillLists();
                 tableView.ReloadData();
                 tableView.EndUpdates();
                 return true;

@@ -105,28 +105,31 @@ namespace AppKit
 			if (app.Delegate != null) scene.FillOutlets(app.Delegate);
 		}
 
+		// As AppKit registers the classes of the app bundle at launch: those of every assembly next to the program that is built on this one, loaded yet or not.
 		internal static Type ClassFor(string name, Type fallback)
 		{
 			if (name == null) return fallback;
-			for (int pass = 0; pass < 2; pass++)
+			if (classes == null)
 			{
-				if (classes == null || pass == 1)
+				var all = new Dictionary<string, Type>();
+				var self = typeof(NSObject).Assembly;
+				foreach (string file in Directory.GetFiles(AppContext.BaseDirectory, "*.dll"))
 				{
-					classes = new Dictionary<string, Type>();
-					foreach (var a in AppDomain.CurrentDomain.GetAssemblies())
+					Assembly a;
+					try { a = Assembly.Load(AssemblyName.GetAssemblyName(file)); } catch (Exception) { continue; }
+					if (a != self && !a.GetReferencedAssemblies().Any(n => n.Name == self.GetName().Name)) continue;
+					Type[] types;
+					try { types = a.GetTypes(); } catch (ReflectionTypeLoadException ex) { types = ex.Types.Where(t => t != null).ToArray(); }
+					foreach (var t in types)
 					{
-						Type[] types;
-						try { types = a.GetTypes(); } catch (ReflectionTypeLoadException ex) { types = ex.Types.Where(t => t != null).ToArray(); }
-						foreach (var t in types)
-						{
-							var r = t.GetCustomAttribute<RegisterAttribute>(false);
-							if (r != null) classes[r.Name ?? t.Name] = t;
-							else if (a == typeof(NSObject).Assembly && t.IsPublic) classes[t.Name] = t;
-						}
+						var r = t.GetCustomAttribute<RegisterAttribute>(false);
+						if (r != null) all[r.Name ?? t.Name] = t;
+						else if (a == self && t.IsPublic) all[t.Name] = t;
 					}
 				}
-				if (classes.TryGetValue(name, out var found)) return found;
+				classes = all;
 			}
+			if (classes.TryGetValue(name, out var found)) return found;
 			NSApplication.SharedApplication.Print("warning: Unknown class " + name + " in Interface Builder file");
 			return fallback;
 		}

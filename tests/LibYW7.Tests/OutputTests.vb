@@ -106,7 +106,7 @@ Public Class OutputTests
 		O.DoEpub = True
 		O.EbookProfileName = "Default"
 		Dim Ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() Ebook(P, O))
-		Assert.Contains("ebook-convert not found", Ex.Message)
+		Assert.Contains(" not found. Please specify the full path to Calibre's 'ebook-convert'", Ex.Message)
 		Dim H As String = File.ReadAllText(Path.Combine(P.ExportFolder, "Sample.html"))
 		Assert.Contains("<TITLE>Sample Project by Author Name</TITLE>", H)
 		Assert.Contains("<p class='chapter'>Chapter 1</p>", H)

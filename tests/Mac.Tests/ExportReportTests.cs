@@ -120,7 +120,7 @@ namespace Mac.Tests
 			var exporter = new LibLorbeto.clsSettings();
 			exporter.sSet("Title", "Novel");
 			exporter.SaveSettings(clsEpub.CreateFilenameFromExportName(pwc.cProject.EBKFolder, "Kindle"));
-			G.cSettings.sSet("CalibrePath", "/nonexistent");
+			G.cSettings.sSet("CalibrePath", "/nonexistent/ebook-convert");
 			shown = Run(pwc, "menu mnuExportToEbook:|check chkShowMobiEpubSelect on|pick cmbEbookExporters 0|check chkExportEpub on|click cmdOk_Clicked:");
 			Assert.Contains("Night walk", File.ReadAllText(html));
 			Assert.Contains("ebook-convert not found", shown);
@@ -163,7 +163,7 @@ namespace Mac.Tests
 		[InlineData("pick ListChapters 2|menu mnuPrintSelectedChapters:|answer 1001", "Night walk", "Fight at dawn")]
 		[InlineData("pick ListChapters 2|pick ListScenes 0|menu mnuPrintSelectedScenes:", "Title: |Night walk", "Fight at dawn")]
 		[InlineData("pick ListChapters 1|pick ListScenes 0|menu mnuPrintSceneCards:", "Viewpoint: |Fight at dawn", "Night walk")]
-		[InlineData("menu mnuOneDayWritingWorksheet:|set txtEntry 1000|click cmdOk_Clicked:|click cmdOk_Clicked:|click cmdOk", "One day writing worksheet|1000", "1500")]
+		[InlineData("menu mnuOneDayWritingWorksheet:|set txtEntry 1000|click cmdOk_Clicked:|click cmdOk_Clicked:|set TimePicker 2026-01-01 09:00|click cmdOk", "One day writing worksheet|1000", "1500")]
 		public void ReportsShowWhatWasPicked(string events, string has, string hasNot)
 		{
 			string text = Report(Run(Window(), events));

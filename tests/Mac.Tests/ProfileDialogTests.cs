@@ -1,0 +1,94 @@
+using System;
+using System.IO;
+using AppKit;
+using LibYW7;
+using yWriterMac;
+using Xunit;
+using G = LibLorbetoMac.modGlobals;
+
+namespace Mac.Tests
+{
+	// The picker's profile and preset dialogs (J57-J59), driven from the project window's export menus with typed events.
+	public class ProfileDialogTests
+	{
+		// Chapters 1-3; preset "Old" = chapter 1.
+		static ProjectWindowController Window()
+		{
+			clsProject p = LibYW7.modGlobals.SampleProject();
+			p.AddNewChapter();
+			p.AddNewChapter();
+			p.cExports.CreateFromXML("<PROJECTEXPS><PROJECTEXP><ID>1</ID><Title><![CDATA[Old]]></Title><AKA><![CDATA[1]]></AKA></PROJECTEXP></PROJECTEXPS>");
+			p.FileWithPath = Path.Combine(Directory.CreateTempSubdirectory().FullName, "Novel.yw7");
+			Assert.True(p.CriticalSave());
+			var pwc = G.GetWindowController("frmMain", "ProjectWindowController") as ProjectWindowController;
+			Assert.True(pwc.LoadProject(p.FileWithPath));
+			pwc.ShowWindow(null);
+			return pwc;
+		}
+
+		static string Run(ProjectWindowController pwc, string events)
+		{
+			var shown = new StringWriter();
+			NSApplication.Input = new StringReader(events.Replace("|", "\n"));
+			NSApplication.Output = shown;
+			NSApplication.SharedApplication.RunModalForWindow(pwc.Window);
+			return shown.ToString();
+		}
+
+		[Fact]
+		public void ConverterPathSetInTheEbookProfileIsTheOneRun()
+		{
+			var pwc = Window();
+			string data = Directory.CreateTempSubdirectory().FullName, exe = Path.Combine(data, "ebook-convert");
+			typeof(AppDelegate).Assembly.GetType("yWriterMac.cLocalVar").GetField("DATAPATH").SetValue(null, data);
+			File.WriteAllText(exe, "");
+			string shown = Run(pwc, "menu mnuExportToEbook:|check chkShowMobiEpubSelect on|click cmdEditMobiEpub_Clicked:|set txtExportName Kobo|set txtCalibrePath "
+				+ exe + "|click cmdOk|check chkExportEpub on|click cmdOk_Clicked:");
+			Assert.DoesNotContain("not found", shown);
+			Assert.StartsWith(exe + " ", File.ReadAllText(Path.Combine(data, "ConvertToEpub.sh")));
+		}
+
+		[Fact]
+		public void LatexProfileIsMadeNewThenReopenedAndSaved()
+		{
+			var pwc = Window();
+			string shown = Run(pwc, "menu mnuExportToLatex:|click cmdAddLatexHeader_Clicked:|set txtTitle Book|click cmdOk_Clicked:"
+				+ "|click cmdAddLatexHeader_Clicked:|show|click cmdOk_Clicked:|show");
+			Assert.Contains("txtTitle: Book", shown);
+			Assert.Contains("cmbLatexHeaderFile: Book", shown);
+			Assert.Equal("Book", G.cXML.ExtractString(modLatex.ReadLatexExporter(pwc.cProject, "Book"), "Title"));
+		}
+
+		[Fact]
+		public void CancelledLatexProfileIsNotSaved()
+		{
+			var pwc = Window();
+			Run(pwc, "menu mnuExportToLatex:|click cmdAddLatexHeader_Clicked:|set txtTitle Book|click cmdCancel_Clicked:");
+			Assert.Empty(Directory.GetFiles(pwc.cProject.EBKFolder, "*.ybtex"));
+		}
+
+		[Fact]
+		public void PresetChaptersDraggedInTheEditorAreSaved()
+		{
+			var pwc = Window();
+			string shown = Run(pwc, "menu mnuExportToRTF:|click optPresets|click cmdEditPresets_Clicked:|set txtExportName Ends|set txtExportFilename ends"
+				+ "|drag ListNoExport 0,2 ListExport 0 above|show|click cmdSavePreset|click cmdOk|show");
+			Assert.Contains("ListNoExport: 1 rows", shown);
+			Assert.Contains("cmbPresets: Old (item 0 of 2)", shown);
+			clsExport e = pwc.cProject.cExports.get_ByID(pwc.cProject.cExports.IDByTitle("Ends", false));
+			Assert.Equal(new[] { "1;3", "ends" }, new[] { e.ChIDsSemiColonSeparated.Trim(';'), e.ExporterFilename });
+		}
+
+		[Theory]
+		[InlineData("click cmdSavePreset|answer 1000", "Please set the export name first", 1)]
+		[InlineData("pick cmbFilter 0|click cmdDelete", "txtExportName: Old", 0)]
+		[InlineData("drag ListNoExport 0 ListNoExport 0 above", "drop refused", 1)]
+		public void PresetEditorRefusesAndDeletes(string events, string shownText, int presets)
+		{
+			var pwc = Window();
+			string shown = Run(pwc, "menu mnuExportToRTF:|click cmdEditPresets_Clicked:|" + events + "|show");
+			Assert.Contains(shownText, shown);
+			Assert.Equal(presets, pwc.cProject.cExports.Count);
+		}
+	}
+}
