@@ -1,9 +1,5 @@
-using System;
-using System.IO;
 using System.Threading;
-using AppKit;
 using LibYW7;
-using Xunit;
 
 namespace Mac.Tests
 {
@@ -15,7 +11,6 @@ namespace Mac.Tests
 
 		public AppStartFixture()
 		{
-			GC.KeepAlive(typeof(yWriterMac.AppDelegate)); // loaded as the program is, so the storyboard finds its classes
 			Directory.CreateDirectory(Path.Combine(Root, "versions"));
 			File.WriteAllText(Path.Combine(Root, "versions", "yWriterMac_current.txt"), "9.9.9.9\n");
 			File.WriteAllText(Path.Combine(Root, "versions", "yWriterMac_details.txt"), "Version 9.9 brings new things.\n");
@@ -51,15 +46,8 @@ namespace Mac.Tests
 
 		internal string Run(string events, string settings = null, params string[] args)
 		{
-			Environment.SetEnvironmentVariable("XDG_DATA_HOME", Data);
 			Environment.SetEnvironmentVariable("UPDATE_SERVER", Updates.BaseURL);
-			Directory.CreateDirectory(Path.GetDirectoryName(Ini));
-			if (settings != null) File.WriteAllText(Ini, "[Settings]\nMacAlphaWarningShown=True\n" + settings);
-			var shown = new StringWriter();
-			NSApplication.Input = new Waiting(events);
-			NSApplication.Output = shown;
-			NSApplication.Main(args);
-			return shown.ToString();
+			return Driver.Start(Data, new Waiting(events), settings, false, args);
 		}
 
 		string SampleProject(string title)

@@ -1,12 +1,7 @@
-using System;
-using System.IO;
 using System.Linq;
 using System.Threading;
-using AppKit;
 using LibYW7;
 using yWriterMac;
-using Xunit;
-using G = LibLorbetoMac.modGlobals;
 
 namespace Mac.Tests
 {
@@ -17,15 +12,6 @@ namespace Mac.Tests
 		class Slow(string events) : StringReader(events)
 		{
 			public override string ReadLine() { string l = base.ReadLine(); if (l == "") Thread.Sleep(5600); return l; }
-		}
-
-		static string Run(NSWindow w, string events, TextReader input = null)
-		{
-			var shown = new StringWriter();
-			NSApplication.Input = input ?? new StringReader(events);
-			NSApplication.Output = shown;
-			NSApplication.SharedApplication.RunModalForWindow(w);
-			return shown.ToString().Replace("\r", "");
 		}
 
 		// The sample project (chapter 1 with scenes 1 and 2, characters Edmund and Bob) plus an empty chapter 2, saved to a file.
@@ -53,10 +39,7 @@ namespace Mac.Tests
 		{
 			clsProject p = Sample();
 			Assert.True(p.CriticalSave());
-			var pwc = G.GetWindowController("frmMain", "ProjectWindowController") as ProjectWindowController;
-			Assert.True(pwc.LoadProject(p.FileWithPath));
-			pwc.ShowWindow(null);
-			return pwc;
+			return Driver.OpenProject(p);
 		}
 
 		const string Bold = "{\\rtf1\\ansi Plain \\b bold\\b0  and \\i italic\\i0 .}";
@@ -65,13 +48,13 @@ namespace Mac.Tests
 		public void SceneFieldsAndFormattedTextAreSavedAndComeBackTheSame()
 		{
 			clsProject p = Sample();
-			Run(Editor(p, 1).View.Window, "set txtMain " + Bold + "\nset txtTitle Arrival\nset txtGoal Goal\nset txtTags a;b\npick cmbRatings1 4\n"
+			Driver.Run(Editor(p, 1).View.Window, "set txtMain " + Bold + "\nset txtTitle Arrival\nset txtGoal Goal\nset txtTags a;b\npick cmbRatings1 4\n"
 				+ "pick cmbStatus 2\nclick optOnlyExportWhen\ncheck chkOnlyWhenRTF on\nclick optSubplot\nclick optReaction\nclick cmdSave_Clicked\nclose");
 			clsScene Sc = p.get_SceneByID(1);
 			Assert.Equal("Plain [b]bold[/b] and [i]italic[/i].", Sc.Markup);
 			Assert.Equal(new object[] { "Arrival", "Goal", "a;b", 5, 3, true, true, true, true, false },
 				new object[] { Sc.Title, Sc.Goal, Sc.Tags, Sc[1], Sc.Status, Sc.ExportCondSpecific, Sc.ExportWhenRTF, Sc.SubPlot, Sc.ReactionScene, Sc.Locked });
-			string shown = Run(Editor(p, 1).View.Window, "show\nclose");
+			string shown = Driver.Run(Editor(p, 1).View.Window, "show\nclose");
 			Assert.Contains("txtMain: Plain bold and italic.", shown);
 			Assert.Contains("cmbStatus: 1st Edit (item 2 of 5)", shown);
 			Assert.Equal("Plain [b]bold[/b] and [i]italic[/i].", Sc.Markup);
@@ -83,7 +66,7 @@ namespace Mac.Tests
 			clsProject p = Sample();
 			G.cSettings.sSet("SequentialFrequency", 1);
 			var evc = Editor(p, 1);
-			string shown = Run(evc.View.Window, null, new Slow("set txtMain one two three\n\nshow"));
+			string shown = Driver.Run(evc.View.Window, null, new Slow("set txtMain one two three\n\nshow"));
 			var txtMain = typeof(EditorViewController).GetProperty("txtMain", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance);
 			Assert.False(((txtEditorMain)txtMain.GetValue(evc)).Dirty);
 			evc.View.Window.Close();
@@ -103,7 +86,7 @@ namespace Mac.Tests
 			clsProject p = pwc.cProject;
 			p.EditScene(1);
 			NSWindow w = NSApplication.SharedApplication.MainWindow;
-			Run(w, "set txtMain Changed\n" + events);
+			Driver.Run(w, "set txtMain Changed\n" + events);
 			Assert.False(w.IsVisible);
 			Assert.Equal(0, pwc.WindowCount());
 			Assert.Equal(markup, p.get_SceneByID(1).Markup);
@@ -111,7 +94,7 @@ namespace Mac.Tests
 			p.EditScene(1);
 			Assert.NotSame(w, NSApplication.SharedApplication.MainWindow);
 			Assert.True(p.get_SceneByID(1).Locked);
-			Run(NSApplication.SharedApplication.MainWindow, "close");
+			Driver.Run(NSApplication.SharedApplication.MainWindow, "close");
 		}
 
 		[Theory]
@@ -125,7 +108,7 @@ namespace Mac.Tests
 			clsProject p = Sample();
 			string log = "";
 			var evc = Editor(p, from, s => log += s + ";");
-			Run(evc.View.Window, "set txtTitle Moved\n" + events);
+			Driver.Run(evc.View.Window, "set txtTitle Moved\n" + events);
 			Assert.Equal(to, evc.GetScID);
 			Assert.Equal("loaded " + from + ";", log);
 			Assert.Equal("Moved", p.get_SceneByID(from).Title);
@@ -141,7 +124,7 @@ namespace Mac.Tests
 			p.get_SceneByID(2).Lock();
 			string log = "";
 			var evc = Editor(p, 1, s => log += s + ";");
-			Run(evc.View.Window, "click cmdNextScene_Clicked");
+			Driver.Run(evc.View.Window, "click cmdNextScene_Clicked");
 			Assert.Equal("other 2;dismiss 1;", log);
 			Assert.False(evc.View.Window.IsVisible);
 		}
@@ -164,7 +147,7 @@ namespace Mac.Tests
 			p.DoEdit += (what, id) => edited = what + " " + id;
 			p.ShowCharLocItemListEvent += what => edited = "list " + what;
 			var evc = Editor(p, 1);
-			Run(evc.View.Window, events + "\nclose");
+			Driver.Run(evc.View.Window, events + "\nclose");
 			Assert.Equal(expected, edited);
 		}
 
@@ -172,7 +155,7 @@ namespace Mac.Tests
 		public void ViewpointAndDraggedRecordsBelongToTheScene()
 		{
 			clsProject p = Sample();
-			Run(Editor(p, 1).View.Window, "pick cmbViewpoint 1\ndrag ListCharAll 0 ListCharPresent 0\ndrag ListItemsPresent 0 ListItemsAll 0\nclose");
+			Driver.Run(Editor(p, 1).View.Window, "pick cmbViewpoint 1\ndrag ListCharAll 0 ListCharPresent 0\ndrag ListItemsPresent 0 ListItemsAll 0\nclose");
 			clsScene Sc = p.get_SceneByID(1);
 			Assert.Equal(2, Sc.ViewPointID);
 			Assert.Equal(new[] { true, true, false }, new[] { Sc.CharIDs.Contains(1), Sc.CharIDs.Contains(2), Sc.ItemIDs.Contains(1) });
@@ -196,7 +179,7 @@ namespace Mac.Tests
 			var open = new System.Collections.Generic.Dictionary<eRecord, Action> { [eRecord.eCharacter] = () => p.EditChar(1),
 				[eRecord.eLocation] = () => p.EditLoc(1), [eRecord.eItem] = () => p.EditItem(1), [eRecord.eChapter] = () => p.EditChapter(1) };
 			foreach (var k in open.Keys.Where(k => k != kind).Append(kind)) open[k]();
-			Run(NSApplication.SharedApplication.MainWindow, events);
+			Driver.Run(NSApplication.SharedApplication.MainWindow, events);
 			Assert.Equal(new object[] { title, saves, 3 }, new object[] { rec.Title, saved, pwc.WindowCount() });
 		}
 
@@ -213,7 +196,7 @@ namespace Mac.Tests
 			wc.ShowWindow(null);
 			string finished = "";
 			p.FinishedEditingEvent += (what, id) => finished = what + " " + id;
-			Run(wc.Window, events);
+			Driver.Run(wc.Window, events);
 			clsChapter ch = p.get_ChapterByID(1);
 			Assert.Equal(new[] { unused1, breakAndSection1, breakAndSection1, unused2 }, new[] { ch.Unused, ch.SuppressChapterBreak, ch.SectionStart, p.get_ChapterByID(2).Unused });
 			Assert.Equal(events.EndsWith("close"), ch.SuppressChapterTitle);

@@ -1,11 +1,6 @@
-using System;
-using System.IO;
 using System.Linq;
-using AppKit;
 using LibYW7;
 using yWriterMac;
-using Xunit;
-using G = LibLorbetoMac.modGlobals;
 
 namespace Mac.Tests
 {
@@ -28,31 +23,18 @@ namespace Mac.Tests
 			p.get_SceneByID(3).Status = 2;
 			p.get_ChapterByID(4).Unused = true;
 			p.cExports.CreateFromXML("<PROJECTEXPS><PROJECTEXP><ID>1</ID><Title><![CDATA[Part Two]]></Title><AKA><![CDATA[2;3]]></AKA></PROJECTEXP></PROJECTEXPS>");
-			p.FileWithPath = Path.Combine(Directory.CreateTempSubdirectory().FullName, "Novel.yw7");
-			Assert.True(p.CriticalSave());
-			return p;
+			return Driver.Saved(p);
 		}
 
 		static ProjectWindowController Window(clsProject p = null)
 		{
-			p ??= Project();
-			var pwc = G.GetWindowController("frmMain", "ProjectWindowController") as ProjectWindowController;
-			Assert.True(pwc.LoadProject(p.FileWithPath));
-			pwc.ShowWindow(null);
-			return pwc;
+			return Driver.OpenProject(p ?? Project());
 		}
 
 		// Types the events at the project window; returns what was shown, with files the code opened ("open: ...") included.
 		static string Run(ProjectWindowController pwc, string events)
 		{
-			var shown = new StringWriter();
-			TextWriter console = Console.Out;
-			NSApplication.Input = new StringReader(events.Replace("|", "\n"));
-			NSApplication.Output = shown;
-			Console.SetOut(shown);
-			try { NSApplication.SharedApplication.RunModalForWindow(pwc.Window); }
-			finally { Console.SetOut(console); }
-			return shown.ToString().Replace("\r", "");
+			return Driver.Run(pwc.Window, events.Replace("|", "\n"), console: true);
 		}
 
 		// The text of the last report the code opened, tags dropped.
@@ -218,9 +200,7 @@ namespace Mac.Tests
 			var wc = G.GetWindowController("frmPickChapters", "PickChapters") as PickChaptersWindowController;
 			var vc = wc.ContentViewController as PickChaptersViewController;
 			vc.Init(p, opts);
-			NSApplication.Input = new StringReader((picks + "|click cmdOk_Clicked:").Replace("|", "\n"));
-			NSApplication.Output = new StringWriter();
-			NSApplication.SharedApplication.RunModalForWindow(wc.Window);
+			Driver.Run(wc.Window, (picks + "|click cmdOk_Clicked:").Replace("|", "\n"));
 			Assert.Equal(new object[] { chIDs, vpID, tags, opts.colTags.Count(t => t == "") },
 				new object[] { string.Join(" ", opts.colPickedChIDs), opts.VPID, opts.Tags, 0 });
 		}

@@ -1,7 +1,4 @@
-using System.IO;
-using AppKit;
 using LibLorbetoMac;
-using Xunit;
 
 // The host stand-in is one application per process: its tests run one at a time.
 [assembly: CollectionBehavior(DisableTestParallelization = true)]
@@ -18,9 +15,7 @@ namespace Mac.Tests
 		[InlineData("", "")]
 		public void InputBoxReturnsTypedTextOrEmptyOnCancel(string events, string expected)
 		{
-			var shown = new StringWriter();
-			NSApplication.Input = new StringReader(events);
-			NSApplication.Output = shown;
+			var shown = Driver.Type(events);
 
 			string result = modGlobals.InputBox("Your name?", "Who", "default");
 

@@ -1,30 +1,18 @@
-using System;
 using System.Collections.Generic;
-using System.IO;
-using AppKit;
 using LibLorbetoMac;
-using Xunit;
 
 namespace Mac.Tests
 {
 	// 001's dialogs driven through the host stand-in with typed events.
 	public class LibraryDialogTests
 	{
-		static StringWriter Type(string events)
-		{
-			var shown = new StringWriter();
-			NSApplication.Input = new StringReader(events);
-			NSApplication.Output = shown;
-			return shown;
-		}
-
 		[Theory]
 		[InlineData("answer 1001", MsgBoxResult.Yes)]
 		[InlineData("answer 1000", MsgBoxResult.No)]
 		[InlineData("", MsgBoxResult.No)]
 		public void YesNoMessageBoxGivesTheAnswerTyped(string events, MsgBoxResult expected)
 		{
-			var shown = Type(events);
+			var shown = Driver.Type(events);
 			Assert.Equal(expected, modGlobals.MsgBox("Remove the scene?", "Remove", MsgBoxStyle.YesNo));
 			Assert.Contains("Remove the scene?", shown.ToString());
 		}
@@ -47,7 +35,7 @@ namespace Mac.Tests
 		{
 			modGlobals.cSettings.sSet("RegName", "");
 			modGlobals.cSettings.sSet("RegSer", "");
-			var shown = Type("set txtName Jane Writer\nset txtSerial ABCD-1234\nclick cmdOkay_Clicked\nanswer 1000\nshow\nclick cmdCancel_Clicked");
+			var shown = Driver.Type("set txtName Jane Writer\nset txtSerial ABCD-1234\nclick cmdOkay_Clicked\nanswer 1000\nshow\nclick cmdCancel_Clicked");
 			Register.Show("YW", "yWriter", null);
 			Assert.Contains("Invalid registration", shown.ToString());
 			Assert.Contains("txtName: Jane Writer", shown.ToString());
@@ -71,7 +59,7 @@ namespace Mac.Tests
 			using (var server = new UpdateServer.Server(folder))
 			{
 				modGlobals.cSettings.sSet("UpdateServer", server.BaseURL);
-				var shown = Type("show\nclick cmdCheckAgain\nclick cmdShowDetail\nshow\nclose");
+				var shown = Driver.Type("show\nclick cmdCheckAgain\nclick cmdShowDetail\nshow\nclose");
 				var wc = modGlobals.GetWindowController("frmUpdater") as frmUpdaterWindowController;
 				wc.ShowWindow(null);
 				Assert.Equal(expected, wc.CheckForUpdate(false, modGlobals.cWWW.GenVersionLink("App", false), modGlobals.cWWW.GenDetailsLink("App", false), "App.pkg", folder, "1.5.0", "App"));
@@ -90,7 +78,7 @@ namespace Mac.Tests
 			string before = modGlobals.cLog.CurrentLogFilename;
 			modGlobals.cLog.OverrideLogFilename(Path.Combine(Directory.CreateTempSubdirectory().FullName, "log.txt"));
 			modGlobals.cLog.AddAction("marker entry 42");
-			var shown = Type("show\nclose");
+			var shown = Driver.Type("show\nclose");
 			var wc = modGlobals.GetWindowController("LogViewer") as LogViewerWindowController;
 			NSApplication.SharedApplication.RunModalForWindow(wc.Window);
 			modGlobals.cLog.OverrideLogFilename(before);
@@ -105,7 +93,7 @@ namespace Mac.Tests
 		[InlineData("close", -1, 0)]
 		public void TimePickerGivesBackTheTimeSet(string events, int hour, int minute)
 		{
-			Type(events);
+			Driver.Type(events);
 			DateTime result = cGetTime.GetTime(new DateTime(2026, 3, 4, 9, 30, 0, DateTimeKind.Local), false, "Start");
 			if (hour < 0) Assert.Equal(new DateTime(0), result);
 			else Assert.Equal((hour, minute), (result.Hour, result.Minute));

@@ -1,8 +1,4 @@
-using System;
-using System.IO;
-using AppKit;
 using LibYW7;
-using Xunit;
 
 namespace Mac.Tests
 {
@@ -23,14 +19,7 @@ namespace Mac.Tests
 
 		string Run(string events)
 		{
-			Environment.SetEnvironmentVariable("XDG_DATA_HOME", Data);
-			Directory.CreateDirectory(Path.Combine(Data, "yWriterMac"));
-			File.WriteAllText(Path.Combine(Data, "yWriterMac", "yWriterMac.ini"), "[Settings]\nMacAlphaWarningShown=True\n");
-			var shown = new StringWriter();
-			NSApplication.Input = new StringReader(events);
-			NSApplication.Output = shown;
-			NSApplication.Main(new[] { File7 });
-			return shown.ToString();
+			return Driver.Start(Data, new StringReader(events), "", false, File7);
 		}
 
 		[Fact]

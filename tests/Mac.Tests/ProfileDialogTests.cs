@@ -1,10 +1,5 @@
-using System;
-using System.IO;
-using AppKit;
 using LibYW7;
 using yWriterMac;
-using Xunit;
-using G = LibLorbetoMac.modGlobals;
 
 namespace Mac.Tests
 {
@@ -18,21 +13,12 @@ namespace Mac.Tests
 			p.AddNewChapter();
 			p.AddNewChapter();
 			p.cExports.CreateFromXML("<PROJECTEXPS><PROJECTEXP><ID>1</ID><Title><![CDATA[Old]]></Title><AKA><![CDATA[1]]></AKA></PROJECTEXP></PROJECTEXPS>");
-			p.FileWithPath = Path.Combine(Directory.CreateTempSubdirectory().FullName, "Novel.yw7");
-			Assert.True(p.CriticalSave());
-			var pwc = G.GetWindowController("frmMain", "ProjectWindowController") as ProjectWindowController;
-			Assert.True(pwc.LoadProject(p.FileWithPath));
-			pwc.ShowWindow(null);
-			return pwc;
+			return Driver.OpenProject(Driver.Saved(p));
 		}
 
 		static string Run(ProjectWindowController pwc, string events)
 		{
-			var shown = new StringWriter();
-			NSApplication.Input = new StringReader(events.Replace("|", "\n"));
-			NSApplication.Output = shown;
-			NSApplication.SharedApplication.RunModalForWindow(pwc.Window);
-			return shown.ToString();
+			return Driver.Run(pwc.Window, events.Replace("|", "\n"));
 		}
 
 		[Fact]

@@ -1,12 +1,8 @@
-using System;
-using System.IO;
 using System.IO.Compression;
 using System.Linq;
 using System.Reflection;
 using System.Threading;
-using AppKit;
 using LibYW7;
-using Xunit;
 using yWriterMac;
 
 namespace Mac.Tests
@@ -21,7 +17,6 @@ namespace Mac.Tests
 
 		public ProjectWindowTests()
 		{
-			GC.KeepAlive(typeof(AppDelegate)); // loaded as the program is, so the storyboard finds its classes
 			clsProject P = LibYW7.modGlobals.SampleProject();
 			P.FileWithPath = File7;
 			P.AddMultipleChaptersToProject(2);
@@ -41,17 +36,7 @@ namespace Mac.Tests
 
 		string Run(string events)
 		{
-			Environment.SetEnvironmentVariable("XDG_DATA_HOME", Data);
-			Directory.CreateDirectory(Path.Combine(Data, "yWriterMac"));
-			File.WriteAllText(Path.Combine(Data, "yWriterMac", "yWriterMac.ini"), "[Settings]\nMacAlphaWarningShown=True\n");
-			var shown = new StringWriter();
-			TextWriter console = Console.Out;
-			Console.SetOut(shown);
-			NSApplication.Input = new Capturing(events, this);
-			NSApplication.Output = shown;
-			try { NSApplication.Main(new[] { File7 }); }
-			finally { Console.SetOut(console); }
-			return shown.ToString();
+			return Driver.Start(Data, new Capturing(events, this), "", true, File7);
 		}
 
 		// The rows of the last shown table named Table, as "ID:Title" from the rendered columns.

@@ -1,24 +1,11 @@
-using System.IO;
-using AppKit;
 using LibYW7;
 using yWriterMac;
-using Xunit;
-using G = LibLorbetoMac.modGlobals;
 
 namespace Mac.Tests
 {
 	// Characters, locations, items, notes, word counts and the list window, driven through the app's controllers.
 	public class RecordsAndCountsTests
 	{
-		static string Run(NSWindow w, string events)
-		{
-			var shown = new StringWriter();
-			NSApplication.Input = new StringReader(events);
-			NSApplication.Output = shown;
-			NSApplication.SharedApplication.RunModalForWindow(w);
-			return shown.ToString();
-		}
-
 		// The sample project (Edmund and Bob major viewpoints, 34 words) plus minor character 3 in scene 1.
 		static clsProject Sample()
 		{
@@ -45,14 +32,8 @@ namespace Mac.Tests
 		[InlineData("menu mnuWordUsageCount:\nshow", "Total words: 34 ")]
 		public void ProjectWindowJobs(string events, string expected)
 		{
-			string file = Path.Combine(Directory.CreateTempSubdirectory().FullName, "Sample Project.yw7");
-			clsProject p = Sample();
-			p.FileWithPath = file;
-			Assert.True(p.CriticalSave());
-			var pwc = G.GetWindowController("frmMain", "ProjectWindowController") as ProjectWindowController;
-			Assert.True(pwc.LoadProject(file));
-			pwc.ShowWindow(null);
-			Assert.Contains(expected, Run(pwc.Window, events).Replace("\r", ""));
+			var pwc = Driver.OpenProject(Driver.Saved(Sample(), "Sample Project"));
+			Assert.Contains(expected, Driver.Run(pwc.Window, events));
 		}
 
 		[Theory]
@@ -68,7 +49,7 @@ namespace Mac.Tests
 			p.get_CharByID(1).Major = false;
 			string edited = "";
 			p.DoEdit += (what, id) => edited = what + " " + id;
-			Run(ListWindow(p).View.Window, events);
+			Driver.Run(ListWindow(p).View.Window, events);
 			Assert.Equal(expected, edited);
 		}
 
@@ -76,7 +57,7 @@ namespace Mac.Tests
 		public void ListWindowDeleteGoesThroughTheProjectSoScenesDropTheID()
 		{
 			clsProject p = Sample();
-			Run(ListWindow(p).View.Window, "pick ListView 2\nclick cmdDelete\nclick cmdLocationList\npick ListView 0\nclick cmdDelete\n"
+			Driver.Run(ListWindow(p).View.Window, "pick ListView 2\nclick cmdDelete\nclick cmdLocationList\npick ListView 0\nclick cmdDelete\n"
 				+ "click cmdItemList\npick ListView 0\nclick cmdDelete");
 			Assert.Equal(new[] { 2, 0, 0 }, new[] { p.CharCount, p.LocationCount, p.ItemCount });
 			clsScene Sc = p.get_SceneByID(1);
@@ -87,7 +68,7 @@ namespace Mac.Tests
 		public void ListWindowRefusesToDeleteAViewpointCharacter()
 		{
 			clsProject p = Sample();
-			string shown = Run(ListWindow(p).View.Window, "pick ListView 1\nclick cmdDelete");
+			string shown = Driver.Run(ListWindow(p).View.Window, "pick ListView 1\nclick cmdDelete");
 			Assert.Contains("You can't delete viewpoint characters", shown);
 			Assert.Equal(3, p.CharCount);
 		}
@@ -100,7 +81,7 @@ namespace Mac.Tests
 			var lvc = ListWindow(Sample());
 			object printed = null;
 			lvc.PrintList += (s, e) => printed = s;
-			Run(lvc.View.Window, "click " + list + "\nclick cmdPrint\nclick cmdCancel_Clicked");
+			Driver.Run(lvc.View.Window, "click " + list + "\nclick cmdPrint\nclick cmdCancel_Clicked");
 			Assert.Equal(expected, printed);
 			Assert.False(lvc.View.Window.IsVisible);
 		}
@@ -114,7 +95,7 @@ namespace Mac.Tests
 			clsProject p = Sample();
 			var wc = G.GetWindowController("WordTarget");
 			(wc.ContentViewController as WordTargetViewController).Init(p);
-			Assert.Contains(expected, Run(wc.Window, events));
+			Assert.Contains(expected, Driver.Run(wc.Window, events));
 			Assert.Equal(new[] { start, target }, new[] { p.WordCountStart, p.WordTarget });
 		}
 
@@ -123,7 +104,7 @@ namespace Mac.Tests
 		{
 			var wc = G.GetWindowController("DailyProgress");
 			(wc.ContentViewController as DailyProgressViewController).FillForm(Sample());
-			string shown = Run(wc.Window, "answer 1001\nclick cmdResetCount\nshow\nanswer 1000\nclick cmdWipeLog\nshow\nanswer 1001\nclick cmdWipeLog\nshow");
+			string shown = Driver.Run(wc.Window, "answer 1001\nclick cmdResetCount\nshow\nanswer 1000\nclick cmdWipeLog\nshow\nanswer 1001\nclick cmdWipeLog\nshow");
 			Assert.Matches(@"ListProgress: 2 rows[^\n]*\n.*\n.*\| 34 \| 34 \| 34 \| 34\n.*\| 34 \| 0 \| 34 \| 0\n", shown.Replace("\r", ""));
 			Assert.Equal(2, System.Text.RegularExpressions.Regex.Matches(shown, "ListProgress: 2 rows").Count);
 			Assert.Contains("ListProgress: 0 rows", shown);
@@ -139,7 +120,7 @@ namespace Mac.Tests
 			var wc = G.GetWindowController("WordUsage");
 			var vc = wc.ContentViewController as WordUsageViewController;
 			vc.FillForm(usage, false);
-			string shown = Run(wc.Window, "click ListWords Count\nclick ListWords Count\nshow");
+			string shown = Driver.Run(wc.Window, "click ListWords Count\nclick ListWords Count\nshow");
 			Assert.Contains("Total words: " + p.Wordcount() + " ", shown);
 			Assert.Equal(2, vc.ListSource.LH[0].Count);
 		}
