@@ -283,6 +283,6 @@ Exitit:
    End Sub
 
    Private Sub Handle_DidSomething(ID As Integer)
-      RaiseEvent DidSomething(eDidWhat.Saved, eRecord.eChapter, ID)
+      RaiseEvent DidSomething(eDidWhat.Saved, eRecord.eLocation, ID)
    End Sub
 End Class

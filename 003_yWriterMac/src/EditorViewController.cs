@@ -332,6 +332,7 @@ namespace yWriterMac
         {
             this.cProject = ProjectClass;
             this.cProject.DidSomething += cProject_DidSomething;
+            this.cProject.Progress += cSceneBackups_Progress;
             this.SceneToForm(SceneClass);
         }
 
