@@ -10,21 +10,6 @@ Namespace Settings
 	End Module
 End Namespace
 
-Namespace SJExport
-	Friend Module modNamespace
-	End Module
-End Namespace
-
-Namespace SJString
-	Friend Module modNamespace
-	End Module
-End Namespace
-
-Namespace SJLatex
-	Public Module modLatex
-	End Module
-End Namespace
-
 Namespace Global.LibLorbetoReplace
 	Friend Module modNamespace
 	End Module

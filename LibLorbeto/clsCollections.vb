@@ -7,15 +7,13 @@ Public Class clsCollections
 	End Sub
 
 	''' <summary>
-	''' One unkeyed item per array entry, in array order; blank entries are kept.
+	''' One unkeyed item per non-blank array entry, in array order.
 	''' </summary>
 	Public Function ArrayToCollection(Arr() As String) As clsCollection(Of String)
 		Dim Result As New clsCollection(Of String)
-		If Arr IsNot Nothing Then
-			For Each s As String In Arr
-				Result.Add(s)
-			Next
-		End If
+		For Each s As String In Arr
+			If s.Trim <> "" Then Result.Add(s)
+		Next
 		Return Result
 	End Function
 

@@ -54,7 +54,6 @@ Public Class clsLog
 	End Sub
 
 	Public Sub AddAction(Ex As Exception, Method As MethodBase)
-		If Ex Is Nothing Then Exit Sub
 		AddEntry("Error in " & MethodName(Method) & ": " & Ex.Message & If(Ex.StackTrace Is Nothing, "", vbCrLf & Ex.StackTrace))
 	End Sub
 

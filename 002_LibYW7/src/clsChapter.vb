@@ -54,7 +54,7 @@ Public Class clsChapter
     ''' A used chapter of normal type: the one the exports write.
     ''' </summary>
     Public Function RegularChapter() As Boolean
-        Return Not Unused And Type = ChapterTypes.ChapterNormal
+        Return Not Unused And Type = ChapterOrSceneType.Normal
     End Function
 
     Public Event DidSomething(DidWhat As eDidWhat, ToWhat As eRecord, ID As Integer)

@@ -1078,8 +1078,8 @@ Public Class clsProject
 		
 		cChapter = cChapters.ChapterByID(ChapterID)
 		
-		For lngIDX = cChapter.SceneCount To 1 Step -1
-			SceneID = cChapter.SceneIDByIndex(lngIDX)
+		For lngIDX = 1 To cChapter.SceneCount
+			SceneID = cChapter.SceneIDByIndex(1)
 			
 			' Remove the scene unless if it is in the trash already
 			If ChapterID <> TrashID() Then
@@ -3367,7 +3367,7 @@ Public Class clsProject
 
 		xml = New System.Text.StringBuilder
 		For Each cChapter In Me.Chapters
-			If (Not cChapter.Unused) And (cChapter.Type = ChapterTypes.ChapterNormal) Or SaveUnused Then
+			If cChapter.RegularChapter Or SaveUnused Then
 				xml.AppendLine("")
 				xml.AppendLine("")
 				xml.AppendLine("[PB]")

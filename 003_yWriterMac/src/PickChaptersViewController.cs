@@ -712,7 +712,7 @@ namespace yWriterMac
 				}
 				FillSelectedIDs();
 			}
-			cOpt.Tags = txtTags.StringValue;
+			cOpt.colTags = modGlobals.cCol.ArrayToCollection(txtTags.StringValue.Split(" "));
 			if (cOpt.EnableVPFilter)
 				cOpt.VPID = cProject.Chars.CharByIndex((int)cmbViewPoint.SelectedIndex + 1).ID;
 			dialogResult = DialogResult.OK;

@@ -283,8 +283,6 @@ namespace yWriterMac
 			cProject.LatexSuppressChapterTitles = modGlobals.IsChecked(chkSuppressChapterTitles);
 			cProject.LatexSingleQuotes = modGlobals.IsChecked(chkConvertDoubleQuotes);
 
-			// This value is stored through cFields under the key "AppendToEbookPath", not through
-			// the AppendToEbookPath property that is read in DataToForm.
 			cProject.cFields.set_Str("AppendToEbookPath", txtAppendToEbookExportPath.StringValue);
 
 			int LastVersion = cProject.LoadedProjectVersion;

@@ -22,8 +22,11 @@ Public Module CompatStd
 		End Get
 	End Property
 
+	' Codes above 127 are read in code page 1252, as the runtime does on a Western system.
 	Public Function Chr(CharCode As Integer) As Char
-		Return ChrW(CharCode)
+		If CharCode < 128 Then Return ChrW(CharCode)
+		Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
+		Return Encoding.GetEncoding(1252).GetChars({CByte(CharCode)})(0)
 	End Function
 
 	Public Function Space(Number As Integer) As String

@@ -129,11 +129,7 @@ Public Class clsFile
 	End Function
 
 	Public Function Filesize(Filename As String) As Long
-		Try
-			Return If(File.Exists(Filename), New FileInfo(Filename).Length, 0)
-		Catch ex As Exception
-			Return 0
-		End Try
+		Return If(File.Exists(Filename), New FileInfo(Filename).Length, 0)
 	End Function
 
 	' True when the file is gone afterwards (a missing file counts as erased).

@@ -40,7 +40,6 @@ Public Class clsGenericBase(Of T As clsBase)
 	End Function
 
 	Private Function Prepared(Item As T) As Boolean
-		If Item Is Nothing Then Return False
 		If Item.ID <= 0 Then
 			Dim NewID As Integer = 0
 			For Each Existing As T In colObjects

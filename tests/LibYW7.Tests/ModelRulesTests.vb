@@ -32,7 +32,7 @@ Public Class ModelRulesTests
 		P.AddNewScene(Ch1)
 		P.RemoveChapterANDScenesByID(Ch1)
 		Assert.False(P.Chapters.IDUsed(Ch1))
-		Assert.Equal(3, P.TrashChapter.SceneCount)
+		Assert.Equal("1,2,3", Order(P, P.TrashID))
 		For i As Integer = 1 To 3
 			Assert.True(P.SceneByID(i).Unused)
 			Assert.Equal(P.TrashID, P.SceneByID(i).BelongsToChID)
