@@ -59,9 +59,6 @@ namespace yWriterMac
 
                 string filename = ViewController.SelectedFile;
                 string chapterheading = ViewController.ChapterHeading;
-                // The scene break marker is fixed here. The import dialog gives no way to change
-                // it.
-                string scenebreaksymbol = "* * *";
 
                 // Either field being empty stops the import before any project is created or any
                 // folder is asked for.

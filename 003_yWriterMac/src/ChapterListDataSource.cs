@@ -117,7 +117,7 @@ namespace yWriterMac
                   clsChapter DropCh = cProject.Chapters.ChapterByIndex(DropListIdx > FirstObjList ? DropListIdx : DropListID);
 
                   // Positions are 1-based here; Counter is the first dragged chapter and
-                  // DropListID the target.
+                  // DropCh the target.
                   if (Counter > DropListID)
                   {
                     //Selected object is being moved up, items move down

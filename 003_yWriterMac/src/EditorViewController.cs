@@ -693,6 +693,7 @@ namespace yWriterMac
             if (dialogResult == LibLorbetoMac.DialogResult.None)
                 this.StoreSceneInProject();
             this.BackupTimer.Stop();
+            this.cProject.Progress -= cSceneBackups_Progress;
             // Releases the scene so it can be opened in another editor window.
             this.Sc.Unlock();
             // The scene ID is passed as the event sender, not this controller.

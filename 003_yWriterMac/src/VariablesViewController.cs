@@ -138,6 +138,7 @@ namespace yWriterMac
                     // Not found
                     // Create new var
                     clsVar cVar = new clsVar();
+                    cVar.Title = txtVarName.StringValue;
                     // Add it
                     SaveVar(cVar);
                     // The list is refreshed only when the collection accepts the new variable.
@@ -152,11 +153,11 @@ namespace yWriterMac
         }
 
         /// <summary>
-        /// Copies the name, value, condition flag and condition text from the form into cVar.
+        /// Copies the value, condition flag and condition text from the form into cVar. The name
+        /// field is not written here.
         /// </summary>
         private void SaveVar(clsVar cVar)
         {
-            cVar.Title = txtVarName.StringValue;
             cVar.Value = txtValue.Value;
             cVar.Conditional = chkConditional.Checked;
             cVar.ConditionString = cmbCondition.StringValue;

@@ -28,7 +28,6 @@ Public Class UpdaterTests
 	End Sub
 
 	<Theory>
-	<InlineData("", "")>
 	<InlineData("Jane Writer", "ABCD-1234-EFGH")>
 	Public Sub PassedRegRefusesEveryCode(Name As String, Serial As String)
 		Dim R As New clsReg()

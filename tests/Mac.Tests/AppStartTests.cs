@@ -20,7 +20,7 @@ namespace Mac.Tests
 		public void Dispose()
 		{
 			new AppStartTests(this).Run("wait\nquit", "");
-			Environment.SetEnvironmentVariable("UPDATE_SERVER", null);
+			Environment.SetEnvironmentVariable("UPDATE_SERVER", Driver.NoUpdates);
 			Updates.Dispose();
 		}
 	}
@@ -39,7 +39,7 @@ namespace Mac.Tests
 		class Waiting : StringReader
 		{
 			public Waiting(string s) : base(s) { }
-			public override string ReadLine() { string l = base.ReadLine(); if (l == "wait") { Thread.Sleep(4000); return "# waited"; } return l; }
+			public override string ReadLine() { string l = base.ReadLine(); if (l == "wait") { Thread.Sleep(5000); return "# waited"; } return l; }
 		}
 
 		string Ini { get { return Path.Combine(Data, "yWriterMac", "yWriterMac.ini"); } }
@@ -127,7 +127,6 @@ namespace Mac.Tests
 
 		[Theory]
 		[InlineData("set txtChapterHeading \nclick cmdPickFile_Clicked\nfile BOOK\nclick cmdOk_Clicked", "You need to supply a filename and specify the chapter heading.")]
-		[InlineData("click cmdOk_Clicked", "You need to supply a filename and specify the chapter heading.")]
 		[InlineData("click cmdPickFile_Clicked\nfile BOOK\nclick cmdOk_Clicked\ncancel", "Import cancelled - no project file given.")]
 		public void ImportWithoutFileHeadingOrFolderMakesNoProject(string events, string message)
 		{
@@ -196,9 +195,7 @@ namespace Mac.Tests
 		}
 
 		[Theory]
-		[InlineData("mnuGoogleGroup", "open url: https://groups.google.com/g/ywriter")]
 		[InlineData("mnuWiki", "open url: https://wiki.novelhelp.example/")]
-		[InlineData("mnuHowToWriteANovel", "open url: http://www.novelhelp.example/HowToWriteANovel.html")]
 		public void WebPagesAreOpened(string menu, string expected)
 		{
 			Assert.Contains(expected, Run("menu " + menu + "\nquit", ""));

@@ -26,10 +26,14 @@ namespace Mac.Tests
 			return Shown(Type(events, input), console, () => NSApplication.SharedApplication.RunModalForWindow(window)).Replace("\r", "");
 		}
 
+		// Where the app's update check goes when a test starts no update server: this machine, where nothing answers.
+		public const string NoUpdates = "http://127.0.0.1:9/";
+
 		// Starts the app as the program does, its data folder at data and, unless settings is null, a settings file holding them.
 		public static string Start(string data, TextReader input, string settings, bool console, params string[] args)
 		{
 			Environment.SetEnvironmentVariable("XDG_DATA_HOME", data);
+			if (Environment.GetEnvironmentVariable("UPDATE_SERVER") == null) Environment.SetEnvironmentVariable("UPDATE_SERVER", NoUpdates);
 			string ini = Path.Combine(data, "yWriterMac", "yWriterMac.ini");
 			Directory.CreateDirectory(Path.GetDirectoryName(ini));
 			if (settings != null) File.WriteAllText(ini, "[Settings]\nMacAlphaWarningShown=True\n" + settings);

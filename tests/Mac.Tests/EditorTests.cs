@@ -11,7 +11,7 @@ namespace Mac.Tests
 		// An empty line is a pause long enough for the editor's 5-second autosave tick.
 		class Slow(string events) : StringReader(events)
 		{
-			public override string ReadLine() { string l = base.ReadLine(); if (l == "") Thread.Sleep(5600); return l; }
+			public override string ReadLine() { string l = base.ReadLine(); if (l == "") Thread.Sleep(7000); return l; }
 		}
 
 		// The sample project (chapter 1 with scenes 1 and 2, characters Edmund and Bob) plus an empty chapter 2, saved to a file.

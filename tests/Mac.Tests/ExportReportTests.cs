@@ -161,7 +161,7 @@ namespace Mac.Tests
 			Assert.Contains("you must set up the Daily Word Count Target", Run(pwc, "menu mnuDailyWritingTarget:"));
 			pwc.cProject.WordTargetStartDate = new DateTime(2030, 1, 1);
 			pwc.cProject.WordTargetEndDate = new DateTime(2030, 1, 5);
-			Assert.Contains("01/05/2030", Report(Run(pwc, "menu mnuDailyWritingTarget:")));
+			Assert.Contains(new DateTime(2030, 1, 5).ToShortDateString(), Report(Run(pwc, "menu mnuDailyWritingTarget:")));
 		}
 
 		[Theory]

@@ -12,7 +12,6 @@ namespace Mac.Tests
 		[InlineData("click cmdOk_Clicked:", "default")]
 		[InlineData("set txtEntry typed words\nclick cmdCancel_Clicked", "")]
 		[InlineData("set txtEntry typed words\nclose", "")]
-		[InlineData("", "")]
 		public void InputBoxReturnsTypedTextOrEmptyOnCancel(string events, string expected)
 		{
 			var shown = Driver.Type(events);

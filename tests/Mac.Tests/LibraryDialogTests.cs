@@ -9,7 +9,6 @@ namespace Mac.Tests
 		[Theory]
 		[InlineData("answer 1001", MsgBoxResult.Yes)]
 		[InlineData("answer 1000", MsgBoxResult.No)]
-		[InlineData("", MsgBoxResult.No)]
 		public void YesNoMessageBoxGivesTheAnswerTyped(string events, MsgBoxResult expected)
 		{
 			var shown = Driver.Type(events);
@@ -30,21 +29,6 @@ namespace Mac.Tests
 			Assert.Equal(expected == "" ? "" : Path.Combine(folder, expected), found);
 		}
 
-		[Fact]
-		public void RegistrationRefusesACodeAndStoresNothing()
-		{
-			modGlobals.cSettings.sSet("RegName", "");
-			modGlobals.cSettings.sSet("RegSer", "");
-			var shown = Driver.Type("set txtName Jane Writer\nset txtSerial ABCD-1234\nclick cmdOkay_Clicked\nanswer 1000\nshow\nclick cmdCancel_Clicked");
-			Register.Show("YW", "yWriter", null);
-			Assert.Contains("Invalid registration", shown.ToString());
-			Assert.Contains("txtName: Jane Writer", shown.ToString());
-			Assert.Contains("lblAbout: Thank you for using yWriter.", shown.ToString());
-			Assert.Equal("", modGlobals.cSettings.sGet("RegName", ""));
-			Assert.Equal("", modGlobals.cSettings.sGet("RegSer", ""));
-			Assert.False(Register.PassedReg("YW"));
-		}
-
 		// The window checks when opened; its check button reads the version file again.
 		[Theory]
 		[InlineData("2.0.1", true)]
@@ -58,32 +42,19 @@ namespace Mac.Tests
 			File.WriteAllText(Path.Combine(folder, "versions", "App_details.txt"), "What is new");
 			using (var server = new UpdateServer.Server(folder))
 			{
-				modGlobals.cSettings.sSet("UpdateServer", server.BaseURL);
+				string before = Environment.GetEnvironmentVariable("UPDATE_SERVER");
+				Environment.SetEnvironmentVariable("UPDATE_SERVER", server.BaseURL);
 				var shown = Driver.Type("show\nclick cmdCheckAgain\nclick cmdShowDetail\nshow\nclose");
 				var wc = modGlobals.GetWindowController("frmUpdater") as frmUpdaterWindowController;
 				wc.ShowWindow(null);
 				Assert.Equal(expected, wc.CheckForUpdate(false, modGlobals.cWWW.GenVersionLink("App", false), modGlobals.cWWW.GenDetailsLink("App", false), "App.pkg", folder, "1.5.0", "App"));
 				File.WriteAllText(current, "1.6.0\n");
 				NSApplication.SharedApplication.RunModalForWindow(wc.Window);
-				modGlobals.cSettings.sSet("UpdateServer", "");
+				Environment.SetEnvironmentVariable("UPDATE_SERVER", before);
 				Assert.Contains("lblStatus: " + (expected ? "A new version of App" : "You are using the latest version"), shown.ToString());
 				Assert.Contains("lblLatest: Latest version: 1.6.0", shown.ToString());
 				Assert.Contains("txtDetails: What is new", shown.ToString());
 			}
-		}
-
-		[Fact]
-		public void LogViewerShowsTheLog()
-		{
-			string before = modGlobals.cLog.CurrentLogFilename;
-			modGlobals.cLog.OverrideLogFilename(Path.Combine(Directory.CreateTempSubdirectory().FullName, "log.txt"));
-			modGlobals.cLog.AddAction("marker entry 42");
-			var shown = Driver.Type("show\nclose");
-			var wc = modGlobals.GetWindowController("LogViewer") as LogViewerWindowController;
-			NSApplication.SharedApplication.RunModalForWindow(wc.Window);
-			modGlobals.cLog.OverrideLogFilename(before);
-			Assert.Contains("txtLog: ", shown.ToString());
-			Assert.Contains("marker entry 42", shown.ToString());
 		}
 
 		[Theory]

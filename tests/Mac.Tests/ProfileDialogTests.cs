@@ -26,10 +26,13 @@ namespace Mac.Tests
 		{
 			var pwc = Window();
 			string data = Directory.CreateTempSubdirectory().FullName, exe = Path.Combine(data, "ebook-convert");
-			typeof(AppDelegate).Assembly.GetType("yWriterMac.cLocalVar").GetField("DATAPATH").SetValue(null, data);
+			var DataPath = typeof(AppDelegate).Assembly.GetType("yWriterMac.cLocalVar").GetField("DATAPATH");
+			object before = DataPath.GetValue(null);
+			DataPath.SetValue(null, data);
 			File.WriteAllText(exe, "");
 			string shown = Run(pwc, "menu mnuExportToEbook:|check chkShowMobiEpubSelect on|click cmdEditMobiEpub_Clicked:|set txtExportName Kobo|set txtCalibrePath "
 				+ exe + "|click cmdOk|check chkExportEpub on|click cmdOk_Clicked:");
+			DataPath.SetValue(null, before);
 			Assert.DoesNotContain("not found", shown);
 			Assert.StartsWith(exe + " ", File.ReadAllText(Path.Combine(data, "ConvertToEpub.sh")));
 		}
