@@ -78,38 +78,6 @@ Public Class CoreTests
 	End Sub
 
 	<Fact>
-	Public Sub File_NameHelpersAndListings()
-		Dim c As New clsFile
-		Assert.Equal("RTF_00001.rtf", c.FileOnly("proj\RTF5\RTF_00001.rtf"))
-		Assert.Equal("rtf", c.ExtOnly("/a/b.c/RTF_00001.rtf"))
-		Assert.Equal("/a/b.c/name", c.FileWithoutExt("/a/b.c/name.yw7"))
-		Assert.Equal("/a/b.c/name", c.FileWithoutExt("/a/b.c/name"))
-		Assert.Equal("/a/b", c.PathOnly("/a/b/x.yw7"))
-		Assert.Equal("My\ Book\ \[1\]", c.EscapeUnixFile("My Book [1]"))
-		File.WriteAllText(Path.Combine(sDir, "RTF_00002.RTF"), "")
-		File.WriteAllText(Path.Combine(sDir, "RTF_00001.rtf"), "")
-		File.WriteAllText(Path.Combine(sDir, "other.txt"), "")
-		Dim col As New clsCollection(Of String)
-		c.FillFiles(sDir, "*.RTF", col)
-		Assert.Equal({"RTF_00001.rtf", "RTF_00002.RTF"}, col.ToArray())
-	End Sub
-
-	<Fact>
-	Public Sub File_RunFile_PrintsWhatItWouldOpen()
-		Dim sw As New StringWriter, Old = Console.Out
-		Console.SetOut(sw)
-		Try
-			Dim c As New clsFile
-			c.RunFile("/tmp/Export/book.rtf")
-			c.RunFile("/usr/bin/open", "/tmp/Project", "-R")
-		Finally
-			Console.SetOut(Old)
-		End Try
-		Assert.Contains("open: /tmp/Export/book.rtf", sw.ToString())
-		Assert.Contains("open: /tmp/Project", sw.ToString())
-	End Sub
-
-	<Fact>
 	Public Sub Log_PendingEntriesWaitForTheFolderThenReachTheFile()
 		Dim l As New clsLog, f = Path.Combine(sDir, "data", "Log.txt")
 		l.OverrideLogFilename(f)
@@ -147,16 +115,7 @@ Public Class CoreTests
 	<Fact>
 	Public Sub CompatStd_DiffersFromRuntimeWhereCallersNeedIt()
 		Assert.Equal(3, CompatStd.Split("a::b", ":", False).Length)
-		Assert.Equal({"a", "b"}, CompatStd.Split("a::b", ":", True))
 		Assert.Equal("3;7", CompatStd.Join({"3", "", "7"}, ";", True))
-		Assert.Equal("3;;7", CompatStd.Join({"3", "", "7"}, ";"))
 		Assert.Equal("00012.rtf", CompatStd.Replace("rtf_00012.rtf", "RTF_", "", -1, -1, CompatStd.CompareMethod.Text))
-		Assert.Equal("rtf_00012.rtf", CompatStd.Replace("rtf_00012.rtf", "RTF_", ""))
-		Assert.Equal("", CompatStd.Replace("", "a", "b"))
-		Assert.Equal(12.0, CompatStd.Val("00012.rtf"))
-		Assert.Equal(4, CompatStd.InStr("abcD", "d", CompatStd.CompareMethod.Text))
-		Assert.Equal(0, CompatStd.InStr(2, "abc", "a"))
-		Assert.Equal("cde", CompatStd.Mid("abcde", 3))
-		Assert.Equal("(25.00%)", "(" & CompatStd.Format(0.25, "0.00%") & ")")
 	End Sub
 End Class

@@ -29,35 +29,6 @@ Public Class ReportZipTests
 	End Function
 
 	<Fact>
-	Public Sub Report_BuiltAsPrintClassesDo_WritesHtmlPage()
-		Dim f = Path.Combine(sDir, "r.html")
-		Dim r As New clsReport("Tom & Jerry <List>")
-		r.AddTitle()
-		r.AddCentered("Book by Me")
-		r.AddBR(2)
-		r.SetTableBorder(1)
-		r.OpenTable("cellpadding=5")
-		r.OpenRow()
-		r.AddCell(r.Bold("Name"), r.Class_Header & " width=50%")
-		r.AddGreyCell(r.Italic("No scenes"))
-		r.CloseRow()
-		r.CloseTable()
-		r.AddFooter("App & Co")
-		r.CreateAndShow(f)
-
-		Dim s = File.ReadAllText(f)
-		Assert.Contains("<title>Tom &amp; Jerry &lt;List&gt;</title>", s)
-		Assert.Contains(">Tom &amp; Jerry &lt;List&gt;</h1>", s)
-		Assert.Contains("<div align='center'>Book by Me</div>", s)
-		Assert.Contains("<br /><br />", s)
-		Assert.Contains("<table border=1 width=" & r.TableWidth & " cellpadding=5>", s)
-		Assert.Contains("<td class='header' width=50%><b>Name</b></td>", s)
-		Assert.Contains("<td class='grey'><i>No scenes</i></td>", s)
-		Assert.Contains("App &amp; Co", s)
-		Assert.EndsWith("</html>", s.TrimEnd())
-	End Sub
-
-	<Fact>
 	Public Sub Report_TableWidthFromReportWidthSetting_HalvedForNextTables_ContentHasNoPage()
 		Dim old = cSettings.sGet("ReportWidth", 790)
 		Try

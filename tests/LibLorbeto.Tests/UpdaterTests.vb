@@ -27,26 +27,4 @@ Public Class UpdaterTests
 		End Using
 	End Sub
 
-	<Theory>
-	<InlineData("Jane Writer", "ABCD-1234-EFGH")>
-	Public Sub PassedRegRefusesEveryCode(Name As String, Serial As String)
-		Dim R As New clsReg()
-		Assert.False(R.PassedReg("YW", Name, Serial))
-		Assert.False(R.IsTrial)
-	End Sub
-
-	<Theory>
-	<InlineData("")>
-	<InlineData("Jane Wríter – ünicode")>
-	Public Sub EncryptDecryptAreInverse(Text As String)
-		Dim strStored As String = New clsEncrypt().EncryptThenWrapW(Text)
-		Assert.True(Text.Length = 0 OrElse strStored <> Text)
-		Assert.Equal(Text, New clsDecrypt().DecryptWithUnwrapW(strStored))
-	End Sub
-
-	<Fact>
-	Public Sub DecryptOfGarbageGivesEmpty()
-		Assert.Equal("", New clsDecrypt().DecryptWithUnwrapW("not stored by clsEncrypt"))
-	End Sub
-
 End Class

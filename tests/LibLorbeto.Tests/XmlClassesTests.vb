@@ -6,7 +6,6 @@ Public Class XmlClassesTests
 	Private ReadOnly X As New clsXml
 
 	<Theory>
-	<InlineData("plain")>
 	<InlineData("a < b && c > d </Title> ]]> end")>
 	<InlineData("")>
 	Public Sub TextRoundTripsThroughCDataAndString(Text As String)

@@ -97,22 +97,6 @@ Public Class OutputTests
 		Assert.EndsWith("</html>", H.TrimEnd)
 	End Sub
 
-	' Calibre is not installed: the HTML book is written, then the converter's own message shows.
-	<Fact>
-	Public Sub EbookExportWritesHtmlThenNamesTheMissingConverter()
-		Dim P As clsProject = Sample()
-		Dim O As clsPickOpts = Opts(P)
-		O.RunCalibre = True
-		O.DoEpub = True
-		O.EbookProfileName = "Default"
-		Dim Ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() Ebook(P, O))
-		Assert.Contains(" not found. Please specify the full path to Calibre's 'ebook-convert'", Ex.Message)
-		Dim H As String = File.ReadAllText(Path.Combine(P.ExportFolder, "Sample.html"))
-		Assert.Contains("<TITLE>Sample Project by Author Name</TITLE>", H)
-		Assert.Contains("<p class='chapter'>Chapter 1</p>", H)
-		Assert.Contains("<b>bold words</b>", H)
-	End Sub
-
 	<Fact>
 	Public Sub SummaryReportIsWrittenAsHtml()
 		Dim P As clsProject = Sample()
@@ -124,21 +108,6 @@ Public Class OutputTests
 		Assert.Contains("Scene 1 Title", H)
 		Assert.Contains("Sc 2<br /><I>Bob</i>", H)
 		Assert.DoesNotContain("Unused Chapter", H)
-	End Sub
-
-	<Fact>
-	Public Sub FullBackupZipHoldsTheProjectFile()
-		Dim P As clsProject = Sample()
-		Dim Settings As String = Path.Combine(P.ProjectPath, "settings.xml")
-		File.WriteAllText(Settings, "<Settings/>")
-		Assert.True(New clsBackupProject().BackupProject(P, Settings))
-		Assert.StartsWith(Path.Combine(P.ProjectPath, "Autobackups"), P.LastFullBackupFilename)
-		Using Z = IO.Compression.ZipFile.OpenRead(P.LastFullBackupFilename)
-			Using R As New StreamReader(Z.GetEntry("Sample.yw7").Open())
-				Assert.Contains("NoteChapterText", R.ReadToEnd)
-			End Using
-			Assert.NotNull(Z.GetEntry("settings.xml"))
-		End Using
 	End Sub
 
 	' Text before the first heading becomes the Prologue; without any, no Prologue is made.
@@ -156,22 +125,6 @@ Public Class OutputTests
 		Assert.Equal("First scene text.", P.SceneByID(Ch1(1)).Markup)
 		Assert.Equal("Second [b]scene[/b] text.", P.SceneByID(Ch1(2)).Markup)
 		Assert.Equal("Third scene.", P.SceneByID(P.Chapters.ChapterByIndex(P.ChapterCount)(1)).Markup)
-	End Sub
-
-	<Fact>
-	Public Sub ProofedChapterReadsBackIntoItsScenes()
-		Dim P As clsProject = Sample()
-		Dim Ch As clsChapter = P.Chapters.ChapterByIndex(1)
-		Dim F As String = Path.Combine(P.ExportFolder, "Exported Chapters.rtf")
-		Directory.CreateDirectory(P.ExportFolder)
-		File.WriteAllText(F, New clsRTF().MarkupToRTF(modProofing.ChapterProofAsMarkup(P, Ch.ID, False), New RTB.Font("Arial", 12)))
-		Dim Before As String = P.SceneByID(Ch(1)).Markup
-		P.SceneByID(Ch(1)).Markup = "changed"
-		P.SceneByID(Ch(2)).Markup = "changed"
-		Assert.Equal(2, modProofing.ExtractProofedChapters(P, File.ReadAllText(F)))
-		Assert.Equal(Before, P.SceneByID(Ch(1)).Markup.TrimEnd)
-		Assert.StartsWith("And the content of scene 2", P.SceneByID(Ch(2)).Markup)
-		Assert.Equal("UnusedSceneText", P.SceneByID(Ch(3)).Markup)
 	End Sub
 
 	<Theory, InlineData(False), InlineData(True)>

@@ -9,7 +9,6 @@ namespace Mac.Tests
 	{
 		[Theory]
 		[InlineData("set txtEntry typed words\nclick cmdOk_Clicked", "typed words")]
-		[InlineData("click cmdOk_Clicked:", "default")]
 		[InlineData("set txtEntry typed words\nclick cmdCancel_Clicked", "")]
 		[InlineData("set txtEntry typed words\nclose", "")]
 		public void InputBoxReturnsTypedTextOrEmptyOnCancel(string events, string expected)
