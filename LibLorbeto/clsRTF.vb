@@ -9,22 +9,22 @@ Public Class clsRTF
 	Public DebugPath As String = ""
 
 	Private Shared ReadOnly MarkupTags As String() = {"b", "/b", "i", "/i", "u", "/u", "s", "/s", "c", "/c", "l", "/l", "r", "/r", "h", "/h", "h1", "/h1", "pb"}
-	Private Const TAG As Char = ChrW(0)
+	Private Const TagMarker As Char = ChrW(0)
 
-	' RTF reader state
-	Private Structure RState
-		Dim B, I, U, S, Skip As Boolean
-		Dim Fs, Uc As Integer
-		Dim Al As String
+	' Formatting in force in an RTF group, saved when a group opens and restored when it closes.
+	Private Structure RTFGroupState
+		Dim Bold, Italic, Underline, Strike, SkipDestination As Boolean
+		Dim FontSize, UnicodeFallbackCount As Integer
+		Dim Alignment As String
 	End Structure
-	Private mvarPlain As Boolean
-	Private mvarBase As Integer
-	Private mvarE As RState
-	Private mvarH As Integer
-	Private mvarPara As StringBuilder
-	Private mvarParas As List(Of String())
-	Private mvarBytes As List(Of Byte)
-	Private mvarEnc As Encoding
+	Private mvarPlainText As Boolean
+	Private mvarBaseFontSize As Integer
+	Private mvarWrittenState As RTFGroupState
+	Private mvarWrittenHeadingLevel As Integer
+	Private mvarParagraph As StringBuilder
+	Private mvarParagraphs As List(Of String())
+	Private mvarPendingBytes As List(Of Byte)
+	Private mvarEncoding As Encoding
 
 	Shared Sub New()
 		Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
@@ -34,48 +34,48 @@ Public Class clsRTF
 	End Sub
 
 #Region "Markup"
-	' Paragraphs of markup, each split into text and tags (a tag is TAG & name, e.g. TAG & "/b").
+	' Paragraphs of markup, each split into text and tags (a tag is TagMarker & name, e.g. TagMarker & "/b").
 	Private Function Paragraphs(Markup As String) As List(Of List(Of String))
-		Dim res As New List(Of List(Of String))
-		For Each Line As String In If(Markup, "").Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Split(ControlChars.Lf)
-			Dim toks As New List(Of String)
-			Dim sb As New StringBuilder
-			Dim i As Integer = 0
-			While i < Line.Length
-				If Line(i) = "["c Then
-					Dim j As Integer = Line.IndexOf("]"c, i)
-					If j > i AndAlso j - i <= 4 Then
-						Dim t As String = Line.Substring(i + 1, j - i - 1).ToLower
-						If MarkupTags.Contains(t) Then
-							If sb.Length > 0 Then toks.Add(sb.ToString) : sb.Clear()
-							toks.Add(TAG & t)
-							i = j + 1
+		Dim colParagraphs As New List(Of List(Of String))
+		For Each strLine As String In If(Markup, "").Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Split(ControlChars.Lf)
+			Dim colTokens As New List(Of String)
+			Dim strText As New StringBuilder
+			Dim intPosition As Integer = 0
+			While intPosition < strLine.Length
+				If strLine(intPosition) = "["c Then
+					Dim intClose As Integer = strLine.IndexOf("]"c, intPosition)
+					If intClose > intPosition AndAlso intClose - intPosition <= 4 Then
+						Dim strTag As String = strLine.Substring(intPosition + 1, intClose - intPosition - 1).ToLower
+						If MarkupTags.Contains(strTag) Then
+							If strText.Length > 0 Then colTokens.Add(strText.ToString) : strText.Clear()
+							colTokens.Add(TagMarker & strTag)
+							intPosition = intClose + 1
 							Continue While
 						End If
 					End If
 				End If
-				sb.Append(Line(i))
-				i += 1
+				strText.Append(strLine(intPosition))
+				intPosition += 1
 			End While
-			If sb.Length > 0 Then toks.Add(sb.ToString)
-			res.Add(toks)
+			If strText.Length > 0 Then colTokens.Add(strText.ToString)
+			colParagraphs.Add(colTokens)
 		Next
-		Return res
+		Return colParagraphs
 	End Function
 
 	' The alignment of a paragraph is the one in force at its first text (or at its end when it has
-	' none); State carries the open alignment code from paragraph to paragraph.
-	Private Function ParaAlign(Toks As List(Of String), ByRef State As String) As String
-		Dim res As String = Nothing
-		For Each t As String In Toks
-			Select Case t
-				Case TAG & "c", TAG & "l", TAG & "r" : State = t.Substring(1)
-				Case TAG & "/c", TAG & "/l", TAG & "/r" : State = ""
+	' none); strOpenAlignment carries the open alignment code from paragraph to paragraph.
+	Private Function ParagraphAlignment(colTokens As List(Of String), ByRef strOpenAlignment As String) As String
+		Dim strAlignment As String = Nothing
+		For Each strToken As String In colTokens
+			Select Case strToken
+				Case TagMarker & "c", TagMarker & "l", TagMarker & "r" : strOpenAlignment = strToken.Substring(1)
+				Case TagMarker & "/c", TagMarker & "/l", TagMarker & "/r" : strOpenAlignment = ""
 				Case Else
-					If res Is Nothing AndAlso (t(0) <> TAG OrElse t = TAG & "pb") Then res = State
+					If strAlignment Is Nothing AndAlso (strToken(0) <> TagMarker OrElse strToken = TagMarker & "pb") Then strAlignment = strOpenAlignment
 			End Select
 		Next
-		Return If(res, State)
+		Return If(strAlignment, strOpenAlignment)
 	End Function
 
 	' Plain text of markup: the formatting codes are removed.
@@ -87,42 +87,42 @@ Public Class clsRTF
 
 #Region "Markup to RTF"
 	' RTF document for markup, in the given base font. The RTF is pure ASCII (anything else is
-	' written as \uN?). Flag: passed by 001's editor (False); not read.
+	' written as \uN?). Flag is not read.
 	Public Function MarkupToRTF(Markup As String, Optional Font As RTB.Font = Nothing, Optional Flag As Boolean = True) As String
 		Try
-			Dim sName As String = "Times New Roman"
-			Dim fs As Integer = 24
+			Dim strFontName As String = "Times New Roman"
+			Dim intHalfPoints As Integer = 24
 			If Font IsNot Nothing Then
-				If Not String.IsNullOrEmpty(Font.Name) Then sName = Font.Name
-				If Font.Size > 0 Then fs = CInt(Font.Size * 2)
+				If Not String.IsNullOrEmpty(Font.Name) Then strFontName = Font.Name
+				If Font.Size > 0 Then intHalfPoints = CInt(Font.Size * 2)
 			End If
-			Dim sb As New StringBuilder
-			sb.Append("{\rtf1\ansi\ansicpg1252\deff0\uc1{\fonttbl{\f0\fnil\fcharset0 " & RtfEscape(sName) & ";}}" & vbCrLf)
-			sb.Append("\pard\plain\f0\fs" & fs & " ")
-			Dim Words As New Dictionary(Of String, String) From {
+			Dim strRTF As New StringBuilder
+			strRTF.Append("{\rtf1\ansi\ansicpg1252\deff0\uc1{\fonttbl{\f0\fnil\fcharset0 " & RtfEscape(strFontName) & ";}}" & vbCrLf)
+			strRTF.Append("\pard\plain\f0\fs" & intHalfPoints & " ")
+			Dim colRTFCodes As New Dictionary(Of String, String) From {
 				{"b", "\b "}, {"/b", "\b0 "}, {"i", "\i "}, {"/i", "\i0 "}, {"u", "\ul "}, {"/u", "\ulnone "},
 				{"s", "\strike "}, {"/s", "\strike0 "}, {"pb", "\page "},
-				{"h1", "\fs" & fs * 2 & " "}, {"h", "\fs" & (fs * 3 + 1) \ 2 & " "}, {"/h1", "\fs" & fs & " "}, {"/h", "\fs" & fs & " "}}
-			Dim Paras As List(Of List(Of String)) = Paragraphs(Markup)
-			Dim State As String = ""
-			Dim LastAlign As String = ""
-			For p As Integer = 0 To Paras.Count - 1
-				Dim Align As String = ParaAlign(Paras(p), State)
-				If Align <> LastAlign Then
-					sb.Append("\pard" & If(Align = "", "", "\q" & Align) & " ")
-					LastAlign = Align
+				{"h1", "\fs" & intHalfPoints * 2 & " "}, {"h", "\fs" & (intHalfPoints * 3 + 1) \ 2 & " "}, {"/h1", "\fs" & intHalfPoints & " "}, {"/h", "\fs" & intHalfPoints & " "}}
+			Dim colParagraphs As List(Of List(Of String)) = Paragraphs(Markup)
+			Dim strOpenAlignment As String = ""
+			Dim strLastAlignment As String = ""
+			For intParagraph As Integer = 0 To colParagraphs.Count - 1
+				Dim strAlignment As String = ParagraphAlignment(colParagraphs(intParagraph), strOpenAlignment)
+				If strAlignment <> strLastAlignment Then
+					strRTF.Append("\pard" & If(strAlignment = "", "", "\q" & strAlignment) & " ")
+					strLastAlignment = strAlignment
 				End If
-				For Each t As String In Paras(p)
-					If t(0) <> TAG Then
-						sb.Append(RtfEscape(t))
-					ElseIf Words.ContainsKey(t.Substring(1)) Then
-						sb.Append(Words(t.Substring(1)))
+				For Each strToken As String In colParagraphs(intParagraph)
+					If strToken(0) <> TagMarker Then
+						strRTF.Append(RtfEscape(strToken))
+					ElseIf colRTFCodes.ContainsKey(strToken.Substring(1)) Then
+						strRTF.Append(colRTFCodes(strToken.Substring(1)))
 					End If
 				Next
-				If p < Paras.Count - 1 Then sb.Append("\par" & vbCrLf)
+				If intParagraph < colParagraphs.Count - 1 Then strRTF.Append("\par" & vbCrLf)
 			Next
-			sb.Append("}")
-			Return sb.ToString
+			strRTF.Append("}")
+			Return strRTF.ToString
 		Catch ex As Exception
 			Globals.modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
 			Throw
@@ -130,26 +130,26 @@ Public Class clsRTF
 	End Function
 
 	Private Function RtfEscape(Text As String) As String
-		Dim sb As New StringBuilder
-		For Each c As Char In Text
-			Dim n As Integer = AscW(c)
-			Select Case c
-				Case "\"c, "{"c, "}"c : sb.Append("\" & c)
-				Case ControlChars.Tab : sb.Append("\tab ")
+		Dim strEscaped As New StringBuilder
+		For Each chrCharacter As Char In Text
+			Dim intCode As Integer = AscW(chrCharacter)
+			Select Case chrCharacter
+				Case "\"c, "{"c, "}"c : strEscaped.Append("\" & chrCharacter)
+				Case ControlChars.Tab : strEscaped.Append("\tab ")
 				Case Else
-					If n >= 128 Then
-						sb.Append("\u" & If(n > 32767, n - 65536, n) & "?")
-					ElseIf n >= 32 Then
-						sb.Append(c)
+					If intCode >= 128 Then
+						strEscaped.Append("\u" & If(intCode > 32767, intCode - 65536, intCode) & "?")
+					ElseIf intCode >= 32 Then
+						strEscaped.Append(chrCharacter)
 					End If
 			End Select
 		Next
-		Return sb.ToString
+		Return strEscaped.ToString
 	End Function
 #End Region
 
 #Region "RTF to markup and text"
-	' Markup from an RTF document (scene files, the editor). Text that is not RTF is returned as is.
+	' Markup from an RTF document. Text that is not RTF is returned as is.
 	Public Function RTFToMarkup(RTF As String) As String
 		Try
 			Return ReadRTF(RTF, False)
@@ -159,7 +159,7 @@ Public Class clsRTF
 		End Try
 	End Function
 
-	' Plain text of an RTF string (variable values, descriptions). Flag: not read.
+	' Plain text of an RTF string. Flag is not read.
 	Public Function RtfToPlainText(RTF As String, Optional Flag As Boolean = False) As String
 		Return ReadRTF(RTF, True)
 	End Function
@@ -170,192 +170,192 @@ Public Class clsRTF
 
 	Private Function ReadRTF(RTF As String, Plain As Boolean) As String
 		If RTF Is Nothing OrElse Not RTF.TrimStart.StartsWith("{\rtf") Then Return If(RTF, "")
-		mvarPlain = Plain
-		mvarBase = 0
-		mvarH = 0
-		mvarE = New RState With {.Fs = 24, .Al = ""}
-		mvarPara = New StringBuilder
-		mvarParas = New List(Of String())
-		mvarBytes = New List(Of Byte)
-		mvarEnc = GetEnc(1252)
-		Dim st As RState = mvarE
-		st.Uc = 1
-		Dim Stack As New Stack(Of RState)
-		Dim SkipChars As Integer = 0
-		Dim EndAl As String = Nothing
-		Dim i As Integer = 0
-		Dim n As Integer = RTF.Length
-		Do While i < n
-			Dim c As Char = RTF(i)
-			i += 1
-			Select Case c
+		mvarPlainText = Plain
+		mvarBaseFontSize = 0
+		mvarWrittenHeadingLevel = 0
+		mvarWrittenState = New RTFGroupState With {.FontSize = 24, .Alignment = ""}
+		mvarParagraph = New StringBuilder
+		mvarParagraphs = New List(Of String())
+		mvarPendingBytes = New List(Of Byte)
+		mvarEncoding = GetCodePageEncoding(1252)
+		Dim CurrentState As RTFGroupState = mvarWrittenState
+		CurrentState.UnicodeFallbackCount = 1
+		Dim colSavedStates As New Stack(Of RTFGroupState)
+		Dim intSkipChars As Integer = 0
+		Dim strEndAlignment As String = Nothing
+		Dim intPosition As Integer = 0
+		Dim intLength As Integer = RTF.Length
+		Do While intPosition < intLength
+			Dim chrCharacter As Char = RTF(intPosition)
+			intPosition += 1
+			Select Case chrCharacter
 				Case "{"c
 					FlushBytes()
-					Stack.Push(st)
-					SkipChars = 0
+					colSavedStates.Push(CurrentState)
+					intSkipChars = 0
 				Case "}"c
 					FlushBytes()
-					If Stack.Count = 1 Then EndAl = st.Al
-					If Stack.Count > 0 Then st = Stack.Pop()
-					Sync(st)
-					SkipChars = 0
+					If colSavedStates.Count = 1 Then strEndAlignment = CurrentState.Alignment
+					If colSavedStates.Count > 0 Then CurrentState = colSavedStates.Pop()
+					Sync(CurrentState)
+					intSkipChars = 0
 				Case ControlChars.Cr, ControlChars.Lf
 				Case "\"c
-					If i >= n Then Exit Do
-					c = RTF(i)
-					If (c >= "a"c AndAlso c <= "z"c) OrElse (c >= "A"c AndAlso c <= "Z"c) Then
-						Dim j As Integer = i
-						While j < n AndAlso Char.IsAsciiLetter(RTF(j))
-							j += 1
+					If intPosition >= intLength Then Exit Do
+					chrCharacter = RTF(intPosition)
+					If (chrCharacter >= "a"c AndAlso chrCharacter <= "z"c) OrElse (chrCharacter >= "A"c AndAlso chrCharacter <= "Z"c) Then
+						Dim intWordEnd As Integer = intPosition
+						While intWordEnd < intLength AndAlso Char.IsAsciiLetter(RTF(intWordEnd))
+							intWordEnd += 1
 						End While
-						Dim Word As String = RTF.Substring(i, j - i)
-						Dim k As Integer = j
-						If k < n AndAlso RTF(k) = "-"c Then k += 1
-						While k < n AndAlso Char.IsAsciiDigit(RTF(k))
-							k += 1
+						Dim strWord As String = RTF.Substring(intPosition, intWordEnd - intPosition)
+						Dim intParameterEnd As Integer = intWordEnd
+						If intParameterEnd < intLength AndAlso RTF(intParameterEnd) = "-"c Then intParameterEnd += 1
+						While intParameterEnd < intLength AndAlso Char.IsAsciiDigit(RTF(intParameterEnd))
+							intParameterEnd += 1
 						End While
-						Dim HasParam As Boolean = k > j AndAlso Char.IsAsciiDigit(RTF(k - 1))
-						Dim Param As Integer = 0
-						If HasParam Then Integer.TryParse(RTF.Substring(j, k - j), Param) Else k = j
-						i = k
-						If i < n AndAlso RTF(i) = " "c Then i += 1
-						If Word = "bin" Then
-							i += Math.Max(Param, 0)
-						ElseIf SkipChars > 0 Then
-							SkipChars -= 1
-						ElseIf Not st.Skip Then
-							DoWord(Word, HasParam, Param, st, SkipChars)
+						Dim blnHasParameter As Boolean = intParameterEnd > intWordEnd AndAlso Char.IsAsciiDigit(RTF(intParameterEnd - 1))
+						Dim intParameter As Integer = 0
+						If blnHasParameter Then Integer.TryParse(RTF.Substring(intWordEnd, intParameterEnd - intWordEnd), intParameter) Else intParameterEnd = intWordEnd
+						intPosition = intParameterEnd
+						If intPosition < intLength AndAlso RTF(intPosition) = " "c Then intPosition += 1
+						If strWord = "bin" Then
+							intPosition += Math.Max(intParameter, 0)
+						ElseIf intSkipChars > 0 Then
+							intSkipChars -= 1
+						ElseIf Not CurrentState.SkipDestination Then
+							ReadControlWord(strWord, blnHasParameter, intParameter, CurrentState, intSkipChars)
 						End If
-					ElseIf c = "'"c Then
-						Dim b As Integer
-						Dim Hex As String = If(i + 2 < n, RTF.Substring(i + 1, 2), "")
-						i += 3
-						If SkipChars > 0 Then
-							SkipChars -= 1
-						ElseIf Not st.Skip AndAlso Integer.TryParse(Hex, Globalization.NumberStyles.HexNumber, Nothing, b) Then
-							mvarBytes.Add(CByte(b))
+					ElseIf chrCharacter = "'"c Then
+						Dim intByte As Integer
+						Dim strHex As String = If(intPosition + 2 < intLength, RTF.Substring(intPosition + 1, 2), "")
+						intPosition += 3
+						If intSkipChars > 0 Then
+							intSkipChars -= 1
+						ElseIf Not CurrentState.SkipDestination AndAlso Integer.TryParse(strHex, Globalization.NumberStyles.HexNumber, Nothing, intByte) Then
+							mvarPendingBytes.Add(CByte(intByte))
 						End If
 					Else
-						i += 1
-						If c = "*"c Then
-							st.Skip = True
-						ElseIf SkipChars > 0 Then
-							SkipChars -= 1
+						intPosition += 1
+						If chrCharacter = "*"c Then
+							CurrentState.SkipDestination = True
+						ElseIf intSkipChars > 0 Then
+							intSkipChars -= 1
 						Else
-							Select Case c
-								Case "\"c, "{"c, "}"c : AddText(c, st)
-								Case "~"c : AddText(ChrW(160), st)
-								Case "_"c : AddText(ChrW(&H2011), st)
-								Case ControlChars.Cr, ControlChars.Lf : Par(st)
+							Select Case chrCharacter
+								Case "\"c, "{"c, "}"c : AddText(chrCharacter, CurrentState)
+								Case "~"c : AddText(ChrW(160), CurrentState)
+								Case "_"c : AddText(ChrW(&H2011), CurrentState)
+								Case ControlChars.Cr, ControlChars.Lf : EndParagraph(CurrentState)
 							End Select
 						End If
 					End If
 				Case Else
-					If SkipChars > 0 Then SkipChars -= 1 Else AddText(c, st)
+					If intSkipChars > 0 Then intSkipChars -= 1 Else AddText(chrCharacter, CurrentState)
 			End Select
 		Loop
 		FlushBytes()
-		mvarParas.Add({mvarPara.ToString, If(EndAl, st.Al)})
+		mvarParagraphs.Add({mvarParagraph.ToString, If(strEndAlignment, CurrentState.Alignment)})
 
-		Dim sb As New StringBuilder
-		For p As Integer = 0 To mvarParas.Count - 1
-			Dim Al As String = If(Plain, "", mvarParas(p)(1))
-			If p > 0 Then sb.Append(vbCrLf)
-			If Al <> "" AndAlso (p = 0 OrElse mvarParas(p - 1)(1) <> Al) Then sb.Append("[" & Al & "]")
-			sb.Append(mvarParas(p)(0))
-			If Al <> "" AndAlso (p = mvarParas.Count - 1 OrElse mvarParas(p + 1)(1) <> Al) Then sb.Append("[/" & Al & "]")
+		Dim strMarkup As New StringBuilder
+		For intParagraph As Integer = 0 To mvarParagraphs.Count - 1
+			Dim strAlignment As String = If(Plain, "", mvarParagraphs(intParagraph)(1))
+			If intParagraph > 0 Then strMarkup.Append(vbCrLf)
+			If strAlignment <> "" AndAlso (intParagraph = 0 OrElse mvarParagraphs(intParagraph - 1)(1) <> strAlignment) Then strMarkup.Append("[" & strAlignment & "]")
+			strMarkup.Append(mvarParagraphs(intParagraph)(0))
+			If strAlignment <> "" AndAlso (intParagraph = mvarParagraphs.Count - 1 OrElse mvarParagraphs(intParagraph + 1)(1) <> strAlignment) Then strMarkup.Append("[/" & strAlignment & "]")
 		Next
-		Return sb.ToString
+		Return strMarkup.ToString
 	End Function
 
-	Private Sub DoWord(Word As String, HasParam As Boolean, Param As Integer, ByRef st As RState, ByRef SkipChars As Integer)
-		Dim OnOff As Boolean = Not HasParam OrElse Param <> 0
-		Select Case Word
+	Private Sub ReadControlWord(strWord As String, blnHasParameter As Boolean, intParameter As Integer, ByRef CurrentState As RTFGroupState, ByRef intSkipChars As Integer)
+		Dim blnOn As Boolean = Not blnHasParameter OrElse intParameter <> 0
+		Select Case strWord
 			Case "fonttbl", "colortbl", "stylesheet", "info", "pict", "object", "header", "headerl", "headerr", "headerf",
 				"footer", "footerl", "footerr", "footerf", "footnote", "annotation", "listtable", "listoverridetable",
 				"revtbl", "rsidtbl", "xmlnstbl", "themedata", "colorschememapping", "datastore", "latentstyles", "fldinst"
-				st.Skip = True
-			Case "ansicpg" : mvarEnc = GetEnc(Param)
-			Case "mac" : mvarEnc = GetEnc(10000)
-			Case "pc" : mvarEnc = GetEnc(437)
-			Case "pca" : mvarEnc = GetEnc(850)
-			Case "b" : st.B = OnOff
-			Case "i" : st.I = OnOff
-			Case "strike" : st.S = OnOff
-			Case "ul" : st.U = OnOff
-			Case "ulnone" : st.U = False
+				CurrentState.SkipDestination = True
+			Case "ansicpg" : mvarEncoding = GetCodePageEncoding(intParameter)
+			Case "mac" : mvarEncoding = GetCodePageEncoding(10000)
+			Case "pc" : mvarEncoding = GetCodePageEncoding(437)
+			Case "pca" : mvarEncoding = GetCodePageEncoding(850)
+			Case "b" : CurrentState.Bold = blnOn
+			Case "i" : CurrentState.Italic = blnOn
+			Case "strike" : CurrentState.Strike = blnOn
+			Case "ul" : CurrentState.Underline = blnOn
+			Case "ulnone" : CurrentState.Underline = False
 			Case "fs"
-				st.Fs = Param
-				If mvarBase = 0 Then mvarBase = Param
+				CurrentState.FontSize = intParameter
+				If mvarBaseFontSize = 0 Then mvarBaseFontSize = intParameter
 			Case "plain"
-				st.B = False : st.I = False : st.U = False : st.S = False : st.Fs = 24
-			Case "pard" : st.Al = ""
-			Case "ql" : st.Al = "l"
-			Case "qc" : st.Al = "c"
-			Case "qr" : st.Al = "r"
-			Case "qj" : st.Al = ""
-			Case "uc" : st.Uc = Param
-			Case "par", "sect" : Par(st)
-			Case "line" : AddText(vbCrLf, st)
-			Case "page" : If Not mvarPlain Then AddText("[pb]", st)
-			Case "tab" : AddText(vbTab, st)
-			Case "emdash" : AddText(ChrW(&H2014), st)
-			Case "endash" : AddText(ChrW(&H2013), st)
-			Case "lquote" : AddText(ChrW(&H2018), st)
-			Case "rquote" : AddText(ChrW(&H2019), st)
-			Case "ldblquote" : AddText(ChrW(&H201C), st)
-			Case "rdblquote" : AddText(ChrW(&H201D), st)
-			Case "bullet" : AddText(ChrW(&H2022), st)
+				CurrentState.Bold = False : CurrentState.Italic = False : CurrentState.Underline = False : CurrentState.Strike = False : CurrentState.FontSize = 24
+			Case "pard" : CurrentState.Alignment = ""
+			Case "ql" : CurrentState.Alignment = "l"
+			Case "qc" : CurrentState.Alignment = "c"
+			Case "qr" : CurrentState.Alignment = "r"
+			Case "qj" : CurrentState.Alignment = ""
+			Case "uc" : CurrentState.UnicodeFallbackCount = intParameter
+			Case "par", "sect" : EndParagraph(CurrentState)
+			Case "line" : AddText(vbCrLf, CurrentState)
+			Case "page" : If Not mvarPlainText Then AddText("[pb]", CurrentState)
+			Case "tab" : AddText(vbTab, CurrentState)
+			Case "emdash" : AddText(ChrW(&H2014), CurrentState)
+			Case "endash" : AddText(ChrW(&H2013), CurrentState)
+			Case "lquote" : AddText(ChrW(&H2018), CurrentState)
+			Case "rquote" : AddText(ChrW(&H2019), CurrentState)
+			Case "ldblquote" : AddText(ChrW(&H201C), CurrentState)
+			Case "rdblquote" : AddText(ChrW(&H201D), CurrentState)
+			Case "bullet" : AddText(ChrW(&H2022), CurrentState)
 			Case "u"
-				AddText(ChrW(If(Param < 0, Param + 65536, Param) And &HFFFF), st)
-				SkipChars = st.Uc
+				AddText(ChrW(If(intParameter < 0, intParameter + 65536, intParameter) And &HFFFF), CurrentState)
+				intSkipChars = CurrentState.UnicodeFallbackCount
 		End Select
-		Sync(st)
+		Sync(CurrentState)
 	End Sub
 
 	' Heading level of a font size against the document's base size: 2 = [h1], 1 = [h].
-	Private Function HeadLevel(Fs As Integer) As Integer
-		If mvarBase <= 0 Then Return 0
-		If Fs >= mvarBase * 2 Then Return 2
-		If Fs * 2 >= mvarBase * 3 Then Return 1
+	Private Function HeadingLevel(intFontSize As Integer) As Integer
+		If mvarBaseFontSize <= 0 Then Return 0
+		If intFontSize >= mvarBaseFontSize * 2 Then Return 2
+		If intFontSize * 2 >= mvarBaseFontSize * 3 Then Return 1
 		Return 0
 	End Function
 
 	' Writes the markup codes for the character formatting that changed since the last codes.
-	Private Sub Sync(st As RState)
-		If mvarPlain OrElse st.Skip Then Exit Sub
+	Private Sub Sync(CurrentState As RTFGroupState)
+		If mvarPlainText OrElse CurrentState.SkipDestination Then Exit Sub
 		FlushBytes()
-		Dim HNew As Integer = HeadLevel(st.Fs)
-		If mvarH <> HNew AndAlso mvarH > 0 Then mvarPara.Append(If(mvarH = 2, "[/h1]", "[/h]"))
-		If st.S <> mvarE.S Then mvarPara.Append(If(st.S, "[s]", "[/s]"))
-		If st.U <> mvarE.U Then mvarPara.Append(If(st.U, "[u]", "[/u]"))
-		If st.I <> mvarE.I Then mvarPara.Append(If(st.I, "[i]", "[/i]"))
-		If st.B <> mvarE.B Then mvarPara.Append(If(st.B, "[b]", "[/b]"))
-		If mvarH <> HNew AndAlso HNew > 0 Then mvarPara.Append(If(HNew = 2, "[h1]", "[h]"))
-		mvarE = st
-		mvarH = HNew
+		Dim intHeadingLevel As Integer = HeadingLevel(CurrentState.FontSize)
+		If mvarWrittenHeadingLevel <> intHeadingLevel AndAlso mvarWrittenHeadingLevel > 0 Then mvarParagraph.Append(If(mvarWrittenHeadingLevel = 2, "[/h1]", "[/h]"))
+		If CurrentState.Strike <> mvarWrittenState.Strike Then mvarParagraph.Append(If(CurrentState.Strike, "[s]", "[/s]"))
+		If CurrentState.Underline <> mvarWrittenState.Underline Then mvarParagraph.Append(If(CurrentState.Underline, "[u]", "[/u]"))
+		If CurrentState.Italic <> mvarWrittenState.Italic Then mvarParagraph.Append(If(CurrentState.Italic, "[i]", "[/i]"))
+		If CurrentState.Bold <> mvarWrittenState.Bold Then mvarParagraph.Append(If(CurrentState.Bold, "[b]", "[/b]"))
+		If mvarWrittenHeadingLevel <> intHeadingLevel AndAlso intHeadingLevel > 0 Then mvarParagraph.Append(If(intHeadingLevel = 2, "[h1]", "[h]"))
+		mvarWrittenState = CurrentState
+		mvarWrittenHeadingLevel = intHeadingLevel
 	End Sub
 
-	Private Sub AddText(Text As String, st As RState)
-		If st.Skip Then Exit Sub
+	Private Sub AddText(Text As String, CurrentState As RTFGroupState)
+		If CurrentState.SkipDestination Then Exit Sub
 		FlushBytes()
-		mvarPara.Append(Text)
+		mvarParagraph.Append(Text)
 	End Sub
 
-	Private Sub Par(st As RState)
-		If st.Skip Then Exit Sub
+	Private Sub EndParagraph(CurrentState As RTFGroupState)
+		If CurrentState.SkipDestination Then Exit Sub
 		FlushBytes()
-		mvarParas.Add({mvarPara.ToString, st.Al})
-		mvarPara.Clear()
+		mvarParagraphs.Add({mvarParagraph.ToString, CurrentState.Alignment})
+		mvarParagraph.Clear()
 	End Sub
 
 	Private Sub FlushBytes()
-		If mvarBytes.Count = 0 Then Exit Sub
-		mvarPara.Append(mvarEnc.GetString(mvarBytes.ToArray))
-		mvarBytes.Clear()
+		If mvarPendingBytes.Count = 0 Then Exit Sub
+		mvarParagraph.Append(mvarEncoding.GetString(mvarPendingBytes.ToArray))
+		mvarPendingBytes.Clear()
 	End Sub
 
-	Private Shared Function GetEnc(CodePage As Integer) As Encoding
+	Private Shared Function GetCodePageEncoding(CodePage As Integer) As Encoding
 		Try
 			Return Encoding.GetEncoding(CodePage)
 		Catch ex As Exception
@@ -365,76 +365,75 @@ Public Class clsRTF
 #End Region
 
 #Region "HTML"
-	' HTML body for markup (HTML and ebook exports, printing): one <p> per paragraph, [pb] kept for
-	' the caller to replace, text encoded for an ASCII file. Unbalanced codes are listed in cErrors.
-	' Flag: always True at the callers; not read.
+	' HTML body for markup: one <p> per paragraph, [pb] kept for the caller to replace, text encoded
+	' for an ASCII file. Unbalanced codes are listed in cErrors. Flag is not read.
 	Public Function MarkupToHTMLExport(Markup As String, Optional Flag As Boolean = True) As String
 		cErrors.Clear()
 		Try
-			Dim Opens As New Dictionary(Of String, String) From {
+			Dim colOpenCodes As New Dictionary(Of String, String) From {
 				{"b", "<b>"}, {"i", "<i>"}, {"u", "<u>"}, {"s", "<s>"},
 				{"h1", "<span style='font-size:2em'>"}, {"h", "<span style='font-size:1.5em'>"}}
-			Dim Closes As New Dictionary(Of String, String) From {
+			Dim colCloseCodes As New Dictionary(Of String, String) From {
 				{"b", "</b>"}, {"i", "</i>"}, {"u", "</u>"}, {"s", "</s>"}, {"h1", "</span>"}, {"h", "</span>"}}
-			Dim AlignNames As New Dictionary(Of String, String) From {{"c", "center"}, {"l", "left"}, {"r", "right"}}
-			Dim OpenTags As New List(Of String)
-			Dim State As String = ""
-			Dim Lines As New List(Of String)
-			For Each Toks As List(Of String) In Paragraphs(Markup)
-				Dim Align As String = ParaAlign(Toks, State)
-				If Toks.Count = 1 AndAlso Toks(0) = TAG & "pb" AndAlso OpenTags.Count = 0 Then
-					Lines.Add("[pb]")
+			Dim colAlignmentNames As New Dictionary(Of String, String) From {{"c", "center"}, {"l", "left"}, {"r", "right"}}
+			Dim colOpenTags As New List(Of String)
+			Dim strOpenAlignment As String = ""
+			Dim colLines As New List(Of String)
+			For Each colTokens As List(Of String) In Paragraphs(Markup)
+				Dim strAlignment As String = ParagraphAlignment(colTokens, strOpenAlignment)
+				If colTokens.Count = 1 AndAlso colTokens(0) = TagMarker & "pb" AndAlso colOpenTags.Count = 0 Then
+					colLines.Add("[pb]")
 					Continue For
 				End If
-				Dim sb As New StringBuilder
-				For Each t As String In OpenTags
-					sb.Append(Opens(t))
+				Dim strParagraph As New StringBuilder
+				For Each strOpenTag As String In colOpenTags
+					strParagraph.Append(colOpenCodes(strOpenTag))
 				Next
-				Dim HasText As Boolean = False
-				For Each t As String In Toks
-					Dim Name As String = t.Substring(1)
-					If t(0) <> TAG Then
-						sb.Append(clsHTML.Encode(t, False))
-						HasText = HasText OrElse t.Trim <> ""
-					ElseIf Name = "pb" Then
-						sb.Append("[pb]")
-						HasText = True
-					ElseIf Opens.ContainsKey(Name) Then
-						OpenTags.Add(Name)
-						sb.Append(Opens(Name))
-					ElseIf Name.StartsWith("/") AndAlso Opens.ContainsKey(Name.Substring(1)) Then
-						Name = Name.Substring(1)
-						Dim k As Integer = OpenTags.LastIndexOf(Name)
-						If k < 0 Then
-							cErrors.Add("[/" & Name & "] without [" & Name & "]")
+				Dim blnHasText As Boolean = False
+				For Each strToken As String In colTokens
+					Dim strName As String = strToken.Substring(1)
+					If strToken(0) <> TagMarker Then
+						strParagraph.Append(clsHTML.Encode(strToken, False))
+						blnHasText = blnHasText OrElse strToken.Trim <> ""
+					ElseIf strName = "pb" Then
+						strParagraph.Append("[pb]")
+						blnHasText = True
+					ElseIf colOpenCodes.ContainsKey(strName) Then
+						colOpenTags.Add(strName)
+						strParagraph.Append(colOpenCodes(strName))
+					ElseIf strName.StartsWith("/") AndAlso colOpenCodes.ContainsKey(strName.Substring(1)) Then
+						strName = strName.Substring(1)
+						Dim intOpenIndex As Integer = colOpenTags.LastIndexOf(strName)
+						If intOpenIndex < 0 Then
+							cErrors.Add("[/" & strName & "] without [" & strName & "]")
 						Else
-							For x As Integer = OpenTags.Count - 1 To k Step -1
-								sb.Append(Closes(OpenTags(x)))
+							For intIndex As Integer = colOpenTags.Count - 1 To intOpenIndex Step -1
+								strParagraph.Append(colCloseCodes(colOpenTags(intIndex)))
 							Next
-							OpenTags.RemoveAt(k)
-							For x As Integer = k To OpenTags.Count - 1
-								sb.Append(Opens(OpenTags(x)))
+							colOpenTags.RemoveAt(intOpenIndex)
+							For intIndex As Integer = intOpenIndex To colOpenTags.Count - 1
+								strParagraph.Append(colOpenCodes(colOpenTags(intIndex)))
 							Next
 						End If
 					End If
 				Next
-				For x As Integer = OpenTags.Count - 1 To 0 Step -1
-					sb.Append(Closes(OpenTags(x)))
+				For intIndex As Integer = colOpenTags.Count - 1 To 0 Step -1
+					strParagraph.Append(colCloseCodes(colOpenTags(intIndex)))
 				Next
-				If Not HasText Then sb.Append("&nbsp;")
-				Lines.Add("<p" & If(Align = "", "", " style='text-align:" & AlignNames(Align) & "'") & ">" & sb.ToString & "</p>")
+				If Not blnHasText Then strParagraph.Append("&nbsp;")
+				colLines.Add("<p" & If(strAlignment = "", "", " style='text-align:" & colAlignmentNames(strAlignment) & "'") & ">" & strParagraph.ToString & "</p>")
 			Next
-			For Each t As String In OpenTags
-				cErrors.Add("[" & t & "] not closed")
+			For Each strOpenTag As String In colOpenTags
+				cErrors.Add("[" & strOpenTag & "] not closed")
 			Next
-			Return String.Join(vbCrLf, Lines)
+			Return String.Join(vbCrLf, colLines)
 		Catch ex As Exception
 			Globals.modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
 			Throw
 		End Try
 	End Function
 
-	' HTML from RTF (import of RTF files goes RTF -> HTML -> markup).
+	' HTML from RTF, by way of markup.
 	Public Function RTFToHTMLNew(RTF As String) As String
 		Return MarkupToHTMLExport(RTFToMarkup(RTF), True)
 	End Function
@@ -443,92 +442,92 @@ Public Class clsRTF
 	' paragraphs and line breaks become CRLF, all other tags are dropped and entities decoded.
 	Public Function HTMLToMarkupNew(HTML As String) As String
 		Try
-			Dim sb As New StringBuilder
-			Dim Stack As New List(Of String()) ' {tag name, closing codes}
-			Dim SkipTag As String = ""
+			Dim strMarkup As New StringBuilder
+			Dim colOpenElements As New List(Of String()) ' {tag name, closing codes}
+			Dim strSkipTag As String = ""
 			HTML = Regex.Replace(If(HTML, ""), "<!--.*?-->", "", RegexOptions.Singleline)
-			For Each m As Match In Regex.Matches(HTML, "<(/?)([A-Za-z][A-Za-z0-9]*)([^>]*)>|[^<]+|<")
-				If Not m.Groups(2).Success Then
-					If SkipTag <> "" Then Continue For
-					Dim t As String = Net.WebUtility.HtmlDecode(Regex.Replace(m.Value, "[ \t\r\n\f]+", " "))
-					If sb.Length = 0 OrElse sb(sb.Length - 1) = ControlChars.Lf Then t = t.TrimStart(" "c)
-					sb.Append(t)
+			For Each HtmlPart As Match In Regex.Matches(HTML, "<(/?)([A-Za-z][A-Za-z0-9]*)([^>]*)>|[^<]+|<")
+				If Not HtmlPart.Groups(2).Success Then
+					If strSkipTag <> "" Then Continue For
+					Dim strText As String = Net.WebUtility.HtmlDecode(Regex.Replace(HtmlPart.Value, "[ \t\r\n\f]+", " "))
+					If strMarkup.Length = 0 OrElse strMarkup(strMarkup.Length - 1) = ControlChars.Lf Then strText = strText.TrimStart(" "c)
+					strMarkup.Append(strText)
 					Continue For
 				End If
-				Dim Closing As Boolean = m.Groups(1).Value = "/"
-				Dim Name As String = m.Groups(2).Value.ToLower
-				If SkipTag <> "" Then
-					If Closing AndAlso Name = SkipTag Then SkipTag = ""
+				Dim blnClosing As Boolean = HtmlPart.Groups(1).Value = "/"
+				Dim strName As String = HtmlPart.Groups(2).Value.ToLower
+				If strSkipTag <> "" Then
+					If blnClosing AndAlso strName = strSkipTag Then strSkipTag = ""
 					Continue For
 				End If
-				Dim Block As Boolean = Regex.IsMatch(Name, "^(p|div|h[1-6]|li|ul|ol|blockquote|center|table|tr|body)$")
-				Select Case Name
+				Dim blnBlock As Boolean = Regex.IsMatch(strName, "^(p|div|h[1-6]|li|ul|ol|blockquote|center|table|tr|body)$")
+				Select Case strName
 					Case "script", "style", "head", "title"
-						If Not Closing AndAlso Not m.Groups(3).Value.EndsWith("/") Then SkipTag = Name
+						If Not blnClosing AndAlso Not HtmlPart.Groups(3).Value.EndsWith("/") Then strSkipTag = strName
 					Case "br"
-						sb.Append(vbCrLf)
+						strMarkup.Append(vbCrLf)
 					Case Else
-						If Closing Then
-							Dim k As Integer = Stack.FindLastIndex(Function(e) e(0) = Name)
-							If k >= 0 Then
-								sb.Append(Stack(k)(1))
-								Stack.RemoveAt(k)
+						If blnClosing Then
+							Dim intOpenIndex As Integer = colOpenElements.FindLastIndex(Function(OpenElement) OpenElement(0) = strName)
+							If intOpenIndex >= 0 Then
+								strMarkup.Append(colOpenElements(intOpenIndex)(1))
+								colOpenElements.RemoveAt(intOpenIndex)
 							End If
-							If Name = "p" OrElse Regex.IsMatch(Name, "^h[1-6]$") Then
-								sb.Append(vbCrLf)
-							ElseIf Block Then
-								EnsureLine(sb)
+							If strName = "p" OrElse Regex.IsMatch(strName, "^h[1-6]$") Then
+								strMarkup.Append(vbCrLf)
+							ElseIf blnBlock Then
+								EnsureLine(strMarkup)
 							End If
 						Else
-							If Block Then EnsureLine(sb)
-							Dim Codes As String() = HtmlCodes(Name, m.Groups(3).Value)
-							If Codes(0) <> "" Then
-								sb.Append(Codes(0))
-								Stack.Add({Name, Codes(1)})
+							If blnBlock Then EnsureLine(strMarkup)
+							Dim straCodes As String() = HtmlCodes(strName, HtmlPart.Groups(3).Value)
+							If straCodes(0) <> "" Then
+								strMarkup.Append(straCodes(0))
+								colOpenElements.Add({strName, straCodes(1)})
 							End If
 						End If
 				End Select
 			Next
 			' A paragraph holding only spaces or &nbsp; is an empty line.
-			Dim Lines As String() = sb.ToString.Split({vbCrLf}, StringSplitOptions.None)
-			For x As Integer = 0 To Lines.Length - 1
-				If StripMarkupFormatting(Lines(x)).Trim(" "c, ChrW(160)) = "" Then Lines(x) = Lines(x).Replace(ChrW(160), "").Trim
+			Dim straLines As String() = strMarkup.ToString.Split({vbCrLf}, StringSplitOptions.None)
+			For intLine As Integer = 0 To straLines.Length - 1
+				If StripMarkupFormatting(straLines(intLine)).Trim(" "c, ChrW(160)) = "" Then straLines(intLine) = straLines(intLine).Replace(ChrW(160), "").Trim
 			Next
-			Dim res As String = String.Join(vbCrLf, Lines)
-			If res.EndsWith(vbCrLf) Then res = res.Substring(0, res.Length - 2)
-			Return res
+			Dim strResult As String = String.Join(vbCrLf, straLines)
+			If strResult.EndsWith(vbCrLf) Then strResult = strResult.Substring(0, strResult.Length - 2)
+			Return strResult
 		Catch ex As Exception
 			Globals.modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
 			Throw
 		End Try
 	End Function
 
-	Private Sub EnsureLine(sb As StringBuilder)
-		If sb.Length > 0 AndAlso sb(sb.Length - 1) <> ControlChars.Lf Then sb.Append(vbCrLf)
+	Private Sub EnsureLine(strText As StringBuilder)
+		If strText.Length > 0 AndAlso strText(strText.Length - 1) <> ControlChars.Lf Then strText.Append(vbCrLf)
 	End Sub
 
 	' Opening and closing markup codes for an HTML tag and its attributes.
-	Private Function HtmlCodes(Name As String, Attrs As String) As String()
-		Dim Codes As New List(Of String)
-		Dim a As String = Attrs.ToLower
-		Dim m As Match = Regex.Match(a, "(text-align\s*:|align\s*=\s*['""]?)\s*(center|right|left)")
-		If Name = "center" Then Codes.Add("c") Else If m.Success Then Codes.Add(m.Groups(2).Value.Substring(0, 1))
-		If Name = "h1" OrElse a.Contains("font-size:2em") Then
-			Codes.Add("h1")
-		ElseIf Regex.IsMatch(Name, "^h[2-6]$") OrElse a.Contains("font-size:1.5em") Then
-			Codes.Add("h")
+	Private Function HtmlCodes(strName As String, strAttributes As String) As String()
+		Dim colCodes As New List(Of String)
+		Dim strLowerAttributes As String = strAttributes.ToLower
+		Dim AlignMatch As Match = Regex.Match(strLowerAttributes, "(text-align\s*:|align\s*=\s*['""]?)\s*(center|right|left)")
+		If strName = "center" Then colCodes.Add("c") Else If AlignMatch.Success Then colCodes.Add(AlignMatch.Groups(2).Value.Substring(0, 1))
+		If strName = "h1" OrElse strLowerAttributes.Contains("font-size:2em") Then
+			colCodes.Add("h1")
+		ElseIf Regex.IsMatch(strName, "^h[2-6]$") OrElse strLowerAttributes.Contains("font-size:1.5em") Then
+			colCodes.Add("h")
 		End If
-		If Name = "b" OrElse Name = "strong" OrElse a.Contains("font-weight:bold") Then Codes.Add("b")
-		If Name = "i" OrElse Name = "em" OrElse a.Contains("font-style:italic") Then Codes.Add("i")
-		If Name = "u" OrElse a.Contains("underline") Then Codes.Add("u")
-		If Name = "s" OrElse Name = "strike" OrElse Name = "del" OrElse a.Contains("line-through") Then Codes.Add("s")
-		Dim sOpen As String = ""
-		Dim sClose As String = ""
-		For Each c As String In Codes
-			sOpen &= "[" & c & "]"
-			sClose = "[/" & c & "]" & sClose
+		If strName = "b" OrElse strName = "strong" OrElse strLowerAttributes.Contains("font-weight:bold") Then colCodes.Add("b")
+		If strName = "i" OrElse strName = "em" OrElse strLowerAttributes.Contains("font-style:italic") Then colCodes.Add("i")
+		If strName = "u" OrElse strLowerAttributes.Contains("underline") Then colCodes.Add("u")
+		If strName = "s" OrElse strName = "strike" OrElse strName = "del" OrElse strLowerAttributes.Contains("line-through") Then colCodes.Add("s")
+		Dim strOpen As String = ""
+		Dim strClose As String = ""
+		For Each strCode As String In colCodes
+			strOpen &= "[" & strCode & "]"
+			strClose = "[/" & strCode & "]" & strClose
 		Next
-		Return {sOpen, sClose}
+		Return {strOpen, strClose}
 	End Function
 #End Region
 
