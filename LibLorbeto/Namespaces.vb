@@ -1,5 +1,5 @@
-' Namespaces that the parts import and that hold nothing they use. C# `using` needs a namespace to
-' hold a type, so each gets an empty internal marker.
+' Namespaces that hold no public type. C# `using` needs a namespace to hold a type, so each gets an
+' empty internal marker.
 Namespace Crypto
 	Friend Module modNamespace
 	End Module

@@ -1,8 +1,8 @@
 ' HTML helpers behind the global cHTML.
 Public Class clsHTML
 
-	' Plain text as HTML text (chapter and book titles in exports). The exported HTML is written as
-	' ASCII, so anything outside ASCII becomes a numeric entity.
+	' Plain text as HTML text, quotes included. Anything outside ASCII becomes a numeric entity, so the
+	' result is pure ASCII.
 	Public Function TextToHtmlConst(Text As String) As String
 		Return Encode(Text, True)
 	End Function

@@ -1,3 +1,3 @@
-' Held by 001 as cMath; no member of it is called.
+' An empty class: it has no members.
 Public Class clsMath
 End Class

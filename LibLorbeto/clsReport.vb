@@ -16,7 +16,7 @@ Public Class clsReport
 
 	Public Sub New(Title As String)
 		mvarTitle = Title
-		' The 'ReportWidth' setting (set from the app's menu, 600 to 1800) is the width of the tables.
+		' The 'ReportWidth' setting (790 when missing) is the width of the tables.
 		mvarTableWidth = CInt(cSettings.sGet("ReportWidth", 790))
 	End Sub
 

@@ -8,7 +8,7 @@ Namespace Compat
 Public NotInheritable Class App
 	Private Shared mvarTitle As String
 
-	' The application's name (report footers): the title of the program that runs the library.
+	' The title of the entry assembly (else of this library), or its name when it has no title.
 	Public Shared ReadOnly Property Title As String
 		Get
 			If mvarTitle Is Nothing Then

@@ -1,6 +1,6 @@
 Namespace Compat
 
-' Cursor helpers the reports call around long jobs; the library has no UI, so they do nothing.
+' Cursor helpers; the library has no UI, so they do nothing.
 Public Module cSubs
 	Public Sub BusyMouse()
 	End Sub

@@ -1,7 +1,7 @@
 Namespace Globals
 
-' The shared instances. 001 copies several of them when it starts, so they are created here
-' and never replaced.
+' The shared instances, created here once and never replaced, so a copy of one taken at any time
+' stays the same object.
 Public Module modGlobals
 	Public cLog As New clsLog
 	Public cXML As New XMLClasses.clsXml

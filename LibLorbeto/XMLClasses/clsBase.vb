@@ -166,7 +166,7 @@ Public Class clsBase
 	End Function
 
 	''' <summary>
-	''' Raises Saved, so the list holding the record passes the change on and the project gets saved.
+	''' Raises Saved with the record's ID.
 	''' </summary>
 	Public Sub Save()
 		TriggerSaveEvent()
