@@ -1008,19 +1008,18 @@ Public Class clsProject
 	End Sub
 	
 	''' <summary>
-	''' The scene leaves its chapter before the trash check. The trash chapter is created on demand
+	''' A scene already in the trash stays there. The trash chapter is created on demand
 	''' by TrashChapter, and Unused keeps the scene out of word counts.
 	''' </summary>
 	Public Sub MoveSceneToTrash(ByVal ScID As Integer)
 		Dim cScene As clsScene
 		cScene = Me.SceneByID(ScID)
-		'Remove from current chap
 		Dim cChapter As clsChapter
 		
 		cChapter = ChapterByID(cScene.BelongsToChID)
-		cChapter.RemoveSceneByID(ScID)
-		'Add to trash chap
+		'Remove from current chap and add to trash chap
 		If cChapter.ID <> Me.TrashID Then
+			cChapter.RemoveSceneByID(ScID)
 			Me.TrashChapter.AddSceneID(ScID)
 			cScene.BelongsToChID = Me.TrashChapter.ID
 			cScene.Unused = True
