@@ -184,13 +184,13 @@ namespace yWriterMac
                 tableView.BeginUpdates();
 
                 int SceneCounter = 0;
-                //move back to front so not confused when sort orders change
-                for (int i = (int)SourceCh.SceneIDs.Count() - 1; i >= 0; i--)
+                int SceneTotal = (int)SourceCh.SceneIDs.Count();
+                //move front to back so the scenes keep their order; each one moved shifts the rest up one
+                for (int i = 0; i < SceneTotal; i++)
                 {
                     if (selectedObjs.Contains((nuint)i))
                     {
-                        SceneCounter = i + 1;
-                        clsScene ThisSc = cProject.SceneByChIDAndIndex(SourceCh.ID, SceneCounter);
+                        clsScene ThisSc = cProject.SceneByChIDAndIndex(SourceCh.ID, i + 1 - SceneCounter++);
 
                         modChapterScenes.RemoveSceneFromChapter(cProject, SourceCh, ThisSc.ID);
                         modChapterScenes.AddSceneToChapter(cProject, DestCh, ThisSc.ID);

@@ -133,7 +133,7 @@ namespace Mac.Tests
 		[InlineData("drag ListScenes 0 ListScenes 2 above", "ListScenes", "2:Scene 2 title,1:Scene 1 Title,3:New Scene 1")]
 		[InlineData("drag ListScenes 2 ListScenes 0 above", "ListScenes", "3:New Scene 1,1:Scene 1 Title,2:Scene 2 title")]
 		[InlineData("drag ListScenes 0,1 ListScenes 3 above", "ListScenes", "3:New Scene 1,1:Scene 1 Title,2:Scene 2 title")]
-		[InlineData("drag ListScenes 0 ListChapters 1 on\npick ListChapters 1", "ListScenes", "1:Scene 1 Title")]
+		[InlineData("drag ListScenes 0,2 ListChapters 1 on\npick ListChapters 1", "ListScenes", "1:Scene 1 Title,3:New Scene 1")]
 		[InlineData("pick ListScenes 0,2\nmenu RemoveSelectedScene\nanswer 1001\npick ListChapters 3", "ListScenes", "1:Scene 1 Title,3:New Scene 1")]
 		[InlineData("menu AddMultipleScenes\nset txtEntry 2\nclick cmdOk_Clicked", "ListScenes", "1:Scene 1 Title,2:Scene 2 title,3:New Scene 1,4:New Scene 1,5:New Scene 2")]
 		[InlineData("pick ListScenes 1\nmenu mnuInsertScene\nclose", "ListScenes", "1:Scene 1 Title,4:New Scene,2:Scene 2 title,3:New Scene 1")]
