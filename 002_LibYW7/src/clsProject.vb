@@ -2389,6 +2389,12 @@ Public Class clsProject
 		Dim newpos As Integer
 		
 		Try
+			' Chapters added or loaded without a sort order of their own share one, so each
+			' first takes its place in the list; the list takes the new order at the end.
+			For Each cCh As clsChapter In cChapters
+				oldpos += 1
+				cCh.SortOrder = oldpos
+			Next cCh
 			cDest = Me.ChapterByID(DestID)
 			cSource = Me.ChapterByID(SourceID)
 			
@@ -2410,6 +2416,7 @@ Public Class clsProject
 				cSource.SortOrder = newpos 
 				cDest.SortOrder = newpos + 1
 			End If
+			cChapters.Resort()
 			
 		Catch ex As Exception
 			cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())

@@ -129,7 +129,7 @@ namespace Mac.Tests
 		[InlineData("pick ListChapters 0\nmenu RemoveSelectedChapter\nanswer 1001", "ListChapters", "2:Chapter 2,3:Chapter 3,4:Trash")]
 		[InlineData("drag ListChapters 0 ListChapters 2 above", "ListChapters", "2:Chapter 2,1:Chapter 1,3:Chapter 3")]
 		[InlineData("drag ListChapters 2 ListChapters 0 above\nmenu mnuRenumberChapters", "ListChapters", "3:Chapter 1,1:Chapter 2,2:Chapter 3")]
-		[InlineData("drag ListChapters 0 ListChapters 3 above", "ListChapters", "2:Chapter 2,3:Chapter 3,1:Chapter 1")]
+		[InlineData("menu AddNewChapter\nclose\nmenu AddNewChapter\nclose\ndrag ListChapters 3 ListChapters 5 above", "ListChapters", "1:Chapter 1,2:Chapter 2,3:Chapter 3,5:Chapter 5,4:Chapter 4")]
 		[InlineData("drag ListScenes 0 ListScenes 2 above", "ListScenes", "2:Scene 2 title,1:Scene 1 Title,3:New Scene 1")]
 		[InlineData("drag ListScenes 2 ListScenes 0 above", "ListScenes", "3:New Scene 1,1:Scene 1 Title,2:Scene 2 title")]
 		[InlineData("drag ListScenes 0,1 ListScenes 3 above", "ListScenes", "3:New Scene 1,1:Scene 1 Title,2:Scene 2 title")]
