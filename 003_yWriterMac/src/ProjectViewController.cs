@@ -1356,8 +1356,9 @@ namespace yWriterMac
 
 
         /// <summary>
-        /// Each section marker takes the selected chapter. When no chapter is selected, nothing is
-        /// changed. The same applies to the three markers below.
+        /// Each section marker takes the selected chapter; the start of the middle and of the end store
+        /// the chapter before it (0 for the first) as the end of the beginning and of the middle. When
+        /// no chapter is selected, nothing is changed.
         /// </summary>
         [Action("mnuMarkEndFrontmatter:")]
         void MarkEndFrontmatter(NSObject sender)
@@ -1384,7 +1385,8 @@ namespace yWriterMac
                 int ChID = this.CurrentChapter().ID;
                 if (ChID <= 0)
                     return;
-                cProject.EndBeginningChID = ChID;
+                int Idx = cProject.ChapterIndex(ChID);
+                cProject.EndBeginningChID = Idx > 1 ? cProject.Chapters.ChapterID(Idx - 1) : 0;
             }
             catch (Exception e)
             {
@@ -1401,7 +1403,8 @@ namespace yWriterMac
                 int ChID = this.CurrentChapter().ID;
                 if (ChID <= 0)
                     return;
-                this.cProject.EndMiddleChID = ChID;
+                int Idx = cProject.ChapterIndex(ChID);
+                this.cProject.EndMiddleChID = Idx > 1 ? cProject.Chapters.ChapterID(Idx - 1) : 0;
             }
             catch (Exception e)
             {

@@ -160,7 +160,8 @@ namespace Mac.Tests
 		[Theory]
 		[InlineData("pick ListChapters 1\nmenu mnuChapterTypeTodo", "<Type>2</Type>")]
 		[InlineData("pick ListChapters 2\nmenu mnuToggleChapterOther", "<Type>1</Type>")]
-		[InlineData("pick ListChapters 1\nmenu mnuMarkEndFrontmatter\nmenu mnuMarkStartBackmatter", "<EndFrontMatterChID>2</EndFrontMatterChID>")]
+		[InlineData("pick ListChapters 1\nmenu mnuMarkEndFrontmatter\nmenu mnuMarkStartOfMiddleSection\npick ListChapters 2\nmenu mnuMarkStartOfEndSection\nmenu mnuMarkStartBackmatter",
+			"<EndFrontMatterChID>2</EndFrontMatterChID>\n\t\t<EndMiddleChID>2</EndMiddleChID>\n\t\t<EndBeginningChID>1</EndBeginningChID>")]
 		[InlineData("pick ListChapters 1\nmenu mnuMarkStartBackmatter", "<Name>StartBackmatterChID</Name><Value>2</Value>")]
 		[InlineData("pick ListScenes 1\nset txtConflict Door locked", "<![CDATA[Door locked]]>")]
 		[InlineData("pick ListScenes 1\nmenu mnuToggleSceneUsedUnused", "<Unused>True</Unused>")]
