@@ -107,6 +107,7 @@ namespace yWriterMac
                 }
             }
             ListVar.ReloadData();
+            DisplaySelectedVar();
         }
 
         private void cmdAddVar_Clicked(object sender, EventArgs e)
@@ -188,13 +189,11 @@ namespace yWriterMac
             // Name
             txtVarName.StringValue = cVar.Title;
             // Condition
+            cmbCondition.StringValue = cVar.ConditionString;
             if (cVar.Conditional)
             {
                 // Is conditional
                 chkConditional.Checked = true;
-                // The looked-up index is not used, so the combo box text does not follow the
-                // selected variable.
-                int itm = (int)cmbCondition.IndexOf(NSObject.FromObject(cVar.ConditionString));
                 cmbCondition.Enabled = true;
 
             }

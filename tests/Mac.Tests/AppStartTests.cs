@@ -150,11 +150,17 @@ namespace Mac.Tests
 		[Fact]
 		public void GlobalVariableIsWrittenAndReadBackAtTheNextStart()
 		{
-			Run("menu mnuEditGlobalVar\nset txtVarName Hero\nset txtValue Ann Smith\nclick cmdAddVar\nclick cmdOk\nquit", "");
-			Assert.Contains("Hero", File.ReadAllText(Path.Combine(Data, "yWriterMac", "GlobalVars.XML")));
-			string shown = Run("menu mnuEditGlobalVar\npick ListVar 0\nshow\nclick cmdCancel\nquit");
+			string file = Path.Combine(Data, "yWriterMac", "GlobalVars.XML");
+			Run("menu mnuEditGlobalVar\nset txtVarName Hero\nset txtValue Ann Smith\ncheck chkConditional on\npick cmbCondition 1\nclick cmdAddVar\n"
+				+ "set txtVarName Town\nset txtValue Paris\ncheck chkConditional off\nclick cmdAddVar\nclick cmdOk\nquit", "");
+			Assert.Contains("Hero", File.ReadAllText(file));
+			// OK on a picked variable keeps its condition; after a delete, OK leaves the other one as it was.
+			string shown = Run("menu mnuEditGlobalVar\npick ListVar 0\nclick cmdOk\nmenu mnuEditGlobalVar\npick ListVar 0\nshow\nclick cmdDelete\nclick cmdOk\nquit");
 			Assert.Contains("txtVarName: Hero", shown);
 			Assert.Contains("txtValue: Ann Smith", shown);
+			Assert.Contains("cmbCondition: LaTeX", shown);
+			Assert.DoesNotContain("Ann Smith", File.ReadAllText(file));
+			Assert.Contains("Paris", File.ReadAllText(file));
 		}
 
 		[Fact]
