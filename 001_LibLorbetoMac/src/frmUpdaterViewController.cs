@@ -23,6 +23,7 @@ namespace LibLorbetoMac
 		string mvarDownloadURL = "";
 		string mvarUpdateFilename = "";
 		string mvarSaveToFolder = "";
+		bool mvarInstall;
 
 		public event EventHandler Status;
 
@@ -50,6 +51,7 @@ namespace LibLorbetoMac
 
 		void cUpdater_DownloadedFile()
 		{
+			if (mvarInstall) modGlobals.cFile.RunFile(Path.Combine(mvarSaveToFolder, mvarUpdateFilename));
 		}
 
 		void cInternet_ErrorMsg(string Message, InternetState State)
@@ -150,6 +152,7 @@ namespace LibLorbetoMac
 				this.mvarUpdateFileURL = UpdateURL;
 				this.mvarDetailsURL = DetailsURL;
 				this.mvarUpdateFilename = UpdateFilename;
+				this.mvarDownloadURL = UpdateURL.Substring(0, UpdateURL.LastIndexOf('/') + 1) + UpdateFilename;
 				this.mvarSaveToFolder = SaveToFolder;
 				if (CurrentVersion.Length == 0)
 				{
@@ -183,6 +186,7 @@ namespace LibLorbetoMac
 		public override void ViewDidDisappear()
 		{
 			base.ViewDidDisappear();
+			modGlobals.cSettings.sSet("UpdateCheckV2Frequency", (int)cmbFrequency.SelectedIndex);
 			NSApplication.SharedApplication.StopModal();
 		}
 
@@ -226,12 +230,14 @@ namespace LibLorbetoMac
 		void cmdDownloadAndInstall_Clicked(NSObject sender)
 		{
 			string LocalFilename = Path.Combine(mvarSaveToFolder, mvarUpdateFilename);
+			mvarInstall = true;
 			cUpdater.StartDownloadAsync(mvarDownloadURL, LocalFilename);
 		}
 
 		[Action("cmdDownloadOnly_Clicked:")]
 		void cmdDownloadOnly_Clicked(NSButton sender)
 		{
+			mvarInstall = false;
 			string LocalFilename = Path.Combine(mvarSaveToFolder, mvarUpdateFilename);
 			cUpdater.StartDownloadAsync(mvarDownloadURL, LocalFilename);
 

@@ -14,6 +14,7 @@ namespace Mac.Tests
 			Directory.CreateDirectory(Path.Combine(Root, "versions"));
 			File.WriteAllText(Path.Combine(Root, "versions", "yWriterMac_current.txt"), "9.9.9.9\n");
 			File.WriteAllText(Path.Combine(Root, "versions", "yWriterMac_details.txt"), "Version 9.9 brings new things.\n");
+			File.WriteAllText(Path.Combine(Root, "versions", "yWriterMac.pkg"), "package 9.9");
 			Updates = new UpdateServer.Server(Root);
 		}
 
@@ -47,7 +48,7 @@ namespace Mac.Tests
 		internal string Run(string events, string settings = null, params string[] args)
 		{
 			Environment.SetEnvironmentVariable("UPDATE_SERVER", Updates.BaseURL);
-			return Driver.Start(Data, new Waiting(events), settings, false, args);
+			return Driver.Start(Data, new Waiting(events), settings, true, args);
 		}
 
 		string SampleProject(string title)
@@ -181,9 +182,13 @@ namespace Mac.Tests
 		[Fact]
 		public void UpdateCheckFromTheMenuShowsTheServersVersionAndDetails()
 		{
-			string shown = Run("menu mnuCheckForUpdate_Clicked\nclick cmdShowDetails_Clicked\nshow\nclick cmdExit_Clicked\nquit", "");
+			string shown = Run("menu mnuCheckForUpdate_Clicked\nclick cmdShowDetails_Clicked\npick cmbFrequency 2\nclick cmdDownloadAndInstall_Clicked\nwait\nshow\nclick cmdExit_Clicked\nquit", "");
+			string package = Path.Combine(Data, "yWriterMac", "yWriterMac.pkg");
 			Assert.Contains("lblLatest: Latest version: 9.9.9.9", shown);
 			Assert.Contains("txtDetails: Version 9.9 brings new things.", shown);
+			Assert.Equal("package 9.9", File.ReadAllText(package));
+			Assert.Contains("open: " + package, shown);
+			Assert.Contains("UpdateCheckV2Frequency=2", File.ReadAllText(Ini));
 		}
 
 		[Fact]
