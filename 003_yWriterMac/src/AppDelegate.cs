@@ -85,7 +85,11 @@ namespace yWriterMac
                     return;
                 }
 
-                ImportWIP.ImportWorkInProgress(Project, filename, chapterheading);
+                if (!ImportWIP.ImportWorkInProgress(Project, filename, chapterheading))
+                {
+                    MsgBox("Import failed - no '" + chapterheading + "' headings found in the file, or it could not be converted (the log has the details).");
+                    return;
+                }
 
                 Project.FileWithPath = newproject;
                 // The imported project is saved and then cleared from this temporary clsProject.

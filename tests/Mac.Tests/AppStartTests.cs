@@ -129,11 +129,12 @@ namespace Mac.Tests
 		[Theory]
 		[InlineData("set txtChapterHeading \nclick cmdPickFile_Clicked\nfile BOOK\nclick cmdOk_Clicked", "You need to supply a filename and specify the chapter heading.")]
 		[InlineData("click cmdPickFile_Clicked\nfile BOOK\nclick cmdOk_Clicked\ncancel", "Import cancelled - no project file given.")]
+		[InlineData("set txtChapterHeading Part\nclick cmdPickFile_Clicked\nfile BOOK\nclick cmdOk_Clicked\nfile FOLDER", "Import failed - no 'Part' headings found")]
 		public void ImportWithoutFileHeadingOrFolderMakesNoProject(string events, string message)
 		{
 			string input = Path.Combine(Root, "Plain.txt");
 			File.WriteAllText(input, "Chapter 1\nText\n");
-			string shown = Run("menu mnuImportWIP\n" + events.Replace("BOOK", input) + "\nquit", "");
+			string shown = Run("menu mnuImportWIP\n" + events.Replace("BOOK", input).Replace("FOLDER", Folder) + "\nquit", "");
 			Assert.Contains(message, shown);
 			Assert.Empty(Directory.GetFiles(Folder, "*.yw7"));
 		}
