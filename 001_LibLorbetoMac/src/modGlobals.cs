@@ -141,6 +141,18 @@ namespace LibLorbetoMac
 		}
 
 
+		// Puts the table's rows, as its delegate shows them, on the general pasteboard: one line a row, columns separated by tabs.
+		public static void CopyTable(NSTableView Table)
+		{
+			var Lines = new System.Collections.Generic.List<string>();
+			for (nint Row = 0; Row < Table.RowCount; Row++)
+			{
+				Lines.Add(string.Join("\t", System.Array.ConvertAll(Table.TableColumns(), Col => (Table.Delegate.GetViewForItem(Table, Col, Row) as NSTextField).StringValue)));
+			}
+			NSPasteboard.GeneralPasteboard.ClearContents();
+			NSPasteboard.GeneralPasteboard.SetStringForType(string.Join("\n", Lines), NSPasteboard.NSPasteboardTypeString);
+		}
+
 		public static void cDelay (int Seconds)
 		{
 			System.Threading.Thread.Sleep(Seconds * 1000);

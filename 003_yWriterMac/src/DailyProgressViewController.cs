@@ -64,6 +64,7 @@ namespace yWriterMac
 
 		void cmdCopy_Clicked(object sender, EventArgs e)
 		{
+			modGlobals.CopyTable(ListProgress);
 		}
 
 		/// <summary>

@@ -43,7 +43,7 @@ namespace yWriterMac
 
 		private void cmdCopy_Clicked (object sender, EventArgs e)
 		{
-
+			LibLorbetoMac.modGlobals.CopyTable(this.ListWords);
 		}
 
 		private void cmdOk_Clicked (object sender, EventArgs e)

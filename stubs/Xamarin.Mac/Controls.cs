@@ -297,6 +297,16 @@ namespace AppKit
 		public nint DeclareTypes(string[] newTypes, NSObject newOwner) { Data.Clear(); Types = newTypes ?? new string[0]; return ++changeCount; }
 		public bool SetDataForType(NSData data, string dataType) { Data[dataType] = data; return true; }
 		public NSData GetDataForType(string dataType) { return dataType != null && Data.TryGetValue(dataType, out var d) ? d : null; }
+
+		// The general pasteboard keeps what is copied and prints it, as the host prints what the program opens.
+		public static NSPasteboard GeneralPasteboard { get; } = new NSPasteboard();
+		public static NSString NSPasteboardTypeString { get; } = new NSString("public.utf8-plain-text");
+		public nint ClearContents() { return DeclareTypes(null, null); }
+		public bool SetStringForType(string str, string dataType)
+		{
+			if (this == GeneralPasteboard) NSApplication.SharedApplication.Print("copied: " + str);
+			return SetDataForType(str, dataType);
+		}
 	}
 
 	public class NSTextStorage : NSMutableAttributedString { }

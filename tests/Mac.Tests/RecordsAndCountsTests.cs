@@ -104,8 +104,9 @@ namespace Mac.Tests
 		{
 			var wc = G.GetWindowController("DailyProgress");
 			(wc.ContentViewController as DailyProgressViewController).FillForm(Sample());
-			string shown = Driver.Run(wc.Window, "answer 1001\nclick cmdResetCount\nshow\nanswer 1000\nclick cmdWipeLog\nshow\nanswer 1001\nclick cmdWipeLog\nshow");
+			string shown = Driver.Run(wc.Window, "answer 1001\nclick cmdResetCount\nshow\nclick cmdCopy\nanswer 1000\nclick cmdWipeLog\nshow\nanswer 1001\nclick cmdWipeLog\nshow");
 			Assert.Matches(@"ListProgress: 2 rows[^\n]*\n.*\n.*\| 34 \| 34 \| 34 \| 34\n.*\| 34 \| 0 \| 34 \| 0\n", shown.Replace("\r", ""));
+			Assert.Matches("copied: [^\t\n]+\t34\t34\t34\t34\n[^\t\n]+\t34\t0\t34\t0\n", shown);
 			Assert.Equal(2, System.Text.RegularExpressions.Regex.Matches(shown, "ListProgress: 2 rows").Count);
 			Assert.Contains("ListProgress: 0 rows", shown);
 		}
@@ -120,9 +121,10 @@ namespace Mac.Tests
 			var wc = G.GetWindowController("WordUsage");
 			var vc = wc.ContentViewController as WordUsageViewController;
 			vc.FillForm(usage, false);
-			string shown = Driver.Run(wc.Window, "click ListWords Count\nclick ListWords Count\nshow");
+			string shown = Driver.Run(wc.Window, "click ListWords Count\nclick ListWords Count\nshow\nclick cmdCopy");
 			Assert.Contains("Total words: " + p.Wordcount() + " ", shown);
 			Assert.Equal(2, vc.ListSource.LH[0].Count);
+			Assert.Matches("copied: ([^\t\n]+\t2\n){3}[^\t\n]+\t1\n", shown);
 		}
 	}
 }
