@@ -14,6 +14,7 @@ namespace Mac.Tests
 			Directory.CreateDirectory(Path.Combine(Root, "versions"));
 			File.WriteAllText(Path.Combine(Root, "versions", "yWriterMac_current.txt"), "9.9.9.9\n");
 			File.WriteAllText(Path.Combine(Root, "versions", "yWriterMac_details.txt"), "Version 9.9 brings new things.\n");
+			File.WriteAllText(Path.Combine(Root, "versions", "yWriterMac.pkg"), "package 9.9");
 			Updates = new UpdateServer.Server(Root);
 		}
 
@@ -47,7 +48,7 @@ namespace Mac.Tests
 		internal string Run(string events, string settings = null, params string[] args)
 		{
 			Environment.SetEnvironmentVariable("UPDATE_SERVER", Updates.BaseURL);
-			return Driver.Start(Data, new Waiting(events), settings, false, args);
+			return Driver.Start(Data, new Waiting(events), settings, true, args);
 		}
 
 		string SampleProject(string title)
@@ -128,11 +129,12 @@ namespace Mac.Tests
 		[Theory]
 		[InlineData("set txtChapterHeading \nclick cmdPickFile_Clicked\nfile BOOK\nclick cmdOk_Clicked", "You need to supply a filename and specify the chapter heading.")]
 		[InlineData("click cmdPickFile_Clicked\nfile BOOK\nclick cmdOk_Clicked\ncancel", "Import cancelled - no project file given.")]
+		[InlineData("set txtChapterHeading Part\nclick cmdPickFile_Clicked\nfile BOOK\nclick cmdOk_Clicked\nfile FOLDER", "Import failed - no 'Part' headings found")]
 		public void ImportWithoutFileHeadingOrFolderMakesNoProject(string events, string message)
 		{
 			string input = Path.Combine(Root, "Plain.txt");
 			File.WriteAllText(input, "Chapter 1\nText\n");
-			string shown = Run("menu mnuImportWIP\n" + events.Replace("BOOK", input) + "\nquit", "");
+			string shown = Run("menu mnuImportWIP\n" + events.Replace("BOOK", input).Replace("FOLDER", Folder) + "\nquit", "");
 			Assert.Contains(message, shown);
 			Assert.Empty(Directory.GetFiles(Folder, "*.yw7"));
 		}
@@ -150,11 +152,17 @@ namespace Mac.Tests
 		[Fact]
 		public void GlobalVariableIsWrittenAndReadBackAtTheNextStart()
 		{
-			Run("menu mnuEditGlobalVar\nset txtVarName Hero\nset txtValue Ann Smith\nclick cmdAddVar\nclick cmdOk\nquit", "");
-			Assert.Contains("Hero", File.ReadAllText(Path.Combine(Data, "yWriterMac", "GlobalVars.XML")));
-			string shown = Run("menu mnuEditGlobalVar\npick ListVar 0\nshow\nclick cmdCancel\nquit");
+			string file = Path.Combine(Data, "yWriterMac", "GlobalVars.XML");
+			Run("menu mnuEditGlobalVar\nset txtVarName Hero\nset txtValue Ann Smith\ncheck chkConditional on\npick cmbCondition 1\nclick cmdAddVar\n"
+				+ "set txtVarName Town\nset txtValue Paris\ncheck chkConditional off\nclick cmdAddVar\nclick cmdOk\nquit", "");
+			Assert.Contains("Hero", File.ReadAllText(file));
+			// OK on a picked variable keeps its condition; after a delete, OK leaves the other one as it was.
+			string shown = Run("menu mnuEditGlobalVar\npick ListVar 0\nclick cmdOk\nmenu mnuEditGlobalVar\npick ListVar 0\nshow\nclick cmdDelete\nclick cmdOk\nquit");
 			Assert.Contains("txtVarName: Hero", shown);
 			Assert.Contains("txtValue: Ann Smith", shown);
+			Assert.Contains("cmbCondition: LaTeX", shown);
+			Assert.DoesNotContain("Ann Smith", File.ReadAllText(file));
+			Assert.Contains("Paris", File.ReadAllText(file));
 		}
 
 		[Fact]
@@ -175,9 +183,13 @@ namespace Mac.Tests
 		[Fact]
 		public void UpdateCheckFromTheMenuShowsTheServersVersionAndDetails()
 		{
-			string shown = Run("menu mnuCheckForUpdate_Clicked\nclick cmdShowDetails_Clicked\nshow\nclick cmdExit_Clicked\nquit", "");
+			string shown = Run("menu mnuCheckForUpdate_Clicked\nclick cmdShowDetails_Clicked\npick cmbFrequency 2\nclick cmdDownloadAndInstall_Clicked\nwait\nshow\nclick cmdExit_Clicked\nquit", "");
+			string package = Path.Combine(Data, "yWriterMac", "yWriterMac.pkg");
 			Assert.Contains("lblLatest: Latest version: 9.9.9.9", shown);
 			Assert.Contains("txtDetails: Version 9.9 brings new things.", shown);
+			Assert.Equal("package 9.9", File.ReadAllText(package));
+			Assert.Contains("open: " + package, shown);
+			Assert.Contains("UpdateCheckV2Frequency=2", File.ReadAllText(Ini));
 		}
 
 		[Fact]
