@@ -70,7 +70,6 @@ namespace AppKit
 			scene.Connect();
 			window.SceneObjects.AddRange(scene.All);
 			if (content != null) InstantiateView(ById((string)content.Attribute("destination")), window);
-			scene.FillOutlets(wc);
 			wc.WindowDidLoad();
 			return wc;
 		}
@@ -81,7 +80,6 @@ namespace AppKit
 			var vc = (NSViewController)scene.Object(e);
 			var root = (NSView)scene.Object(e.Elements("view").FirstOrDefault()) ?? new NSView();
 			scene.Connect();
-			scene.FillOutlets(vc);
 			if (window != null)
 			{
 				window.ContentViewController = vc;
@@ -102,7 +100,6 @@ namespace AppKit
 			scene.Connect();
 			app.MenuItems.AddRange(scene.All.OfType<NSMenuItem>());
 			app.Delegate ??= scene.All.OfType<NSApplicationDelegate>().FirstOrDefault();
-			if (app.Delegate != null) scene.FillOutlets(app.Delegate);
 		}
 
 		// As AppKit registers the classes of the app bundle at launch: those of every assembly next to the program that is built on this one, loaded yet or not.
@@ -281,14 +278,6 @@ namespace AppKit
 						}
 					}
 				}
-			}
-
-			// Every [Outlet] the XML left unconnected gets a fresh object of its declared type.
-			public void FillOutlets(NSObject owner)
-			{
-				foreach (var p in NSApplication.OutletProperties(owner.GetType()))
-					if (p.GetValue(owner) == null && typeof(NSObject).IsAssignableFrom(p.PropertyType) && !p.PropertyType.IsAbstract && p.CanWrite)
-						p.SetValue(owner, New(p.PropertyType));
 			}
 		}
 	}
