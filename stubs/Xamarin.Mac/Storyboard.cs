@@ -18,7 +18,7 @@ namespace AppKit
 		{
 			["windowController"] = typeof(NSWindowController), ["viewController"] = typeof(NSViewController), ["window"] = typeof(NSWindow),
 			["customObject"] = typeof(NSObject), ["view"] = typeof(NSView), ["customView"] = typeof(NSView), ["button"] = typeof(NSButton),
-			["textField"] = typeof(NSTextField), ["comboBox"] = typeof(NSComboBox), ["datePicker"] = typeof(NSDatePicker),
+			["textField"] = typeof(NSTextField), ["secureTextField"] = typeof(NSTextField), ["comboBox"] = typeof(NSComboBox), ["datePicker"] = typeof(NSDatePicker),
 			["tableView"] = typeof(NSTableView), ["outlineView"] = typeof(NSTableView), ["tableColumn"] = typeof(NSTableColumn),
 			["tableHeaderView"] = typeof(NSTableHeaderView), ["textView"] = typeof(NSTextView), ["box"] = typeof(NSBox),
 			["imageView"] = typeof(NSImageView), ["progressIndicator"] = typeof(NSProgressIndicator), ["tabView"] = typeof(NSTabView),
