@@ -147,6 +147,7 @@ namespace AppKit
 				RunQueued();
 				if (terminated || inputEnded) return null;
 				string line = (Input ?? Console.In).ReadLine();
+				RunQueued();
 				if (line == null) { inputEnded = true; return null; }
 				line = line.Trim();
 				if (line.Length > 0 && !line.StartsWith("#")) return line;

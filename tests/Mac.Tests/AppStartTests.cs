@@ -39,7 +39,7 @@ namespace Mac.Tests
 		class Waiting : StringReader
 		{
 			public Waiting(string s) : base(s) { }
-			public override string ReadLine() { string l = base.ReadLine(); if (l == "wait") { Thread.Sleep(5000); return "# waited"; } return l; }
+			public override string ReadLine() { string l = base.ReadLine(); if (l == "wait") { Thread.Sleep(5000); return base.ReadLine(); } return l; }
 		}
 
 		string Ini { get { return Path.Combine(Data, "yWriterMac", "yWriterMac.ini"); } }
