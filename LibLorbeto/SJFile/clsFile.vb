@@ -254,7 +254,7 @@ Public Class clsFile
 	Public Sub RunFile(Program As String, Target As String, Options As String)
 		Try
 			If IO.Path.GetFileName(Program) = "open" Then
-				RunFile(Target)
+				RunFile(LTrim(Options & " " & Target))
 				Exit Sub
 			End If
 			Dim PSI As New ProcessStartInfo(Program) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}

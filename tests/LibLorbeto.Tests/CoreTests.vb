@@ -106,7 +106,7 @@ Public Class CoreTests
 			Console.SetOut(Old)
 		End Try
 		Assert.Contains("open: /tmp/Export/book.rtf", sw.ToString())
-		Assert.Contains("open: /tmp/Project", sw.ToString())
+		Assert.Contains("open: -R /tmp/Project", sw.ToString())
 	End Sub
 
 	<Fact>

@@ -79,7 +79,7 @@ namespace Mac.Tests
 		[Fact]
 		public void ShowInFinderRevealsTheProjectFolder()
 		{
-			Assert.Contains("open: " + Folder, Run("menu ShowInFinder\nclose"));
+			Assert.Contains("open: -R " + Folder, Run("menu ShowInFinder\nclose"));
 		}
 
 		[Fact]
