@@ -189,7 +189,7 @@ Public Class clsExportToEbook
                 strHead = Replace(strHead, "utf-8", cProject.HtmlEncoding)
             End If
             strHead &= "<TITLE>" & tok & "</TITLE>" & vbCrLf
-            strHead &= strCSS & vbCrLf
+            strHead &= "<STYLE>" & strCSS & "</STYLE>" & vbCrLf
             strHead &= "</HEAD>" & vbCrLf
             strHead &= "<BODY>" & vbCrLf
 

@@ -48,7 +48,7 @@ Public Class clsExportToHTML
 
             If cOpt.ExportFilename <> "" Then
                 sb.AppendLine("<html><head>")
-                sb.AppendLine(sCSS)
+                sb.AppendLine("<style>" & sCSS & "</style>")
                 sb.AppendLine("</head><body>")
                 sb.AppendLine(sStartHtml)
 

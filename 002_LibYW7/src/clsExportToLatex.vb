@@ -109,7 +109,8 @@ Public Class clsExportToLaTeX
                     Else
                         AdHeading = False
                     End If
-                    If c.Unused = False Then
+                    ' As in the RTF export: a used chapter of normal type, or any chapter WithUnused.
+                    If (c.Unused = False And c.Type = ChapterTypes.ChapterNormal) Or cOpt.WithUnused Then
                         If IsEmptyChapter(cProject, c) = False Then
                             ' Only normal chapters get a heading, and only after main matter has
                             ' started.

@@ -124,10 +124,11 @@ Public Class clsExportToRTFNew
                             Dim strMarkup As String '...and export its contents
                             strMarkup = cParser.MarkupWithParsedVars(cProject, SceneClass, eFinalExportType.Rtf)
                             ' Scene text that is empty or only whitespace adds nothing. Other
-                            ' scenes have markup for other formats removed before they are
-                            ' appended.
+                            ' scenes have markup for other formats, and /*comments*/ unless
+                            ' SaveComments is set, removed before they are appended.
                             If strMarkup.Trim.Length > 0 Then
                                 strMarkup = ClearUnwanted(strMarkup)
+                                If cOpt.SaveComments = False Then strMarkup = cXML.StripBetweenTagsF(strMarkup, "/*", "*/")
                                 strExportFile.Append(strMarkup)
                             End If
                         End If

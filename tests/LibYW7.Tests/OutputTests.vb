@@ -7,7 +7,7 @@ Public Class OutputTests
 	Private Shared Function Sample() As clsProject
 		Dim P As clsProject = ProjectTests.SavedSample()
 		Dim Ch1 As Integer = P.Chapters.ChapterByIndex(1).ID
-		P.SceneByID(P.ChapterByID(Ch1)(1)).Markup = "Plain [b]bold words[/b] and [i]italic words[/i] end. <epub EpubOnly /epub><mobi MobiOnly /mobi><TEX TexOnly /TEX>"
+		P.SceneByID(P.ChapterByID(Ch1)(1)).Markup = "Plain [b]bold words[/b] and [i]italic words[/i] end. /*A comment*/<epub EpubOnly /epub><mobi MobiOnly /mobi><TEX TexOnly /TEX>"
 		Dim S As Integer = P.AddNewScene(Ch1)
 		P.SceneByID(S).Markup = "UnusedSceneText"
 		P.SceneByID(S).Unused = True
@@ -66,6 +66,10 @@ Public Class OutputTests
 		Assert.Contains("Plain [b]bold words[/b] and [i]italic words[/i] end.", M)
 		Assert.Contains("[c]* * *[/c]", M)
 		Assert.Contains("And the content of scene 2", M)
+		Assert.DoesNotContain("A comment", M)
+		Dim O As clsPickOpts = Opts(P)
+		O.SaveComments = True
+		Assert.Contains("/*A comment*/", Rtf(P, O))
 	End Sub
 
 	<Fact>
@@ -94,6 +98,7 @@ Public Class OutputTests
 		Dim H As String = Html(P, Opts(P))
 		Assert.Contains("<p class='chapter'><b>Chapter 1</b></p>", H)
 		Assert.Contains("Plain <b>bold words</b> and <i>italic words</i> end.", H)
+		Assert.Contains("<style>span.sup {", H)
 		Assert.EndsWith("</html>", H.TrimEnd)
 	End Sub
 
@@ -108,7 +113,7 @@ Public Class OutputTests
 		Dim Ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() Ebook(P, O))
 		Assert.Contains(" not found. Please specify the full path to Calibre's 'ebook-convert'", Ex.Message)
 		Dim H As String = File.ReadAllText(Path.Combine(P.ExportFolder, "Sample.html"))
-		Assert.Contains("<TITLE>Sample Project by Author Name</TITLE>", H)
+		Assert.Contains("<TITLE>Sample Project by Author Name</TITLE>" & vbCrLf & "<STYLE>span.sup {", H)
 		Assert.Contains("<p class='chapter'>Chapter 1</p>", H)
 		Assert.Contains("<b>bold words</b>", H)
 	End Sub
@@ -191,6 +196,7 @@ Public Class OutputTests
 		Dim P As clsProject = Sample()
 		Assert.Equal(WithUnused, Rtf(P, Opts(P, WithUnused)).Contains("NoteChapterText"))
 		Assert.Equal(WithUnused, Text(P, WithUnused).Contains("NoteChapterText"))
+		Assert.Equal(WithUnused, File.ReadAllText(New clsExportToLaTeX().Export(P, Opts(P, WithUnused))).Contains("NoteChapterText"))
 		Assert.DoesNotContain("NoteChapterText", Ebook(P, Opts(P, WithUnused)))
 	End Sub
 
