@@ -43,10 +43,9 @@ Public Class clsPrintDailyWritingTarget
 
             ' number of days
             If Now.Date > dStartDate Then
-                ' Once the start date has passed, days run from today to the target date with
-                ' today excluded: today the 3rd and target the 10th gives 7. Otherwise both ends
-                ' count: start the 5th and target the 10th gives 6.
-                nDays = (dTargetDate - Now.Date).Days
+                ' Both ends count: today the 3rd and target the 10th gives 8, as start the 5th
+                ' and target the 10th gives 6.
+                nDays = (dTargetDate - Now.Date).Days + 1
                 ' Rows are then dated from today rather than from the stored start date.
                 dStartDate = Now.Date
             Else
@@ -60,10 +59,10 @@ Public Class clsPrintDailyWritingTarget
             nPct = nWordsWritten / (nWordsToGo + 0.0001)
             ' words we need to write per day
             nDailyTarget = CInt((nWordsToGo - nWordsWritten) / nDays)
-            ' The loop is inclusive, so it writes nDays + 1 rows. Example: a target of 5000 with
-            ' 1000 written over 10 days gives CInt(4000 / 10) = 400 per day. The daily target goes
-            ' negative once the words written exceed the target.
-            For nDay = 0 To nDays
+            ' One row a day, nDays rows. Example: a target of 5000 with 1000 written over 10 days
+            ' gives CInt(4000 / 10) = 400 per day. The daily target goes negative once the words
+            ' written exceed the target.
+            For nDay = 0 To nDays - 1
                 ' cumulative target by this day
                 nTargetCum += nDailyTarget
                 ' nTargetCum is increased before its row is written, so the first row already

@@ -3,7 +3,8 @@ Imports LibLorbeto.Globals
 Imports LibLorbeto.Compat
 
 ''' <summary>
-''' Lists the scenes that pass each tag filter chosen in the options, in story order.
+''' Lists the scenes of the picked chapters that pass each tag filter chosen in the options, in
+''' story order.
 ''' </summary>
 Public Class clsPrintScenesPerTag
 	Implements IReport
@@ -46,7 +47,7 @@ Public Class clsPrintScenesPerTag
 				For Each id As Int32 In colIDs
 					cScene = cProject.SceneByID(id)
 					cChapter = cProject.ChapterByID(cScene.BelongsToChID)
-					If cScene.PassesTagFilter(sTag) Then
+					If cScene.PassesTagFilter(sTag) And cOpts.colPickedChIDs.Contains(cScene.BelongsToChID) Then
 						nCount += 1
 						cReport.OpenRow("")
 						' The short chapter title goes in its own cell here, unlike the

@@ -58,11 +58,8 @@ namespace yWriterMac
 				}
 
 				cmbViewPoint.UsesDataSource = true;
+				// No character is selected, so the viewpoint filter applies only once the user picks one.
 				this.cmbViewPoint.DataSource = (NSComboBoxDataSource)new CharacterComboDataSource(this.cProject);
-				if (this.cProject.CharCount > 0)
-				{
-					this.cmbViewPoint.SelectItem(0);
-				}
 			}
 			catch (Exception e)
 			{
@@ -713,7 +710,7 @@ namespace yWriterMac
 				FillSelectedIDs();
 			}
 			cOpt.colTags = modGlobals.cCol.ArrayToCollection(txtTags.StringValue.Split(" "));
-			if (cOpt.EnableVPFilter)
+			if (cOpt.EnableVPFilter && cmbViewPoint.SelectedIndex >= 0)
 				cOpt.VPID = cProject.Chars.CharByIndex((int)cmbViewPoint.SelectedIndex + 1).ID;
 			dialogResult = DialogResult.OK;
 			this.View.Window.Close();

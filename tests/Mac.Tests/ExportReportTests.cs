@@ -136,11 +136,11 @@ namespace Mac.Tests
 		[Theory]
 		[InlineData("menu mnuPrintOnStatus: 2", "Work Schedule: Draft|Fight at dawn", "Night walk")]
 		[InlineData("menu mnuPrintSummary:|pick cmbViewPoint 1|click cmdOk_Clicked:", "Fight at dawn|Scene 2 title", "Night walk")]
-		[InlineData("menu mnuPrintSynopsis:|set txtTags night|click cmdOk_Clicked:", "Night walk", "Fight at dawn")]
-		[InlineData("menu mnuPrintFullSynopsis:|pick cmbFirstChapter 1|click cmdOk_Clicked:", "Night walk", "Fight at dawn|Scene 1 Title")]
+		[InlineData("menu mnuPrintSynopsis:|set txtTags fight|click cmdOk_Clicked:", "Fight at dawn", "Night walk|as viewpoint character")]
+		[InlineData("menu mnuPrintFullSynopsis:|pick cmbFirstChapter 1|click cmdOk_Clicked:", "Night walk|Fight at dawn", "Scene 1 Title|as viewpoint character")]
 		[InlineData("menu mnuPrintChapterDescriptions:|pick cmbLastChapter 1|click cmdOk_Clicked:", "About Fight at dawn", "About Night walk")]
 		[InlineData("menu mnuPrintSceneNotes:|pick cmbFirstChapter 2|click cmdOk_Clicked:", "Note of Night walk", "Note of Fight at dawn")]
-		[InlineData("menu mnuPrintScenesPerTag:|set txtTags fight|click cmdOk_Clicked:", "Scenes per Tag|Fight at dawn", "Night walk")]
+		[InlineData("menu mnuPrintScenesPerTag:|pick cmbLastChapter 1|set txtTags fight night|click cmdOk_Clicked:", "Scenes per Tag|Fight at dawn|No scenes with this tag", "Night walk")]
 		[InlineData("menu mnuPrintSceneList:|pick cmbFirstChapter 1|pick cmbLastChapter 2|click cmdOk_Clicked:", "Scene List|Fight at dawn|Night walk", "Scene 1 Title")]
 		[InlineData("pick ListChapters 2|menu mnuPrintSelectedChapters:|answer 1001", "Night walk", "Fight at dawn")]
 		[InlineData("pick ListChapters 2|pick ListScenes 0|menu mnuPrintSelectedScenes:", "Title: |Night walk", "Fight at dawn")]
@@ -153,15 +153,23 @@ namespace Mac.Tests
 			Assert.All(hasNot.Split('|'), s => Assert.DoesNotContain(s, text));
 		}
 
+		// One row a day from the start date, or from today once it has passed, through the target date, the last
+		// row's cumulative target being the 6000 words still to write.
 		[Fact]
 		public void DailyWritingTargetNeedsATargetAndBothDates()
 		{
 			var pwc = Window();
-			pwc.cProject.WordTarget = 5000;
+			pwc.cProject.WordTarget = 6000;
+			pwc.cProject.WordCountStart = pwc.cProject.Wordcount();
 			Assert.Contains("you must set up the Daily Word Count Target", Run(pwc, "menu mnuDailyWritingTarget:"));
-			pwc.cProject.WordTargetStartDate = new DateTime(2030, 1, 1);
-			pwc.cProject.WordTargetEndDate = new DateTime(2030, 1, 5);
-			Assert.Contains(new DateTime(2030, 1, 5).ToShortDateString(), Report(Run(pwc, "menu mnuDailyWritingTarget:")));
+			foreach (var (start, end, daily) in new[] { (1, 5, 1200), (-2, 2, 2000) })
+			{
+				pwc.cProject.WordTargetStartDate = DateTime.Today.AddDays(start);
+				pwc.cProject.WordTargetEndDate = DateTime.Today.AddDays(end);
+				string rows = System.Text.RegularExpressions.Regex.Replace(Report(Run(pwc, "menu mnuDailyWritingTarget:")), @"\s+", " ");
+				Assert.Contains(DateTime.Today.AddDays(end).ToShortDateString() + " " + daily + " 6000 ", rows);
+				Assert.DoesNotContain(DateTime.Today.AddDays(end + 1).ToShortDateString(), rows);
+			}
 		}
 
 		[Theory]
@@ -188,11 +196,11 @@ namespace Mac.Tests
 		}
 
 		// What the picker hands the exporters and reports: inclusive chapter range, preset chapters kept, tags without blanks,
-		// and a viewpoint only when the filter is shown.
+		// and a viewpoint only when the filter is shown and a character was picked.
 		[Theory]
 		[InlineData(false, "pick cmbFirstChapter 2|pick cmbLastChapter 2", "3", 0, "")]
 		[InlineData(true, "pick cmbViewPoint 1|set txtTags  fight  night ", "1 2 3", 2, "fight night")]
-		[InlineData(true, "click optPresets", "2 3", 1, "")]
+		[InlineData(true, "click optPresets", "2 3", 0, "")]
 		public void PickerFillsTheOptionsTheExportersRead(bool vpFilter, string picks, string chIDs, int vpID, string tags)
 		{
 			clsProject p = Project();
