@@ -89,20 +89,21 @@ namespace yWriterMac
             cmbCondition.Enabled = chkConditional.Checked;
         }
         /// <summary>
-        /// Each selected row index i is converted to the one-based collection index i + 1. Removing
-        /// inside the loop shifts later entries down while i keeps rising, so with several rows
-        /// selected the later removals can land on different variables than the ones picked.
+        /// Each selected row index i is converted to the one-based collection index i + 1, less the
+        /// variables already removed, as each removal shifts the later entries down.
         /// </summary>
         private void cmdDelete_Clicked(object sender, EventArgs e)
         {
             clsVar cVar;
             int i;
+            int Removed = 0;
+            nint Rows = ListVar.RowCount;
 
-            for (i = 0; i < ListVar.RowCount; i++)
+            for (i = 0; i < Rows; i++)
             {
                 if (ListVar.SelectedRows.Contains((uint)i))
                 {
-                    cVar = cVars.get_ByIndex((int)i + 1);
+                    cVar = cVars.get_ByIndex((int)i + 1 - Removed++);
                     cVars.RemoveByID(cVar.ID);
                 }
             }

@@ -154,15 +154,16 @@ namespace Mac.Tests
 		{
 			string file = Path.Combine(Data, "yWriterMac", "GlobalVars.XML");
 			Run("menu mnuEditGlobalVar\nset txtVarName Hero\nset txtValue Ann Smith\ncheck chkConditional on\npick cmbCondition 1\nclick cmdAddVar\n"
-				+ "set txtVarName Town\nset txtValue Paris\ncheck chkConditional off\nclick cmdAddVar\nclick cmdOk\nquit", "");
+				+ "set txtVarName Town\nset txtValue Paris\ncheck chkConditional off\nclick cmdAddVar\nset txtVarName Villain\nclick cmdAddVar\nclick cmdOk\nquit", "");
 			Assert.Contains("Hero", File.ReadAllText(file));
-			// OK on a picked variable keeps its condition; after a delete, OK leaves the other one as it was.
-			string shown = Run("menu mnuEditGlobalVar\npick ListVar 0\nclick cmdOk\nmenu mnuEditGlobalVar\npick ListVar 0\nshow\nclick cmdDelete\nclick cmdOk\nquit");
+			// OK on a picked variable keeps its condition; after deleting the first and last, OK leaves the other one as it was.
+			string shown = Run("menu mnuEditGlobalVar\npick ListVar 0\nclick cmdOk\nmenu mnuEditGlobalVar\npick ListVar 0\nshow\npick ListVar 0,2\nclick cmdDelete\nclick cmdOk\nquit");
 			Assert.Contains("txtVarName: Hero", shown);
 			Assert.Contains("txtValue: Ann Smith", shown);
 			Assert.Contains("cmbCondition: LaTeX", shown);
 			Assert.DoesNotContain("Ann Smith", File.ReadAllText(file));
 			Assert.Contains("Paris", File.ReadAllText(file));
+			Assert.DoesNotContain("Villain", File.ReadAllText(file));
 		}
 
 		[Fact]
