@@ -694,6 +694,7 @@ namespace yWriterMac
                 this.StoreSceneInProject();
             this.BackupTimer.Stop();
             this.cProject.Progress -= cSceneBackups_Progress;
+            this.cProject.DidSomething -= cProject_DidSomething;
             // Releases the scene so it can be opened in another editor window.
             this.Sc.Unlock();
             // The scene ID is passed as the event sender, not this controller.

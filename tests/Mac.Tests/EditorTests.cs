@@ -118,6 +118,17 @@ namespace Mac.Tests
 		}
 
 		[Fact]
+		public void AClosedEditorNoLongerFollowsTheProject()
+		{
+			clsProject p = Sample();
+			NSWindow w = Editor(p, 1).View.Window;
+			Driver.Run(w, "close");
+			p.get_SceneByID(1).Title = "Renamed later";
+			p.NotifyChanged(eRecord.eScene, 1);
+			Assert.DoesNotContain("Renamed later", w.Title);
+		}
+
+		[Fact]
 		public void SwitchingToASceneOpenElsewhereHandsOverToThatEditor()
 		{
 			clsProject p = Sample();
