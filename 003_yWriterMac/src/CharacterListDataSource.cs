@@ -64,8 +64,8 @@ namespace yWriterMac
             try
             {
                 System.Console.WriteLine("Items dragged: " + rowIndexes.Count.ToString());
-                // Sized from the table selection, which is assumed to match the dragged rows.
-                int[] intArray = new int[tableView.SelectedRowCount];
+                // Sized from the dragged rows, which need not be the table selection.
+                int[] intArray = new int[(int)rowIndexes.Count];
                 int Counter = 0;
                 System.Console.Write("Dragging char IDs: ");
                 for (nint i = 0; i <= tableView.RowCount; i++)
@@ -82,7 +82,7 @@ namespace yWriterMac
                 System.Console.WriteLine("");
                 var selectedLocations = NSIndexSet.FromArray(intArray);
                 var data = NSKeyedArchiver.ArchivedDataWithRootObject(selectedLocations);
-                pboard.DeclareTypes(new string[] { CharDropType }, this);
+                pboard.DeclareTypes(ParentScID != -1 ? new string[] { CharDropType, StringType } : new string[] { CharDropType }, this);
                 pboard.SetDataForType(data, CharDropType);
                 if (ParentScID != -1)
                 {

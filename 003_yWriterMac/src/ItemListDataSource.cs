@@ -60,7 +60,7 @@ namespace yWriterMac
             {
                 System.Console.WriteLine("Items dragged: " + rowIndexes.Count.ToString());
 
-                int[] intArray = new int[tableView.SelectedRowCount];
+                int[] intArray = new int[(int)rowIndexes.Count];
                 int Counter = 0;
 
                 for (nint i = 0; i <= tableView.RowCount; i++)
@@ -76,7 +76,7 @@ namespace yWriterMac
                 var selectedLocations = NSIndexSet.FromArray(intArray);
                 var data = NSKeyedArchiver.ArchivedDataWithRootObject(selectedLocations);
 
-                pboard.DeclareTypes(new string[] { ItemDropType }, this);
+                pboard.DeclareTypes(ParentScID != -1 ? new string[] { ItemDropType, StringType } : new string[] { ItemDropType }, this);
                 pboard.SetDataForType(data, ItemDropType);
 
                 if (ParentScID != -1)

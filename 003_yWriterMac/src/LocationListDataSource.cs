@@ -61,7 +61,7 @@ namespace yWriterMac
             {
                 System.Console.WriteLine("Items dragged: " + rowIndexes.Count.ToString());
 
-                int[] intArray = new int[tableView.SelectedRowCount];
+                int[] intArray = new int[(int)rowIndexes.Count];
                 int Counter = 0;
 
                 for (nint i = 0; i <= tableView.RowCount; i++)
@@ -78,7 +78,7 @@ namespace yWriterMac
                 var selectedLocations = NSIndexSet.FromArray(intArray);
                 var data = NSKeyedArchiver.ArchivedDataWithRootObject(selectedLocations);
 
-                pboard.DeclareTypes(new string[] { LocationDropType }, this);
+                pboard.DeclareTypes(ParentScID != -1 ? new string[] { LocationDropType, StringType } : new string[] { LocationDropType }, this);
                 pboard.SetDataForType(data, LocationDropType);
 
                 if (ParentScID != -1)
