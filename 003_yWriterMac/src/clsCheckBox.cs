@@ -45,12 +45,11 @@ namespace yWriterMac
 		public override void PerformClick(NSObject sender)
 		{
 			// The base click runs first, so State has already toggled when Clicked handlers read
-			// Checked. Clicked is invoked directly, so a handler must be subscribed before
-			// PerformClick is called.
+			// Checked.
 			base.PerformClick(sender);
 
 			// Call our own event
-			Clicked(this, EventArgs.Empty);
+			Clicked?.Invoke(this, EventArgs.Empty);
 		}
 		#endregion
 		#endregion

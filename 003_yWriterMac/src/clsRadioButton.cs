@@ -112,11 +112,11 @@ namespace yWriterMac
 		// Had to override the regular Click event simulation cause this button is part of a group.
 		public override void PerformClick(NSObject sender)
 		{
-			// The base click runs before Clicked, and Clicked needs at least one subscriber.
+			// The base click runs before Clicked.
 			base.PerformClick(sender);
 
 			// Call our own event
-			Clicked(this, EventArgs.Empty);
+			Clicked?.Invoke(this, EventArgs.Empty);
 		}
 
 		#endregion
