@@ -4,7 +4,7 @@ namespace LibLorbetoMac
 {
     /// <summary>
     /// Converts between markup strings and AppKit styled text, encoding every string as ASCII in
-    /// both directions.
+    /// both directions, except HTML going in, which is UTF-8.
     /// </summary>
     public static class MacRtf
     {
@@ -31,8 +31,8 @@ namespace LibLorbetoMac
 
         public static NSAttributedString HTMtoNS(string strHTM)
         {
-            // The HTML is encoded as ASCII.
-            NSData nsrtf = NSData.FromString(strHTM, NSStringEncoding.ASCIIStringEncoding);
+            // The HTML is encoded as UTF-8, which keeps non-ASCII text.
+            NSData nsrtf = NSData.FromString(strHTM, NSStringEncoding.UTF8StringEncoding);
             NSDictionary dict = new NSDictionary();
 
             return NSAttributedString.CreateWithHTML(nsrtf, out dict);

@@ -26,7 +26,7 @@ namespace LibLorbetoMac
 		public static NSColor GreenInk = NSColor.FromRgb(0, 176, 0);
 		public static NSColor DarkGreenInk = NSColor.FromRgb(0, 128, 0);
 		public static NSColor PaleGreenInk = NSColor.FromRgb(128, 255, 128);
-		public static NSColor Grey100 = NSColor.FromRgb(240, 0, 0);
+		public static NSColor Grey100 = NSColor.FromRgb(0, 0, 0);
 		public static NSColor Grey95 = NSColor.FromRgb(8, 8, 8);
 		public static NSColor Grey90 = NSColor.FromRgb(24, 24, 24);
 		public static NSColor Grey85 = NSColor.FromRgb(37, 37, 37);

@@ -174,8 +174,8 @@ namespace LibLorbetoMac
         {
             if (dt == DateTime.MinValue) return null;
             // Utc values are moved to local time first, so the components match CurrentCalendar.
-            // ToLocalTime treats an Unspecified kind as Utc and shifts it too.
-            var time = dt.ToLocalTime();
+            // Local and Unspecified values are taken as local time already.
+            var time = dt.Kind == DateTimeKind.Utc ? dt.ToLocalTime() : dt;
             var dateComponents = new Foundation.NSDateComponents();
             dateComponents.Year = time.Year;
             dateComponents.Month = time.Month;

@@ -23,9 +23,8 @@ namespace LibLorbetoMac
         {
             try
             {
-                // Uses the main window handle. MainWindow is null when no window is main, and that
-                // throws here.
-                clsRichTextBox clsrichtextbox = new clsRichTextBox(NSApplication.SharedApplication.MainWindow.Handle);
+                // A new text view of its own, shown in no window.
+                clsRichTextBox clsrichtextbox = new clsRichTextBox();
                 clsrichtextbox.SetRTF(strRTF);
                 return clsrichtextbox.GetRTF();
             }
@@ -39,8 +38,7 @@ namespace LibLorbetoMac
 
         public NSAttributedString RTFtoNS(string strRTF)
         {
-            // ASCII encoding suits RTF, which escapes anything outside 7-bit ASCII, but HTML with
-            // raw non-ASCII text may not survive it.
+            // ASCII encoding suits RTF, which escapes anything outside 7-bit ASCII.
             NSData NSRTF = NSData.FromString(strRTF, NSStringEncoding.ASCIIStringEncoding);
             NSDictionary dict = new NSDictionary();
             NSAttributedString nsString = NSAttributedString.CreateWithRTF(NSRTF, out dict);
@@ -56,7 +54,7 @@ namespace LibLorbetoMac
 
         public NSAttributedString HTMtoNS(string strHTM)
         {
-            NSData NSHTM = NSData.FromString(strHTM, NSStringEncoding.ASCIIStringEncoding);
+            NSData NSHTM = NSData.FromString(strHTM, NSStringEncoding.UTF8StringEncoding);
             NSDictionary dict = new NSDictionary();
             NSAttributedString nsString = NSAttributedString.CreateWithHTML(NSHTM, out dict);
             return nsString;

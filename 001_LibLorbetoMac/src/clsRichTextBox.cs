@@ -20,6 +20,9 @@ namespace LibLorbetoMac
 		public clsRichTextBox(IntPtr handle): base(handle)
 		{ }
 
+		public clsRichTextBox(): base()
+		{ }
+
 		private string HTML
 		{
 			get

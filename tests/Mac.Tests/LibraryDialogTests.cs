@@ -40,5 +40,27 @@ namespace Mac.Tests
 			if (hour < 0) Assert.Equal(new DateTime(0), result);
 			else Assert.Equal((hour, minute), (result.Hour, result.Minute));
 		}
+
+		// A default built without a kind, as the one-day worksheet builds it, is offered as the local time it names.
+		[Fact]
+		public void TimePickerOffersTheDefaultAsLocalTime()
+		{
+			string tz = Environment.GetEnvironmentVariable("TZ");
+			Environment.SetEnvironmentVariable("TZ", "Asia/Tokyo");
+			TimeZoneInfo.ClearCachedData();
+			try
+			{
+				Driver.Type("click cmdOk");
+				Assert.Equal(new DateTime(2026, 3, 4, 9, 0, 0), cGetTime.GetTime(new DateTime(2026, 3, 4, 9, 0, 0), false, "Start"));
+			}
+			finally { Environment.SetEnvironmentVariable("TZ", tz); TimeZoneInfo.ClearCachedData(); }
+		}
+
+		[Fact]
+		public void HtmlKeepsAccentedLetters()
+		{
+			Assert.Equal("Café", new clsRTF().HTMtoNS("<p>Café</p>").ToString());
+			Assert.Equal("Café", MacRtf.HTMtoNS("<p>Café</p>").ToString());
+		}
 	}
 }
