@@ -74,7 +74,7 @@ Public Class clsChapter
 
     Public Function ChangeSceneID(ByVal OldID As Integer, ByVal NewID As Integer) As Boolean
         If SceneIDs.Contains(OldID) Then
-            SceneIDs.Add(NewID, CStr(OldID))
+            SceneIDs.Add(NewID, CStr(NewID), SceneIndex(OldID))
             SceneIDs.Remove(CStr(OldID))
             ChangeSceneID = True
             RaiseEvent DidSomething(eDidWhat.Changed, eRecord.eChapter, mvarID)
@@ -143,7 +143,7 @@ Public Class clsChapter
 
     ''' <summary>
     ''' If BeforeScID is not in this chapter, SceneIndex gives -1 and that value is passed on
-    ''' unchanged.
+    ''' unchanged, so the scene is appended.
     ''' </summary>
     Public Sub InsertSceneBeforeID(ByVal ScID As Integer, ByVal BeforeScID As Integer)
         Dim BeforeSceneIndex As Integer
@@ -166,9 +166,9 @@ Public Class clsChapter
                 Exit Sub
             End If
 
-            ' An index of 0, or one beyond SceneCount, appends at the end. With 3 scenes, index 5
-            ' puts the new scene in position 4.
-            If SceneCount = 0 Or BeforeSceneIndex = 0 Then
+            ' An index of 0 or less, or one beyond SceneCount, appends at the end. With 3 scenes,
+            ' index 5 puts the new scene in position 4.
+            If SceneCount = 0 Or BeforeSceneIndex <= 0 Then
                 SceneIDs.Add(ScID, key)
             ElseIf BeforeSceneIndex <= SceneCount Then
                 SceneIDs.Add(ScID, key, BeforeSceneIndex)

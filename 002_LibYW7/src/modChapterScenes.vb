@@ -127,10 +127,10 @@ Public Module modChapterScenes
                     ' means we're just appending..
                     InsertSceneIDBeforeIndex = cCh.SceneIDs.Add(ScID, strScID, Nothing, Nothing)
                 End If
-
-                ' Change scene's BelongsToId value
-                SetBelongsTo(P, cCh.ID, ScID)
             End If
+
+            ' Change scene's BelongsToId value
+            SetBelongsTo(P, cCh.ID, ScID)
 
             ' The change event is raised only when the add succeeded.
             If InsertSceneIDBeforeIndex Then

@@ -26,6 +26,18 @@ Public Class ModelRulesTests
 	End Sub
 
 	<Fact>
+	Public Sub SceneIDsChangeInPlaceAndInsertedScenesJoinTheirChapter()
+		Dim P As clsProject = LibYW7.modGlobals.SampleProject()
+		Dim Ch1 As clsChapter = P.Chapters.ChapterByIndex(1)
+		Dim Ch2 As Integer = P.AddNewChapter()
+		Assert.True(Ch1.ChangeSceneID(1, 7))
+		Assert.Equal("7,2", Order(P, Ch1.ID))
+		modChapterScenes.RemoveSceneFromChapter(P, Ch1, 2)
+		Assert.True(modChapterScenes.InsertSceneIDBeforeIndex(P, P.ChapterByID(Ch2), 2, 1))
+		Assert.Equal(Ch2, P.SceneByID(2).BelongsToChID)
+	End Sub
+
+	<Fact>
 	Public Sub RemovingAChapterMovesEverySceneToTheTrash()
 		Dim P As clsProject = LibYW7.modGlobals.SampleProject()
 		Dim Ch1 As Integer = P.Chapters.ChapterByIndex(1).ID
