@@ -1488,9 +1488,9 @@ Public Class clsProject
 				End If
 
 				' Version 5 keeps scene text in separate files, so these are written after the XML
-				' whether or not the XML write succeeded.
+				' whether or not the XML write succeeded. A scene file not written fails the save.
 				If mvarUsingYWVersion = 5 Then
-					Me.Scenes.SaveScenesText(Me.ProjectPath)
+					If Not Me.Scenes.SaveScenesText(Me.ProjectPath) Then blnSaved = False
 				End If
 
 				If blnSaved Then

@@ -171,8 +171,7 @@ Public Class clsScenes
     End Sub
     ''' <summary>
     ''' Each scene is saved on its own, so one failure does not stop the rest. A save returning
-    ''' False sets the result to False; a save that throws is only logged and leaves the result
-    ''' unchanged.
+    ''' False, or one that throws (it is logged), sets the result to False.
     ''' </summary>
     Public Function SaveScenesText(ProjectPath As String) As Boolean
         SaveScenesText = True
@@ -192,6 +191,7 @@ Public Class clsScenes
                         SaveScenesText = False
                     End If
                 Catch ex As Exception
+                    SaveScenesText = False
                     cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
                 End Try
             Next

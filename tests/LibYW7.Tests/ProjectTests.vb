@@ -62,4 +62,16 @@ Public Class ProjectTests
 		' The project stays locked while it is open, so a second load is refused.
 		Assert.ThrowsAny(Of Exception)(Function() New clsProject().LoadProjV7(P.FileWithPath))
 	End Sub
+
+	<Fact>
+	Public Sub Version5SaveFailsWhenASceneFileCannotBeWritten()
+		Dim P As clsProject = SavedSample()
+		P.ChangeProjectVersion(5)
+		Dim Rtf As String = Path.Combine(P.ProjectPath, "RTF5")
+		Directory.Delete(Rtf, True)
+		File.WriteAllText(Rtf, "")
+		P.SceneByID(1).Markup = "Changed text"
+		Assert.False(P.CriticalSave())
+		P.UnlockProject(P.FileWithPath)
+	End Sub
 End Class
