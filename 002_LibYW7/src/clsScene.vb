@@ -169,7 +169,7 @@ Public Class clsScene
 
         Get
 
-            StartDate = New Date(0, 0, Day_Renamed, Hour_Renamed, Minute_Renamed, 0)
+            StartDate = New Date(1, 1, 1, Hour_Renamed, Minute_Renamed, 0).AddDays(Day_Renamed)
 
         End Get
     End Property
@@ -1044,9 +1044,10 @@ Public Class clsScene
         ' Handles chapters for both legacy and current projects, and
         ' scenes for current projects
         strMarkup = Markup
-        ' The new stamp invalidates the plain-text cache, and RTFNeedsSaving makes the next
-        ' SaveRTFV5 write the file.
+        ' The new stamp, with the conversion stamp cleared, invalidates the plain-text cache even
+        ' within one clock tick, and RTFNeedsSaving makes the next SaveRTFV5 write the file.
         LastChangedContent = DateTime.Now
+        LastConvertedToPlain = Date.MinValue
         RTFNeedsSaving = True
 
     End Sub
