@@ -202,7 +202,7 @@ Public Class clsChapters
                     MyBase.RemoveByID(chapter2.ID)
                     If Not MyBase.Inserted(chapter2, i) Then
                         'darn!
-                        AddChapter(chapter2)
+                        MyBase.Added(chapter2)
                         cLog.AddAction("Error while sorting Chapters - could not put " & chapter2.Title & " back.")
                         ' Leaves the sort unfinished and skips the renumbering.
                         Exit Sub

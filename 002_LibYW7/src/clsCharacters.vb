@@ -199,7 +199,7 @@ Public Class clsCharacters
                         OK = False
                         MyBase.RemoveByID(cChar2.ID)
                         If Not MyBase.Inserted(cChar2, I) Then
-                            AddChar(cChar2)
+                            MyBase.Added(cChar2)
                             cLog.AddAction("Error while sorting characters - could not put " & cChar2.Title & " back.")
                             Exit Function
                         End If
@@ -276,7 +276,7 @@ Public Class clsCharacters
                         OK = False
                         MyBase.RemoveByID(cChar2.ID)
                         If Not MyBase.Inserted(cChar2, I) Then
-                            AddChar(cChar2)
+                            MyBase.Added(cChar2)
                             cLog.AddAction("Error while sorting characters - could not put " & cChar2.Title & " back.")
                             Exit Function
                         End If

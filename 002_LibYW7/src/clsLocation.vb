@@ -228,7 +228,7 @@ Exitit:
                   'It was out of order
                   Me.RemoveByID(cLoc2.ID)
                   If Not Me.Inserted(cLoc2, Count) Then 'It was out of order
-                     Me.AddLocation(cLoc2)
+                     MyBase.Added(cLoc2)
                      cLog.AddAction("Error while sorting Locs - could not put " & cLoc2.Title & " back.")
                      GoTo Exitit
                   End If
@@ -267,7 +267,7 @@ Exitit:
                'It was out of order
                Me.RemoveByID(cLoc2.ID)
                If Not Me.Inserted(cLoc2, Count) Then 'It was out of order
-                  Me.AddLocation(cLoc2)
+                  MyBase.Added(cLoc2)
                   cLog.AddAction("Error while sorting Locations - could not put " & cLoc2.Title & " back.")
                   GoTo Exitit
                End If
