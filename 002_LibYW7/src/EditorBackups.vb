@@ -79,11 +79,11 @@ Public Module EditorBackups
                     strFile &= "] " & strTimeNow & " " & SceneTitle2 & ".rtf"
                     ' If the name with the title cannot be written, the write is retried once with
                     ' the title dropped from the name.
-                    If cFile.WriteAsciiForced(strFile, strRTF) = False Then
+                    bOK = cFile.WriteAsciiForced(strFile, strRTF)
+                    If bOK = False Then
                         strFile = CompatStd.Replace(strFile, " " & SceneTitle2, "")
-                        cFile.WriteAsciiForced(strFile, strRTF)
+                        bOK = cFile.WriteAsciiForced(strFile, strRTF)
                     End If
-                    bOK = True
                     FirstBackup = False
                 End If
 
@@ -97,11 +97,11 @@ Public Module EditorBackups
 
                 strFile = Path.Combine(strDir, strSc & " " & SceneTitle2 & ".rtf")
                 ' In this mode the same file name is reused, so each save overwrites the last.
-                If cFile.WriteTextFile(strFile, strRTF, False) = False Then
+                bOK = cFile.WriteTextFile(strFile, strRTF, False)
+                If bOK = False Then
                     strFile = CompatStd.Replace(strFile, " " & SceneTitle2, "")
-                    cFile.WriteTextFile(strFile, strRTF, False)
+                    bOK = cFile.WriteTextFile(strFile, strRTF, False)
                 End If
-                bOK = True
             End If
 
             ' If we saved, add to the zipfile and update the timestamp
@@ -119,7 +119,7 @@ Public Module EditorBackups
 
 
             ' Once we've said yes to backup, record that this is what we ended up saving.
-            strPreviousContent = strRTF
+            If bOK Then strPreviousContent = strRTF
 
             ' True is also returned when the counter skipped writing, so callers cannot tell a
             ' skip from a save.

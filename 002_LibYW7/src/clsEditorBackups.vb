@@ -79,7 +79,6 @@ Public Class clsEditorBackups
             SceneOnly = Replace(SceneOnly, " " & CleanSceneTitle, "")
             bAutoSaveOK = cFile.WriteTextFile(SceneOnly, strContent, False)
           End If
-          bAutoSaveOK = True
           FirstBackup = False
         End If
       Else
@@ -90,7 +89,6 @@ Public Class clsEditorBackups
           SceneOnly = Replace(SceneOnly, " " & CleanSceneTitle, "")
           bAutoSaveOK = cFile.WriteTextFile(SceneOnly, strContent, False)
         End If
-        bAutoSaveOK = True
       End If
 
       If bAutoSaveOK = True Then
@@ -101,7 +99,7 @@ Public Class clsEditorBackups
           cFile.EraseFile(SceneOnly)
         End If
       End If
-      strPreviousContent = strContent
+      If bAutoSaveOK Then strPreviousContent = strContent
       bReturn = True
     Catch ex As Exception
       ' Errors are logged and reported as False, never thrown to the caller.
