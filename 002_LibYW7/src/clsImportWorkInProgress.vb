@@ -108,7 +108,7 @@ Public Class clsImportWorkInProgress
                         ' becomes the chapter title. For example, "Two" followed by a line feed
                         ' gives "Book Two".
                         If ChapterHeading = "Book " And x = 0 Then
-                            Dim strBookIntro As String = ChapterHeading & Left(straScenes(x), InStr(straScenes(x), vbLf, CompatStd.CompareMethod.Text) - 1)
+                            Dim strBookIntro As String = ChapterHeading & Left(straScenes(x), InStr(straScenes(x) & vbLf, vbLf, CompatStd.CompareMethod.Text) - 1)
                             strBookIntro = cRTF.StripMarkupFormatting(strBookIntro)
                             strBookIntro = cText.StripCRLF(strBookIntro)
                             cCpt.Title = strBookIntro

@@ -161,14 +161,18 @@ Public Class clsParseScene
         sBetween1 = sTags(1)
         sBetween2 = sTags(2)
         sBetween1 = Replace(sBetween1, "between=(", "").Trim
-        sBetween2 = sBetween2.Substring(0, sBetween2.Length - 2).Trim
+        sBetween2 = sBetween2.Substring(0, sBetween2.Length - 1).Trim
         bSub = True
       ElseIf Markup.IndexOf("SCID=", IgnoreCase) >= 0 Then
-        sScID = Markup
+        sTags = Split(Markup, ",")
+        Markup = sTags(0)
+        sScID = sTags(1)
         sScID = Replace(sScID, "SCID=", "", ,, CompareMethod.Text)
         bSceneLookup = True
       ElseIf Markup.IndexOf("CHID=", IgnoreCase) >= 0 Then
-        sScID = Markup
+        sTags = Split(Markup, ",")
+        Markup = sTags(0)
+        sScID = sTags(1)
         sScID = Replace(sScID, "CHID=", "", ,, CompareMethod.Text)
         bChapterLookup = True
       End If
@@ -223,6 +227,14 @@ Public Class clsParseScene
           If bSceneLookup Then
             ' The scene ID must be numeric, otherwise CInt throws.
             Filecontent = cIncludeProject.SceneByID(CInt(sScID)).Markup
+          ElseIf bChapterLookup Then
+            ' The chapter's scenes in their order, one line apart.
+            Dim cChapter As clsChapter = cIncludeProject.ChapterByID(CInt(sScID))
+            Filecontent = ""
+            For nSc As Integer = 1 To cChapter.SceneCount
+              If nSc > 1 Then Filecontent &= vbCrLf
+              Filecontent &= cIncludeProject.SceneByID(cChapter(nSc)).Markup
+            Next
           End If
         End If
 

@@ -102,6 +102,21 @@ Public Class OutputTests
 		Assert.EndsWith("</html>", H.TrimEnd)
 	End Sub
 
+	' An include tag brings in a scene or a chapter of a project file, or a file's text between two markers.
+	<Theory>
+	<InlineData("[include=Sample.yw7,SCID=2]", "Second")>
+	<InlineData("[include=Sample.yw7,CHID=1]", "First" & vbCrLf & "Second")>
+	<InlineData("[include=Part.txt,between=(START,E2)]", " one E1 two ")>
+	Public Sub IncludeTagsBringInTheNamedText(Tag As String, Included As String)
+		Dim P As clsProject = ProjectTests.SavedSample()
+		P.SceneByID(1).Markup = "First"
+		P.SceneByID(2).Markup = "Second"
+		Assert.True(P.CriticalSave())
+		File.WriteAllText(Path.Combine(P.ProjectPath, "Part.txt"), "START one E1 two E2 rest")
+		Dim Sc As New clsScene With {.Markup = "<" & Tag & ">"}
+		Assert.Equal("<" & Included & ">", New clsParseScene().MarkupWithParsedVars(P, Sc, eFinalExportType.Html))
+	End Sub
+
 	<Fact>
 	Public Sub SummaryReportIsWrittenAsHtml()
 		Dim P As clsProject = Sample()
@@ -130,6 +145,17 @@ Public Class OutputTests
 		Assert.Equal("First scene text.", P.SceneByID(Ch1(1)).Markup)
 		Assert.Equal("Second [b]scene[/b] text.", P.SceneByID(Ch1(2)).Markup)
 		Assert.Equal("Third scene.", P.SceneByID(P.Chapters.ChapterByIndex(P.ChapterCount)(1)).Markup)
+	End Sub
+
+	' With the "Book " heading each chapter takes its title from its first line, also when the file ends on that line.
+	<Fact>
+	Public Sub BookHeadingsTitleTheChaptersFromTheirFirstLine()
+		Dim P As New clsProject
+		P.FileWithPath = ProjectTests.NewProjectFile("Wip")
+		Dim F As String = Path.Combine(P.ProjectPath, "Saga.txt")
+		File.WriteAllText(F, Join({"Book One", "It began.", "Book Two"}, vbCrLf))
+		Assert.True(New clsImportWorkInProgress().ImportWorkInProgress(P, F, "Book "))
+		Assert.Equal("Book One|Book Two", String.Join("|", P.Chapters.Cast(Of clsChapter).Select(Function(C) C.Title)))
 	End Sub
 
 	<Theory, InlineData(False), InlineData(True)>
