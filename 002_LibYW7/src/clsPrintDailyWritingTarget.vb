@@ -58,7 +58,7 @@ Public Class clsPrintDailyWritingTarget
             ' % done so far
             nPct = nWordsWritten / (nWordsToGo + 0.0001)
             ' words we need to write per day
-            nDailyTarget = CInt((nWordsToGo - nWordsWritten) / nDays)
+            nDailyTarget = CInt((nWordsToGo - nWordsWritten) / Math.Max(nDays, 1))
             ' One row a day, nDays rows. Example: a target of 5000 with 1000 written over 10 days
             ' gives CInt(4000 / 10) = 400 per day. The daily target goes negative once the words
             ' written exceed the target.

@@ -155,7 +155,7 @@ namespace Mac.Tests
 		}
 
 		// One row a day from the start date, or from today once it has passed, through the target date, the last
-		// row's cumulative target being the 6000 words still to write.
+		// row's cumulative target being the 6000 words still to write; once the target date has passed, a report without rows.
 		[Fact]
 		public void DailyWritingTargetNeedsATargetAndBothDates()
 		{
@@ -171,6 +171,8 @@ namespace Mac.Tests
 				Assert.Contains(DateTime.Today.AddDays(end).ToShortDateString() + " " + daily + " 6000 ", rows);
 				Assert.DoesNotContain(DateTime.Today.AddDays(end + 1).ToShortDateString(), rows);
 			}
+			pwc.cProject.WordTargetEndDate = DateTime.Today.AddDays(-1);
+			Assert.Contains("open: ", Run(pwc, "menu mnuDailyWritingTarget:"));
 		}
 
 		[Theory]
