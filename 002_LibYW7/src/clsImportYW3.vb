@@ -84,9 +84,8 @@ Public Class clsImportYW3
             cChapter.Unused = YW3Chapter.Unused
 
             Dim intScene As Integer
-            ' Walks the 1-based scene list from last to first. The YW4 import walks it from first
-            ' to last.
-            For intScene = YW3Chapter.SceneCount To 1 Step -1
+            ' Walks the 1-based scene list from first to last, as the YW4 import does.
+            For intScene = 1 To YW3Chapter.SceneCount
                 cChapter.AddSceneID(YW3Chapter.SceneIDByIndex(intScene))
             Next
 
