@@ -116,6 +116,7 @@ Public Class clsPrintBriefSynopsis
         Catch ex As Exception
             ' The error is logged here and then passed on to the caller.
             cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
+            NormalMouse()
             Throw ex
         End Try
     End Sub

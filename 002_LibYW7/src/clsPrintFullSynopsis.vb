@@ -89,6 +89,7 @@ Public Class clsPrintFullSynopsis
             RaiseEvent PrintProgress("Printing Complete")
             NormalMouse()
         Catch e As Exception
+            NormalMouse()
             Throw e
         End Try
     End Sub

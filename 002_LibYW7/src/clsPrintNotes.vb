@@ -79,6 +79,8 @@ Public Class clsPrintNotes
             NormalMouse()
         Catch ex As Exception
             cLog.AddAction(ex, Reflection.MethodBase.GetCurrentMethod())
+            NormalMouse()
+            Throw ex
         End Try
 
     End Sub

@@ -72,6 +72,8 @@ Public Class clsPrintScenesPerItem
 			NormalMouse()
 		Catch ex As Exception
 			cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
+			NormalMouse()
+			Throw ex
 		End Try
 
 	End Sub

@@ -123,6 +123,8 @@ Public Class clsPrintSummary
 			RaiseEvent PrintProgress("Printing Complete")
 		Catch ex As Exception
 			cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
+			NormalMouse()
+			Throw ex
 		End Try
 	End Sub
 End Class
