@@ -125,6 +125,7 @@ namespace yWriterMac
 				this.CurrentPage = this.LastPage;
 			}
 			this.cmdNext.SetTitleWithMnemonic("Next >>");
+			this.cmdNext.Enabled = true;
 			this.cmdBack.Enabled = true;
 			if (this.CurrentPage == 1)
 			{

@@ -74,7 +74,7 @@ namespace Mac.Tests
 		public void WizardCreatesTheSampleProjectAndRefusesAnExistingOne()
 		{
 			string wizard = "menu mnuNewProjectWizard\nclick cmdNext\nset txtProjectTitle My Novel\nclick cmdNext\nset txtAuthorName Ann Author\nclick cmdNext\n"
-				+ "click cmdPickFolder\nfile " + Folder + "\nclick cmdNext\nclick cmdNext\nanswer 1000\n";
+				+ "click cmdBack\nclick cmdNext\nclick cmdPickFolder\nfile " + Folder + "\nclick cmdNext\nclick cmdNext\nanswer 1000\n";
 			string shown = Run(wizard + "close\n" + wizard + "quit", "");
 			string xml = File.ReadAllText(Path.Combine(Folder, "My Novel.yw7"));
 			Assert.Contains("window: My Novel", shown);
