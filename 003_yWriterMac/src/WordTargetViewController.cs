@@ -200,9 +200,8 @@ namespace yWriterMac
 					days_left = (dtpEndDate.DateTime).Subtract(dtpStartDate.DateTime).Days + 1;
 				}
 
-				// Only exactly zero is rejected; a negative count from an end date in the past
-				// goes on to the division below.
-				if (0 == days_left)
+				// An end date that is today or already past leaves no days to write in.
+				if (days_left <= 0)
 				{
 					// error - these have to be at least 1 apart
 					// today is determined by CompatStd.Now

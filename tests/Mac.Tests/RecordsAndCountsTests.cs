@@ -90,9 +90,11 @@ namespace Mac.Tests
 		[InlineData("set txtStartCount 10\nset txtWordsToWrite 1000\nshow\nclick cmdOk", 10, 1000, "lblStatus: You need to write 976 more words")]
 		[InlineData("set txtWordsToWrite 0\nshow\nclick cmdOk", 0, 0, "lblStatus: Need a TARGET word count")]
 		[InlineData("set txtStartCount ten\nclick cmdOk", 0, 0, "Please check the fields and try again.")]
+		[InlineData("set dtpEndDate 2020-01-01\nset txtWordsToWrite 1000\nshow\nclick cmdOk", 0, 1000, "lblStatus: Please ensure the end date is ahead")]
 		public void WordTargetStoresTheTypedCounts(string events, int start, int target, string expected)
 		{
 			clsProject p = Sample();
+			p.WordTargetEndDate = new DateTime(2999, 1, 1);
 			var wc = G.GetWindowController("WordTarget");
 			(wc.ContentViewController as WordTargetViewController).Init(p);
 			Assert.Contains(expected, Driver.Run(wc.Window, events));
