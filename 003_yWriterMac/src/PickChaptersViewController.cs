@@ -408,6 +408,8 @@ namespace yWriterMac
 			}
 			chkExportMobi.Checked = pr.ExportMobi;
 			chkExportEpub.Checked = pr.ExportEpub;
+			cOpt.DoMobi = pr.ExportMobi;
+			cOpt.DoEpub = pr.ExportEpub;
 		}
 
 		void FillSelectedIDs()

@@ -197,21 +197,22 @@ namespace Mac.Tests
 		}
 
 		// What the picker hands the exporters and reports: inclusive chapter range, preset chapters kept, tags without blanks,
-		// and a viewpoint only when the filter is shown and a character was picked.
+		// a viewpoint only when the filter is shown and a character was picked, and a preset's own Mobi choice.
 		[Theory]
-		[InlineData(false, "pick cmbFirstChapter 2|pick cmbLastChapter 2", "3", 0, "")]
-		[InlineData(true, "pick cmbViewPoint 1|set txtTags  fight  night ", "1 2 3", 2, "fight night")]
-		[InlineData(true, "click optPresets", "2 3", 0, "")]
-		public void PickerFillsTheOptionsTheExportersRead(bool vpFilter, string picks, string chIDs, int vpID, string tags)
+		[InlineData(false, "pick cmbFirstChapter 2|pick cmbLastChapter 2", "3", 0, "", false)]
+		[InlineData(true, "pick cmbViewPoint 1|set txtTags  fight  night ", "1 2 3", 2, "fight night", false)]
+		[InlineData(true, "click optPresets", "2 3", 0, "", true)]
+		public void PickerFillsTheOptionsTheExportersRead(bool vpFilter, string picks, string chIDs, int vpID, string tags, bool mobi)
 		{
 			clsProject p = Project();
+			p.cExports.get_ByID(1).ExportMobi = true;
 			var opts = new clsPickOpts { EnableVPFilter = vpFilter, EnableTagFilter = true };
 			var wc = G.GetWindowController("frmPickChapters", "PickChapters") as PickChaptersWindowController;
 			var vc = wc.ContentViewController as PickChaptersViewController;
 			vc.Init(p, opts);
 			Driver.Run(wc.Window, (picks + "|click cmdOk_Clicked:").Replace("|", "\n"));
-			Assert.Equal(new object[] { chIDs, vpID, tags, opts.colTags.Count(t => t == "") },
-				new object[] { string.Join(" ", opts.colPickedChIDs), opts.VPID, opts.Tags, 0 });
+			Assert.Equal(new object[] { chIDs, vpID, tags, opts.colTags.Count(t => t == ""), mobi },
+				new object[] { string.Join(" ", opts.colPickedChIDs), opts.VPID, opts.Tags, 0, opts.DoMobi });
 		}
 	}
 }
