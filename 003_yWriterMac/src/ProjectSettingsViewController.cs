@@ -37,9 +37,9 @@ namespace yWriterMac
 				Assembly assembly = Assembly.GetExecutingAssembly();
 				// The resource name must match the embedded file exactly. On any failure this
 				// returns an empty string.
-				var stream = assembly.GetManifestResourceStream("LatexHeader.txt");
-				var reader = new StreamReader(stream);
-				return reader.ReadToEnd();
+				using (var stream = assembly.GetManifestResourceStream("LatexHeader.txt"))
+				using (var reader = new StreamReader(stream))
+					return reader.ReadToEnd();
 			}
 			catch(Exception ex)
 			{
