@@ -80,7 +80,8 @@ namespace yWriterMac
             txtExportFilename.StringValue = cExp.ExporterFilename;
             chkExportToEpub.Checked = cExp.ExportEpub;
             chkExportToMobi.Checked = cExp.ExportMobi;
-            // The group follows the checkbox's current state, not a value taken from the preset.
+            // The checkbox and group follow whether the preset names an ebook exporter.
+            chkCreateMobiEpub.Checked = cExp.EpubExporter.Length > 0;
             groupMobiEpub.Hidden = !chkCreateMobiEpub.Checked;
             FillLists();
             SetMobiEpubIndex(cExp.EpubExporter);

@@ -68,6 +68,15 @@ namespace Mac.Tests
 			Assert.Equal(new[] { "1;3", "ends" }, new[] { e.ChIDsSemiColonSeparated.Trim(';'), e.ExporterFilename });
 		}
 
+		[Fact]
+		public void PresetPickedAgainKeepsItsEbookExporterWhenSaved()
+		{
+			var pwc = Window();
+			pwc.cProject.cExports.get_ByID(1).EpubExporter = "Kobo";
+			Run(pwc, "menu mnuExportToRTF:|click cmdEditPresets_Clicked:|click cmdEdit|set txtExportName Kobo|click cmdOk|pick cmbFilter 0|click cmdSavePreset|click cmdOk");
+			Assert.Equal("Kobo", pwc.cProject.cExports.get_ByID(pwc.cProject.cExports.IDByTitle("Old", false)).EpubExporter);
+		}
+
 		[Theory]
 		[InlineData("click cmdSavePreset|answer 1000", "Please set the export name first", 1)]
 		[InlineData("pick cmbFilter 0|click cmdDelete", "txtExportName: Old", 0)]
