@@ -299,9 +299,8 @@ namespace yWriterMac
                 else
                     setter = "Export";
                 
-                // The array is sized from the table's current selection, so rowIndexes must not
-                // contain more rows than are selected.
-                int[] arrSelected = new int[tableView.SelectedRowCount];
+                // The array is sized from the dragged rows, which need not be the table selection.
+                int[] arrSelected = new int[(int)rowIndexes.Count];
                 int Index = 0;
                 // The loop runs up to and including RowCount, one past the last row; only indexes
                 // present in rowIndexes are copied.
@@ -320,7 +319,7 @@ namespace yWriterMac
                 // test membership by ID instead of by row.
                 NSIndexSet indexes = NSIndexSet.FromArray(arrSelected);
                 NSData data = NSKeyedArchiver.ArchivedDataWithRootObject(indexes);
-                pboard.DeclareTypes(new[] { ChapterDropType }, this);
+                pboard.DeclareTypes(new[] { ChapterDropType, StringType }, this);
                 pboard.SetDataForType(data, ChapterDropType);
                 // The source list is tagged "Export" or "NoExport" under the string type so
                 // ValidateDrop can refuse a drop back onto the list it came from.
