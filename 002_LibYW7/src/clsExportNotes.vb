@@ -20,7 +20,7 @@ Public Class clsExportNotes
 
             If cFile.WriteTextFile(FileName, Exporter.ToString, True) Then
                 Export = True
-                Throw New Exception("Notes saved to " & FileName)
+                cLog.AddAction("Notes saved to " & FileName)
             Else
                 Throw New Exception("Unable to save output file")
             End If

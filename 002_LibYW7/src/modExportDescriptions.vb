@@ -32,6 +32,7 @@ Public Module modExportDescriptions
             For Each intChapterID As Integer In cOpt.colPickedChIDs
                 CurChapter = cProject.ChapterByID(intChapterID)
                 If cOpt.WithUnused = True Or CurChapter.Unused = False Then
+                    intChapter += 1
                     strLine = CurChapter.Title
                     cFile.AppendToTextFile(strSynFile, strLine & vbCrLf, False)
                     For SceneCounter = 1 To CurChapter.SceneCount

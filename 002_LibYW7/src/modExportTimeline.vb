@@ -18,9 +18,10 @@ Public Module modExportTimeline
             Dim CurChapter As clsChapter
             Dim CurScene As clsScene
             Dim OutFile As New Text.StringBuilder
+            DescLines = colCharIDs.Count
 
-            ' Plain concatenation, so ProjectPath must end with a path separator.
-            strTimeline = cProject.ProjectPath & "Timeline.html"
+            ' ProjectPath has no trailing separator, so the name is joined with Path.Combine.
+            strTimeline = IO.Path.Combine(cProject.ProjectPath, "Timeline.html")
 
             'Print Heading and column headers
             OutFile.AppendLine("<HTML><HEAD>")

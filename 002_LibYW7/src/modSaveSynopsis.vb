@@ -24,6 +24,7 @@ Public Module modSaveSynopsis
         ' WithUnused.
         For Each ChID As Integer In cOpt.colPickedChIDs
             CurChapter = cProject.ChapterByID(ChID)
+            intChapter += 1
             strText.AppendLine("")
             strText.AppendLine(CurChapter.Title)
             strText.AppendLine("")
@@ -47,8 +48,8 @@ Public Module modSaveSynopsis
             Next
         Next
         cFile.WriteUnicodeForced(strSynopsisFile, strText.ToString)
-        ' Success is reported by throwing an exception that carries the file path.
-        Throw New Exception("Synopsis saved to " & strSynopsisFile)
+        ' Success is logged with the file path.
+        cLog.AddAction("Synopsis saved to " & strSynopsisFile)
     End Sub
 
 End Module

@@ -72,6 +72,15 @@ Public Class OutputTests
 		Assert.Contains("/*A comment*/", Rtf(P, O))
 	End Sub
 
+	' A title with a character that file names can't hold still gets its own file.
+	<Fact>
+	Public Sub RtfByChapterWritesAFilePerChapter()
+		Dim P As clsProject = Sample()
+		P.Chapters.ChapterByIndex(1).Title = "Part 1/2"
+		Call New clsExportToRTFNew().ExportToRTF(P, New clsPickOpts With {.ByChapter = True, .colPickedChIDs = Opts(P).colPickedChIDs})
+		Assert.True(File.Exists(Path.Combine(P.ExportFolder, "Part 12.rtf")))
+	End Sub
+
 	<Fact>
 	Public Sub TextExportWritesPlainText()
 		Dim T As String = Text(Sample(), False)
@@ -90,6 +99,33 @@ Public Class OutputTests
 		Assert.Contains("\chapter{Chapter 1}", T)
 		Assert.Contains("Plain \textbf{bold words} and \emph{italic words} end.", T)
 		Assert.EndsWith("\end{document}", T.TrimEnd)
+	End Sub
+
+	<Fact>
+	Public Sub LatexEscapesTitlesAndJoinsAppendedScene()
+		Dim P As clsProject = Sample()
+		P.Title = "Tom & Jerry"
+		P.Chapters.ChapterByIndex(1).Title = "Cats & Dogs"
+		Dim S As Integer = P.AddNewScene(P.Chapters.ChapterByIndex(1).ID)
+		P.SceneByID(S).Markup = "Appended"
+		P.SceneByID(S).AppendToPrevious = True
+		Dim T As String = File.ReadAllText(New clsExportToLaTeX().Export(P, Opts(P)))
+		Assert.Contains("\title{Tom \& Jerry}", T)
+		Assert.Contains("\chapter{Cats \& Dogs}", T)
+		Assert.Equal(2, T.Split("\subsection*{}").Length)
+	End Sub
+
+	' Chapters are numbered in the order they are picked.
+	<Fact>
+	Public Sub SynopsisDescriptionsAndNotesAreWritten()
+		Dim P As clsProject = Sample()
+		Assert.Contains(" 1.1 Scene 1 Title", File.ReadAllText(ExportDescriptionsByChapter(P, Opts(P))))
+		SaveSynopsis(P, Opts(P))
+		Assert.Contains("  1.1 A longer description", File.ReadAllText(Path.Combine(P.ProjectPath, "Auto_Synopsis.txt")))
+		Assert.True(New clsExportNotes().Export(P))
+		Assert.StartsWith("Research", File.ReadAllText(Path.Combine(P.ExportFolder, "auto_project_notes.txt")))
+		ExportTimeline(P, New clsCollection(Of Integer) From {1, 2})
+		Assert.True(File.Exists(Path.Combine(P.ProjectPath, "Timeline.html")))
 	End Sub
 
 	<Fact>
@@ -156,6 +192,8 @@ Public Class OutputTests
 	<Fact>
 	Public Sub BlocksForOtherOutputsAreStripped()
 		Dim P As clsProject = Sample()
+		P.SceneByID(P.Chapters.ChapterByIndex(1)(2)).Markup = "<rtfimg a.png /rtfimg>KeptWords<rtf x /rtf>"
+		Assert.Contains("KeptWords", Text(P, False))
 		For Each Out As String In {Rtf(P, Opts(P)), Html(P, Opts(P)), Ebook(P, Opts(P))}
 			Assert.DoesNotContain("EpubOnly", Out)
 			Assert.DoesNotContain("MobiOnly", Out)
@@ -163,6 +201,7 @@ Public Class OutputTests
 		Next
 		Dim T As String = File.ReadAllText(New clsExportToLaTeX().Export(P, Opts(P)))
 		Assert.Contains("TexOnly", T)
+		Assert.Contains("KeptWords", T)
 		Assert.DoesNotContain("EpubOnly", T)
 	End Sub
 
