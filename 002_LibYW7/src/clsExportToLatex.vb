@@ -78,8 +78,8 @@ Public Class clsExportToLaTeX
                 End If
             Next
 
-            outLaTeX.AppendLine("\author{" & cProject.AuthorName & "}")
-            outLaTeX.AppendLine("\title{" & cProject.Title & "}")
+            outLaTeX.AppendLine("\author{" & MarkupToLatex(cProject.AuthorName) & "}")
+            outLaTeX.AppendLine("\title{" & MarkupToLatex(cProject.Title) & "}")
             outLaTeX.AppendLine("\begin{document}")
             outLaTeX.AppendLine("\frontmatter")
 
@@ -119,7 +119,7 @@ Public Class clsExportToLaTeX
                                     If SuppressChTitles = True Then
                                         outLaTeX.AppendLine("\chapter{}")
                                     Else
-                                        outLaTeX.AppendLine("\chapter{" & c.Title & "}")
+                                        outLaTeX.AppendLine("\chapter{" & MarkupToLatex(c.Title) & "}")
                                     End If
                                 Else
                                     If AdHeading = True And c.Title.Contains("Chapter") = True Then
@@ -139,12 +139,14 @@ Public Class clsExportToLaTeX
                                 If s.Unused = False Then
                                     ' A separator is due only between two written scenes in main
                                     ' matter, and never when the scene appends to the previous
-                                    ' one. Once due, it stays due until the next chapter resets
-                                    ' it.
+                                    ' one. Once due, it stays due until a scene that appends or
+                                    ' the next chapter resets it.
                                     If NoMainMatter = True Then
                                         If LastSceneUsed = True Then
                                             If s.AppendToPrevious = False Then
                                                 SeparatorSceneAddedOK = True
+                                            Else
+                                                SeparatorSceneAddedOK = False
                                             End If
                                         End If
                                     End If
@@ -191,9 +193,9 @@ Public Class clsExportToLaTeX
                                             ' Blocks meant for other formats are removed before
                                             ' escaping, since escaping would change their text.
                                             Markup = cXML.StripBetweenTagsF(Markup, "<htm", "/htm>")
-                                            Markup = cXML.StripBetweenTagsF(Markup, "<rtf", "/rtf>")
                                             Markup = cXML.StripBetweenTagsF(Markup, "<rtfimg", "/rtfimg>")
                                             Markup = cXML.StripBetweenTagsF(Markup, "<rtfurl", "/rtfurl>")
+                                            Markup = cXML.StripBetweenTagsF(Markup, "<rtf", "/rtf>")
                                             Markup = cXML.StripBetweenTagsF(Markup, "<epub", "/epub>")
                                             Markup = cXML.StripBetweenTagsF(Markup, "<mobi", "/mobi>")
                                             Markup = cXML.StripBetweenTagsF(Markup, "/*", "*/")
