@@ -18,12 +18,12 @@ Public Module modFormatting
         End If
 
         ' The "<rtf" fragment is also the start of "<rtfimg" and "<rtfurl", so the generic pass
-        ' runs before those two.
+        ' runs after those two.
         StringtoStrip = cXML.StripBetweenTagsF(StringtoStrip, "<tex", "/tex>")
         StringtoStrip = cXML.StripBetweenTagsF(StringtoStrip, "<htm", "/htm>")
-        StringtoStrip = cXML.StripBetweenTagsF(StringtoStrip, "<rtf", "/rtf>")
         StringtoStrip = cXML.StripBetweenTagsF(StringtoStrip, "<rtfimg", "/rtfimg>")
         StringtoStrip = cXML.StripBetweenTagsF(StringtoStrip, "<rtfurl", "/rtfurl>")
+        StringtoStrip = cXML.StripBetweenTagsF(StringtoStrip, "<rtf", "/rtf>")
         If RemoveComments Then
             StringtoStrip = cXML.StripBetweenTagsF(StringtoStrip, "/*", "*/")
         End If
