@@ -151,7 +151,7 @@ Public Class clsExportToRTFNew
             ' cleared. A skipped chapter leaves the buffer empty, so no file is written for it.
             If cOpt.ByChapter Then
                 If strExportFile.Length <> 0 Then
-                    cOpt.ExportFilename = Path.Combine(cProject.ExportFolder, CurChapter.Title) & ".rtf"
+                    cOpt.ExportFilename = Path.Combine(cProject.ExportFolder, cFile.StripBadFileChar(CurChapter.Title)) & ".rtf"
                     cFile.WriteTextFile(cOpt.ExportFilename, RTF.MarkupToRTF(strExportFile.ToString, RTFF), True)
                 End If
                 strExportFile.Clear()
