@@ -142,7 +142,7 @@ Public Class clsPreserveHTM
     Public Function RestoreAll(ByVal Markup As String) As String
         ' Placeholders are restored before the escaped tags are turned back.
         Markup = Me.RestoreHTML(Markup)
-        Markup = Replace(Markup, "&lt;TEX&gt;", "<TEX>", -1, 1, CompareMethod.Binary)
+        Markup = Replace(Markup, "&lt;TEX&gt;", "<TEX>", -1, -1, CompareMethod.Binary)
         Markup = Replace(Markup, "&lt;HTM&gt;", "<HTM>", -1, -1, CompareMethod.Text)
         Return Markup
     End Function
