@@ -537,18 +537,18 @@ Public Class clsExportToEbook
             End If
 
             '   Global Params
-            sb.Append(" --title=" & cText.AddDoubleQuotes(Replace(cExporter.sGet("Title", "The Book Title"), CStr(Chr(34)), "\" & CStr(Chr(34)))))
-            sb.Append(" --title-sort=" & cText.AddDoubleQuotes(Replace(cExporter.sGet("TitleSort", "Book Title,The"), CStr(Chr(34)), "\" & CStr(Chr(34)))))
-            sb.Append(" --authors=" & cText.AddDoubleQuotes(Replace(cExporter.sGet("Author", "First Last"), CStr(Chr(34)), "\" & CStr(Chr(34)))))
-            sb.Append(" --author-sort=" & cText.AddDoubleQuotes(Replace(cExporter.sGet("AuthorSort", "Last,First"), CStr(Chr(34)), "\" & CStr(Chr(34)))))
+            sb.Append(" --title=" & cText.AddDoubleQuotes(cExporter.sGet("Title", "The Book Title")))
+            sb.Append(" --title-sort=" & cText.AddDoubleQuotes(cExporter.sGet("TitleSort", "Book Title,The")))
+            sb.Append(" --authors=" & cText.AddDoubleQuotes(cExporter.sGet("Author", "First Last")))
+            sb.Append(" --author-sort=" & cText.AddDoubleQuotes(cExporter.sGet("AuthorSort", "Last,First")))
             sb.Append(" --publisher=" & cText.AddDoubleQuotes(cExporter.sGet("Publisher", "")))
-            sb.Append(" --comments=" & cText.AddDoubleQuotes(Replace(cExporter.sGet("Blurb", ""), CStr(Chr(34)), "\" & CStr(Chr(34)))) & " ")
+            sb.Append(" --comments=" & cText.AddDoubleQuotes(cExporter.sGet("Blurb", "")) & " ")
             sb.Append(" --pubdate=" & cText.AddDoubleQuotes(Format(cExporter.sGet("PubDate", Now.Date), "yyyy-MM-dd")) & " ")
             sb.Append("--cover=" & cText.AddDoubleQuotes(cExporter.sGet("CoverFile", "")) & " ")
             sb.Append("--language=" & cText.AddDoubleQuotes(cExporter.sGet("Language", "English")) & " ")
-            sb.Append("--series=" & cText.AddDoubleQuotes(Replace(cExporter.sGet("SeriesName", ""), CStr(Chr(34)), "\" & CStr(Chr(34)))) & " ")
+            sb.Append("--series=" & cText.AddDoubleQuotes(cExporter.sGet("SeriesName", "")) & " ")
             sb.Append("--series-index=" & cText.AddDoubleQuotes(cExporter.sGet("SeriesNumber", "")) & " ")
-            sb.Append("--tags=" & cText.AddDoubleQuotes(Replace(cExporter.sGet("Tags", ""), CStr(Chr(34)), "\" & CStr(Chr(34)))) & " ")
+            sb.Append("--tags=" & cText.AddDoubleQuotes(cExporter.sGet("Tags", "")) & " ")
 
             '   Mobi params
             '   --mobi-keep-original-images 
