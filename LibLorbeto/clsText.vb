@@ -19,7 +19,7 @@ Public Class clsText
 
 	' A double quote inside Text is escaped with a backslash, so the result stays one argument of a command line.
 	Public Function AddDoubleQuotes(Text As String) As String
-		Return ChrW(34) & Text.Replace(ChrW(34), "" & ChrW(34)) & ChrW(34)
+		Return ChrW(34) & Text.Replace(ChrW(34), "\" & ChrW(34)) & ChrW(34)
 	End Function
 
 	' Non-overlapping occurrences of Find in Text.
