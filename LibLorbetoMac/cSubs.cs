@@ -12,9 +12,7 @@ namespace LibLorbetoMac
 			try
 			{
 				string Vers = NSBundle.MainBundle.ObjectForInfoDictionary("CFBundleShortVersionString").ToString();
-				string strSep = ".";
-				int Bld = LibLorbetoMac.cSubs.Build();
-				return Vers + strSep + Bld.ToString();
+				return Vers + "." + Build().ToString();
 			}
 			catch (Exception E)
 			{

@@ -41,29 +41,25 @@ namespace LibLorbetoMac
             // ASCII encoding suits RTF, which escapes anything outside 7-bit ASCII.
             NSData NSRTF = NSData.FromString(strRTF, NSStringEncoding.ASCIIStringEncoding);
             NSDictionary dict = new NSDictionary();
-            NSAttributedString nsString = NSAttributedString.CreateWithRTF(NSRTF, out dict);
-            return nsString;
+            return NSAttributedString.CreateWithRTF(NSRTF, out dict);
         }
 
         public string NStoRTF(NSData NSRTF)
         {
             // Reads RTF bytes that are expected to be ASCII.
-            string sRTF = NSRTF.ToString(NSStringEncoding.ASCIIStringEncoding);
-            return sRTF;
+            return NSRTF.ToString(NSStringEncoding.ASCIIStringEncoding);
         }
 
         public NSAttributedString HTMtoNS(string strHTM)
         {
             NSData NSHTM = NSData.FromString(strHTM, NSStringEncoding.UTF8StringEncoding);
             NSDictionary dict = new NSDictionary();
-            NSAttributedString nsString = NSAttributedString.CreateWithHTML(NSHTM, out dict);
-            return nsString;
+            return NSAttributedString.CreateWithHTML(NSHTM, out dict);
         }
 
         public string NStoHTM(NSData NSHTM)
         {
-            string sHTM = NSHTM.ToString(NSStringEncoding.ASCIIStringEncoding);
-            return sHTM;
+            return NSHTM.ToString(NSStringEncoding.ASCIIStringEncoding);
         }
 
     }

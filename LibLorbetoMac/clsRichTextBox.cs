@@ -51,8 +51,8 @@ namespace LibLorbetoMac
 			try
 			{
                 NSRange range = new NSRange(
-                    (nint)0,
-                    (nint)Value.Length
+                    0,
+                    Value.Length
                     );
 
 

@@ -33,17 +33,17 @@ namespace LibLorbetoMac
 			{
 				var Wid = LocalSettings.sGet(Prefix + "WindowWidth", (float)Win.Frame.Width);
 				var Hgt = LocalSettings.sGet(Prefix + "WindowHeight", (float)Win.Frame.Height);
-				CGRect R1 = Win.Screen.Frame;
-				CGRect R2;
-				if ( (nfloat)Wid < R1.Width && (nfloat)Hgt < R1.Height)
+				CGRect ScreenFrame = Win.Screen.Frame;
+				CGRect NewFrame;
+				if ( (nfloat)Wid < ScreenFrame.Width && (nfloat)Hgt < ScreenFrame.Height)
 				{
-					R2 = new CGRect((R1.Width - (nfloat)Wid) / 2, (R1.Height - (nfloat)Hgt) / 2, (nfloat)Wid, (nfloat)Hgt);
+					NewFrame = new CGRect((ScreenFrame.Width - (nfloat)Wid) / 2, (ScreenFrame.Height - (nfloat)Hgt) / 2, (nfloat)Wid, (nfloat)Hgt);
 				}
 				else
 				{
-					R2 = new CGRect(Win.Frame.X, Win.Frame.Y, (nfloat)Wid, (nfloat)Hgt);
+					NewFrame = new CGRect(Win.Frame.X, Win.Frame.Y, (nfloat)Wid, (nfloat)Hgt);
 				}
-				Win.SetFrame(R2, true);
+				Win.SetFrame(NewFrame, true);
 			}
 			catch (Exception E)
 			{

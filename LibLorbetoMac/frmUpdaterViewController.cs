@@ -261,8 +261,7 @@ namespace LibLorbetoMac
 			{
 				txtDetails.Hidden = false;
 				txtDetails.StringValue = "Retrieving info...";
-				var strDetail = cUpdater.ReadVersionInfo(mvarDetailsURL);
-				txtDetails.StringValue = strDetail;
+				txtDetails.StringValue = cUpdater.ReadVersionInfo(mvarDetailsURL);
 			}
 			catch (Exception E)
 			{
