@@ -75,12 +75,12 @@ Public Class clsPrintSummary
 						If cOpts.WithUnused = True Or cScene.Unused = False Then
 							If cOpts.VPID <= 0 Or cOpts.VPID = cScene.ViewPointID Then
 								If cOpts.Tags.Trim = "" Or cScene.PassesTagFilter(cOpts.Tags) Then
-									If cScene.Day_Renamed > nOldDay Then
+									If cScene.Day > nOldDay Then
 										cReport.OpenRow("")
-										cReport.AddCell(cReport.Bold("Day " & cScene.Day_Renamed.ToString), "")
+										cReport.AddCell(cReport.Bold("Day " & cScene.Day.ToString), "")
 										cReport.AddCell("<hr><br />&nbsp;", "colspan=3")
 										cReport.CloseRow()
-										nOldDay = cScene.Day_Renamed
+										nOldDay = cScene.Day
 									End If
 
 									cReport.OpenRow("")

@@ -169,7 +169,7 @@ Public Class clsScene
 
         Get
 
-            StartDate = New Date(1, 1, 1, Hour_Renamed, Minute_Renamed, 0).AddDays(Day_Renamed)
+            StartDate = New Date(1, 1, 1, Hour, Minute, 0).AddDays(Day)
 
         End Get
     End Property
@@ -304,9 +304,9 @@ Public Class clsScene
     End Property
 
 
-    Public Property Minute_Renamed As Integer
+    Public Property Minute As Integer
         Get
-            Minute_Renamed = mvarMinute
+            Minute = mvarMinute
 
         End Get
         Set(value As Integer)
@@ -317,9 +317,9 @@ Public Class clsScene
 
     End Property
 
-    Public Property Hour_Renamed As Integer
+    Public Property Hour As Integer
         Get
-            Hour_Renamed = mvarHour
+            Hour = mvarHour
 
         End Get
         Set(value As Integer)
@@ -329,9 +329,9 @@ Public Class clsScene
         End Set
 
     End Property
-    Public Property Day_Renamed As Integer
+    Public Property Day As Integer
         Get
-            Day_Renamed = mvarDay
+            Day = mvarDay
 
         End Get
         Set(value As Integer)
