@@ -155,12 +155,12 @@ Public Class clsScene
     ''' </summary>
     Public Sub MarkExternalEditing()
         mvarEditingExternal = True
-        mvarlocked = True
+        mvarLocked = True
 
     End Sub
     Public Sub MarkNotExternalEditing()
         mvarEditingExternal = False
-        mvarlocked = False
+        mvarLocked = False
 
     End Sub
 
@@ -705,7 +705,7 @@ Public Class clsScene
                 Result.AppendLine(strData)
             End If
 
-            If MvarMinute <> 0 Then
+            If mvarMinute <> 0 Then
                 strData = Ind2 & cXml.EncloseInt(mvarMinute, "Minute")
                 Result.AppendLine(strData)
             End If
