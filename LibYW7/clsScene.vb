@@ -903,8 +903,8 @@ Public Class clsScene
         Try
 
             Dim I As Integer
-            Dim J As Integer
-            Dim K As Integer
+            Dim NewCharID As Integer
+            Dim NewID As Integer
 
             Dim strData(1) As String
 
@@ -975,8 +975,8 @@ Public Class clsScene
                 ' Entries without an opening CharID tag are skipped rather than read as an ID.
                 For I = 0 To strData.Length - 1
                     If CompatStd.Instr(1, strData(I), "<CharID>", CompatStd.CompareMethod.Text) > 0 Then
-                        J = cXml.ExtractInt(strData(I), "<CharID>", "</CharID>")
-                        mvarCharIDs.Add(J, J)
+                        NewCharID = cXml.ExtractInt(strData(I), "<CharID>", "</CharID>")
+                        mvarCharIDs.Add(NewCharID, NewCharID)
 
                     End If
                 Next I
@@ -986,8 +986,8 @@ Public Class clsScene
 
                 For I = 0 To strData.Length - 1
                     If CompatStd.Instr(1, strData(I), "<LocID>", CompatStd.CompareMethod.Text) > 0 Then
-                        K = cXml.ExtractInt(strData(I), "<LocID>", "</LocID>")
-                        mvarLocIDs.Add(K, K)
+                        NewID = cXml.ExtractInt(strData(I), "<LocID>", "</LocID>")
+                        mvarLocIDs.Add(NewID, NewID)
                     End If
                 Next I
 
@@ -996,8 +996,8 @@ Public Class clsScene
 
                 For I = 0 To strData.Length - 1
                     If CompatStd.Instr(1, strData(I), "<ItemID>", CompatStd.CompareMethod.Text) > 0 Then
-                        K = cXml.ExtractInt(strData(I), "<ItemID>", "</ItemID>")
-                        mvarItemIDs.Add(K, K)
+                        NewID = cXml.ExtractInt(strData(I), "<ItemID>", "</ItemID>")
+                        mvarItemIDs.Add(NewID, NewID)
 
                     End If
                 Next I
