@@ -1137,33 +1137,33 @@ Public Class clsScene
 
         LoadRTFV5 = False
 
-        Dim FileTxt As String
+        Dim FilePath As String
         Dim oRTF As New clsRTF
 
         Try
 
             If mvarRTFFile = "" Then Throw New Exception("No RTF filename in scene " & Title)
 
-            FileTxt = RTFFilePath(Projectpath)
+            FilePath = RTFFilePath(Projectpath)
 
-            If cFile.FileExists(FileTxt) = False Then
+            If cFile.FileExists(FilePath) = False Then
 
                 OverrideWordcount(0)
 
-                cLog.AddAction("Scene file " & FileTxt & " is missing.")
+                cLog.AddAction("Scene file " & FilePath & " is missing.")
                 Throw New Exception _
-                    ("Scene file " & FileTxt & " is missing. Project load cancelled")
+                    ("Scene file " & FilePath & " is missing. Project load cancelled")
 
             End If
             Dim FileBuf As String
             FileBuf = ""
 
-            If cFile.ReadTextFile(FileTxt, FileBuf, False) Then
+            If cFile.ReadTextFile(FilePath, FileBuf, False) Then
 
                 LoadRTFV5 = True
 
                 ' Records the file's date as the scene's update time before the markup is set.
-                MarkUpdated(cFile.FileDate(FileTxt))
+                MarkUpdated(cFile.FileDate(FilePath))
                 ' Goes through the Markup setter, so the text is stamped as changed,
                 ' RTFNeedsSaving is set and the counts become stale.
                 Markup = oRTF.RTFToMarkup(FileBuf)
@@ -1172,7 +1172,7 @@ Public Class clsScene
                 ' Recounts only when the XML supplied no count.
                 If mvarWordCount = 0 Then DoCount()
             Else
-                Throw (New Exception("An error occurred while trying to load " & FileTxt))
+                Throw (New Exception("An error occurred while trying to load " & FilePath))
 
             End If
 
@@ -1220,7 +1220,7 @@ Public Class clsScene
 
         Try
 
-            Dim FileTxt As String
+            Dim FilePath As String
 
             If RTFNeedsSaving Or mvarRTFFile = "" Then
 
@@ -1228,13 +1228,13 @@ Public Class clsScene
                 ' A scene saved for the first time gets the next free numbered name.
                 If mvarRTFFile = "" Then mvarRTFFile = GenerateRTFFilename(ProjectPath)
 
-                FileTxt = RTFFilePath(ProjectPath)
+                FilePath = RTFFilePath(ProjectPath)
 
-                If cFile.WriteTextFile(FileTxt, cRTF.MarkupToRTF(Markup), False) = True Then
+                If cFile.WriteTextFile(FilePath, cRTF.MarkupToRTF(Markup), False) = True Then
                     RTFNeedsSaving = False
 
                 Else
-                    cLog.AddAction("Could not save " & FileTxt)
+                    cLog.AddAction("Could not save " & FilePath)
                     ' A failed write of blank content is only logged and still returns True. With
                     ' content it throws and keeps RTFNeedsSaving set, so a later save tries again.
                     If Markup.Trim = "" Then
@@ -1242,7 +1242,7 @@ Public Class clsScene
                     Else
                         SaveRTFV5 = False
                         RTFNeedsSaving = True
-                        Throw (New Exception("Could not save scene file " & FileTxt))
+                        Throw (New Exception("Could not save scene file " & FilePath))
 
                     End If
 
