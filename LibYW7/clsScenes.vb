@@ -76,11 +76,9 @@ Public Class clsScenes
     End Function
     Public Function DataAsXML(UsingYWVersion As Integer) As String
         Dim SB As New StringBuilder
-        Dim counter As Integer
         Try
             SB.AppendLine(vbTab & "<SCENES>")
             For Each scene As clsScene In colObjects
-                counter += 1
                 SB.AppendLine(scene.DataAsXML(UsingYWVersion))
             Next
             SB.AppendLine(vbTab & "</SCENES>")
