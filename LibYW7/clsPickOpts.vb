@@ -117,9 +117,8 @@ Public Class clsPickOpts
         Get
             Dim strResult = ""
             For Each tag In colTags
-                Dim strTag = CType(tag, String)
-                If strTag.Trim.Length > 0 Then
-                    strResult &= strTag.Trim & " "
+                If tag.Trim.Length > 0 Then
+                    strResult &= tag.Trim & " "
                 End If
             Next
             Return strResult.Trim
