@@ -138,7 +138,7 @@ Public Class clsProject
 			' Version 5 stores scene text under its own RTF folder, which must exist before the
 			' save writes into it.
 			If NewVersion = 5 Then cFile.MkMissingDir(modSubs.RTFPathV5(ProjectPath))
-			If (NewVersion >= 5) And (NewVersion <= 7) Then
+			If (NewVersion >= MinYWFileVersion) And (NewVersion <= MaxYWFileVersion) Then
 				UnlockProject(FileWithPath)
 				mvarUsingYWVersion = NewVersion
 				CriticalSave()
@@ -2030,7 +2030,7 @@ Public Class clsProject
 			' Empty data, as passed by Clear, always means a new version 7 project. Any other
 			' version outside 5..7 throws.
 			If XMLData.Length = 0 Then mvarUsingYWVersion = 7
-			If mvarUsingYWVersion < 5 Or mvarUsingYWVersion > 7 Then
+			If mvarUsingYWVersion < MinYWFileVersion Or mvarUsingYWVersion > MaxYWFileVersion Then
 				Throw New Exception("Version " & mvarUsingYWVersion & " invalid. Only yWriter " & MinYWFileVersion & " to " & MaxYWFileVersion & " projects are supported.")
 			End If
 
