@@ -1375,18 +1375,15 @@ Public Class clsProject
 	''' Writes immediately. RequestSave and QuickSave only queue the write for the autosave timer.
 	''' </summary>
 	Public Function CriticalSave() As Boolean
-		Dim ret As Boolean = Save(True)
-		Return ret
+		Return Save(True)
 	End Function
     
 	Public Function RequestSave() As Boolean
-		Dim ret As Boolean = Save(False)
-		Return ret
+		Return Save(False)
 	End Function
     
 	Public Function QuickSave() As Boolean
-		Dim ret As Boolean = Save(False)
-		Return ret
+		Return Save(False)
 	End Function
     
 	Private Function Save(ByVal CriticalSave As Boolean) As Boolean
