@@ -2142,15 +2142,15 @@ Public Class clsProject
 	''' backwards so that removing an entry does not shift the indexes still to be visited.
 	''' </summary>
 	Private Function ProjectIsSane() As Boolean
-		Dim lngItemIDX, lngCharIDX, lngSceneIDX, lngChapterIDX, lngLoopIDX As Integer
+		Dim lngItemCount, lngCount, lngSceneIDX, lngChapterIDX, lngLoopIDX As Integer
 		Dim lngItemID, lngCharID, lngSceneID, lngLocationID As Integer
 		' Checks for missing / invalid data
 		Try
 			ProjectIsSane = True
 			
 			For lngChapterIDX = 1 To cChapters.Count
-				lngCharIDX = Me.ChapterByIndex(lngChapterIDX).SceneCount
-				For lngSceneIDX = 1 To lngCharIDX
+				lngCount = Me.ChapterByIndex(lngChapterIDX).SceneCount
+				For lngSceneIDX = 1 To lngCount
 					lngSceneID = Me.ChapterByIndex(lngChapterIDX).SceneIDByIndex(lngSceneIDX)
 					' Trash chapters may list scenes that no longer exist, so they are not
 					' checked.
@@ -2166,8 +2166,8 @@ Public Class clsProject
 			Next
 			
 			For lngSceneIDX = 1 To cScenes.Count
-				lngCharIDX = Me.SceneByIndex(lngSceneIDX).CharCount
-				For lngLoopIDX = lngCharIDX To 1 Step -1
+				lngCount = Me.SceneByIndex(lngSceneIDX).CharCount
+				For lngLoopIDX = lngCount To 1 Step -1
 					lngCharID = Me.SceneByIndex(lngSceneIDX).CharID(lngLoopIDX)
 					If Me.CharByID(lngCharID).ID = 0 Then
 						cLog.AddAction("Character ID " & lngCharID & " is referenced by '" & Me.SceneByIndex(lngSceneIDX).Title & "', but doesn't exist in the project")
@@ -2176,8 +2176,8 @@ Public Class clsProject
 				Next
 			Next
 			For lngSceneIDX = 1 To cScenes.Count
-				lngCharIDX = Me.SceneByIndex(lngSceneIDX).LocationCount
-				For lngLoopIDX = lngCharIDX To 1 Step -1
+				lngCount = Me.SceneByIndex(lngSceneIDX).LocationCount
+				For lngLoopIDX = lngCount To 1 Step -1
 					lngLocationID = Me.SceneByIndex(lngSceneIDX).LocationID(lngLoopIDX)
 					If Me.LocationByID(lngLocationID).ID = 0 Then
 						cLog.AddAction("Location ID " & lngLocationID & " is referenced by '" & Me.SceneByIndex(lngSceneIDX).Title & "', but doesn't exist in the project")
@@ -2187,8 +2187,8 @@ Public Class clsProject
 			Next
 			
 			For lngSceneIDX = 1 To cScenes.Count
-				lngItemIDX = Me.SceneByIndex(lngSceneIDX).ItemCount
-				For lngLoopIDX = lngItemIDX To 1 Step -1
+				lngItemCount = Me.SceneByIndex(lngSceneIDX).ItemCount
+				For lngLoopIDX = lngItemCount To 1 Step -1
 					lngItemID = Me.SceneByIndex(lngSceneIDX).ItemID(lngLoopIDX)
 					If Me.ItemByID(lngItemID).ID = 0 Then
 						cLog.AddAction("Item ID " & lngItemID & " is referenced by '" & Me.SceneByIndex(lngSceneIDX).Title & "', but doesn't exist in the project")
