@@ -3502,20 +3502,20 @@ Public Class clsProject
 	''' </summary>
 	Public Function GetHighestChapterNum() As Integer
 		Dim strChTitle As String
-		Dim intPosInt As Integer
-		Dim intLoopInt As Integer
+		Dim intSpacePos As Integer
+		Dim intTitleNum As Integer
 		Dim intHighestNum As Integer
 		
 		Try
 			For Each ch As Object In Me.Chapters
 				strChTitle = ch.Title.Trim & ""
-				intPosInt = InStrRev(strChTitle, " ")
-				If intPosInt > 0 Then
-					intLoopInt = CInt(Mid(strChTitle, intPosInt + 1))
+				intSpacePos = InStrRev(strChTitle, " ")
+				If intSpacePos > 0 Then
+					intTitleNum = CInt(Mid(strChTitle, intSpacePos + 1))
 					Try
-						If IsNumeric(intLoopInt) Then
-							If Val(intLoopInt) > intHighestNum Then
-								intHighestNum = Val(intLoopInt)
+						If IsNumeric(intTitleNum) Then
+							If Val(intTitleNum) > intHighestNum Then
+								intHighestNum = Val(intTitleNum)
 							End If
 						End If
 					Catch ex As Exception
