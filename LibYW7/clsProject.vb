@@ -1108,7 +1108,7 @@ Public Class clsProject
 			cChars.RemoveCharByID(ID)
 			RaiseEvent DidSomething(eDidWhat.Removed, eRecord.eCharacter, ID)
 		Catch ex As Exception
-			LibLorbeto.Globals.modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
+			cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
 		End Try
 	End Sub
 	
@@ -1134,7 +1134,7 @@ Public Class clsProject
 			End If
 			RaiseEvent DidSomething(eDidWhat.Removed, eRecord.eScene, ScID)
 		Catch ex As Exception
-			LibLorbeto.Globals.modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
+			cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
 		End Try
 	End Sub
 	
@@ -1150,7 +1150,7 @@ Public Class clsProject
 			cLocations.RemoveLocationByID(ID)
 			RaiseEvent DidSomething(eDidWhat.Removed, eRecord.eLocation, ID)
 		Catch ex As Exception
-			LibLorbeto.Globals.modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
+			cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
 		End Try
 	End Sub
 	
@@ -1165,7 +1165,7 @@ Public Class clsProject
 			cItems.RemoveByID(ID)
 			RaiseEvent DidSomething(eDidWhat.Removed, eRecord.eItem, ID)
 		Catch ex As Exception
-			LibLorbeto.Globals.modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
+			cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
 		End Try
 	End Sub
 	
