@@ -3363,56 +3363,56 @@ Public Class clsProject
 	''' is set. A scene is skipped when ExportCondSpecific is set without ExportWhenText.
 	''' </summary>
 	Public Function ExportAsText(ByVal SaveSummaries As Boolean, ByVal SaveUnused As Boolean) As String
-		Dim xml As System.Text.StringBuilder
+		Dim strText As System.Text.StringBuilder
 		Dim intSceneID As Integer
 		Dim cChapter As clsChapter
 		Dim cScene As clsScene
 
-		xml = New System.Text.StringBuilder
+		strText = New System.Text.StringBuilder
 		For Each cChapter In Me.Chapters
 			If cChapter.RegularChapter Or SaveUnused Then
-				xml.AppendLine("")
-				xml.AppendLine("")
-				xml.AppendLine("[PB]")
-				xml.AppendLine("")
-				xml.AppendLine("")
-				xml.AppendLine("")
-				xml.AppendLine("")
-				xml.AppendLine("")
-				xml.AppendLine("")
-				xml.AppendLine("<center>*" & cChapter.Title & "*")
-				xml.AppendLine("")
-				xml.AppendLine("")
-				xml.AppendLine("")
+				strText.AppendLine("")
+				strText.AppendLine("")
+				strText.AppendLine("[PB]")
+				strText.AppendLine("")
+				strText.AppendLine("")
+				strText.AppendLine("")
+				strText.AppendLine("")
+				strText.AppendLine("")
+				strText.AppendLine("")
+				strText.AppendLine("<center>*" & cChapter.Title & "*")
+				strText.AppendLine("")
+				strText.AppendLine("")
+				strText.AppendLine("")
 				For lngSceneIDX As Integer = 1 To cChapter.SceneCount()
 					intSceneID = cChapter.SceneIDByIndex(lngSceneIDX)
 					cScene = Me.SceneByID(intSceneID)
 					If (Not (cScene.ExportCondSpecific And Not cScene.ExportWhenText)) _
 					 AndAlso (SaveUnused Or (Not cScene.Unused)) Then
 						If SaveSummaries Then
-							xml.AppendLine(cScene.Title)
-							xml.AppendLine("")
+							strText.AppendLine(cScene.Title)
+							strText.AppendLine("")
 							If SaveSummaries Then
-								xml.AppendLine(cScene.DescText)
-								xml.AppendLine("")
-								xml.AppendLine("")
+								strText.AppendLine(cScene.DescText)
+								strText.AppendLine("")
+								strText.AppendLine("")
 							End If
 						End If
-						xml.AppendLine(cScene.ConvertedToPlainText)
-						xml.AppendLine("")
+						strText.AppendLine(cScene.ConvertedToPlainText)
+						strText.AppendLine("")
 						' The divider depends only on the next scene's Unused flag, not on its
 						' export condition.
 						If lngSceneIDX < cChapter.SceneCount Then
 							If Not SceneByChIDAndIndex(cChapter.ID, lngSceneIDX + 1).Unused Then
-								xml.AppendLine("<center>* * *")
-								xml.AppendLine("")
+								strText.AppendLine("<center>* * *")
+								strText.AppendLine("")
 							End If
 						End If
 					End If
 				Next
 			End If
 		Next
-		ExportAsText = xml.ToString
+		ExportAsText = strText.ToString
 	End Function
 	
 	''' <summary>
