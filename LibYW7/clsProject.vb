@@ -1857,106 +1857,106 @@ Public Class clsProject
 	
 	Private Function DataAsXML() As String
 		Dim strData As System.Text.StringBuilder
-		Dim strDelim As String
+		Dim strIndent As String
 		Dim strLine As String
 		Dim ex As Exception
 		Dim intIDX As Integer
 		
 		strData = New System.Text.StringBuilder
-		strDelim = vbTab & vbTab
+		strIndent = vbTab & vbTab
 		strLine = ""
 		
 		Try
 			strData.AppendLine(vbTab & "<PROJECT>")
 			If mvarUsingYWVersion = 7 Then
-				strLine = strDelim & cXML.EncloseInt(7, "Ver")
+				strLine = strIndent & cXML.EncloseInt(7, "Ver")
 			Else
-				strLine = strDelim & cXML.EncloseInt(5, "Ver")
+				strLine = strIndent & cXML.EncloseInt(5, "Ver")
 			End If
 			strData.AppendLine(strLine)
 
-			strLine = strDelim & cXML.EncloseCData(mvarTitle, "<Title>", "</Title>")
+			strLine = strIndent & cXML.EncloseCData(mvarTitle, "<Title>", "</Title>")
 			strData.AppendLine(strLine)
 
-			strLine = strDelim & cXML.EncloseCData(mvarAuthorName, "<AuthorName>", "</AuthorName>")
+			strLine = strIndent & cXML.EncloseCData(mvarAuthorName, "<AuthorName>", "</AuthorName>")
 			strData.AppendLine(strLine)
 
-			strLine = strDelim & cXML.EncloseCData(mvarBio, "<Bio>", "</Bio>")
+			strLine = strIndent & cXML.EncloseCData(mvarBio, "<Bio>", "</Bio>")
 			strData.AppendLine(strLine)
 
-			strLine = strDelim & cXML.EncloseCData(mvarDesc, "<Desc>", "</Desc>")
+			strLine = strIndent & cXML.EncloseCData(mvarDesc, "<Desc>", "</Desc>")
 			strData.AppendLine(strLine)
 
 			' Only field titles 1..4 are saved, although the array holds 0..5.
 			For intIDX = 1 To 4
-				strLine = strDelim & cXML.EncloseCData(mvarFieldTitle(intIDX), "<FieldTitle" & intIDX & ">", "</FieldTitle" & intIDX & ">")
+				strLine = strIndent & cXML.EncloseCData(mvarFieldTitle(intIDX), "<FieldTitle" & intIDX & ">", "</FieldTitle" & intIDX & ">")
 				strData.AppendLine(strLine)
 			Next
 			
 			' The password and its flag are written only when a password is in use. On load, a
 			' missing UsePassword reads as False.
 			If mvarUsePassword = True Then
-				strLine = strDelim & cXML.EncloseBase64(mvarPassword, "<Password>", "</Password>")
+				strLine = strIndent & cXML.EncloseBase64(mvarPassword, "<Password>", "</Password>")
 				strData.AppendLine(strLine)
-				strLine = strDelim & cXML.EncloseBool(mvarUsePassword, "<UsePassword>", "</UsePassword>")
+				strLine = strIndent & cXML.EncloseBool(mvarUsePassword, "<UsePassword>", "</UsePassword>")
 				strData.AppendLine(strLine)
 			End If
 			
 			' Only the date part of the last full backup is stored, so the time of day is lost on
 			' each save and load.
-			strLine = strDelim & cXML.EncloseDate(mvarLastFullBackup.Date, "LastFullBackup")
+			strLine = strIndent & cXML.EncloseDate(mvarLastFullBackup.Date, "LastFullBackup")
 			strData.AppendLine(strLine)
             
-			strLine = strDelim & cXML.EncloseInt(mvarWordTarget, "WordTarget")
+			strLine = strIndent & cXML.EncloseInt(mvarWordTarget, "WordTarget")
 			strData.AppendLine(strLine)
-			strLine = strDelim & cXML.EncloseDate(mvarWordTargetStartDate, "WordTargetStartDate")
+			strLine = strIndent & cXML.EncloseDate(mvarWordTargetStartDate, "WordTargetStartDate")
 			strData.AppendLine(strLine)
-			strLine = strDelim & cXML.EncloseDate(mvarWordTargetEndDate, "WordTargetEndDate")
+			strLine = strIndent & cXML.EncloseDate(mvarWordTargetEndDate, "WordTargetEndDate")
 			strData.AppendLine(strLine)
-			strLine = strDelim & cXML.EncloseInt(mvarWordCountStart, "WordCountStart")
-			strData.AppendLine(strLine)
-			
-			strLine = strDelim & cXML.EncloseInt(mvarEndFrontMatterChID, "<EndFrontMatterChID>", "</EndFrontMatterChID>")
-			strData.AppendLine(strLine)
-			strLine = strDelim & cXML.EncloseInt(mvarEndMiddleChID, "<EndMiddleChID>", "</EndMiddleChID>")
-			strData.AppendLine(strLine)
-			strLine = strDelim & cXML.EncloseInt(mvarEndBeginningChID, "<EndBeginningChID>", "</EndBeginningChID>")
+			strLine = strIndent & cXML.EncloseInt(mvarWordCountStart, "WordCountStart")
 			strData.AppendLine(strLine)
 			
-			strLine = strDelim & cXML.EncloseBool(mvarLatexSingleQuotes, "LatexSingleQuotes")
+			strLine = strIndent & cXML.EncloseInt(mvarEndFrontMatterChID, "<EndFrontMatterChID>", "</EndFrontMatterChID>")
 			strData.AppendLine(strLine)
-			strLine = strDelim & cXML.EncloseBool(mvarLatexSuppressChapterTitles, "LatexSuppressChapterTitles")
+			strLine = strIndent & cXML.EncloseInt(mvarEndMiddleChID, "<EndMiddleChID>", "</EndMiddleChID>")
 			strData.AppendLine(strLine)
-			
-			strLine = strDelim & cXML.EncloseString(mvarLatexSceneDivider, "LatexSceneDivider")
-			strData.AppendLine(strLine)
-			strLine = strDelim & cXML.EncloseString(mvarHtmlSceneDivider, "HtmlSceneDivider")
+			strLine = strIndent & cXML.EncloseInt(mvarEndBeginningChID, "<EndBeginningChID>", "</EndBeginningChID>")
 			strData.AppendLine(strLine)
 			
-			strLine = strDelim & cXML.EncloseString(mvarHTMLEncoding, "HtmlEncoding")
+			strLine = strIndent & cXML.EncloseBool(mvarLatexSingleQuotes, "LatexSingleQuotes")
+			strData.AppendLine(strLine)
+			strLine = strIndent & cXML.EncloseBool(mvarLatexSuppressChapterTitles, "LatexSuppressChapterTitles")
 			strData.AppendLine(strLine)
 			
-			strLine = strDelim & cXML.EncloseBool(mvarHTMLUnicode, "HtmlUnicode")
+			strLine = strIndent & cXML.EncloseString(mvarLatexSceneDivider, "LatexSceneDivider")
+			strData.AppendLine(strLine)
+			strLine = strIndent & cXML.EncloseString(mvarHtmlSceneDivider, "HtmlSceneDivider")
 			strData.AppendLine(strLine)
 			
-			strLine = strDelim & cXML.EncloseCData(mvarLatexHeaderFile, "LaTeXHeaderFile")
+			strLine = strIndent & cXML.EncloseString(mvarHTMLEncoding, "HtmlEncoding")
 			strData.AppendLine(strLine)
 			
-			strLine = strDelim & cXML.EncloseDate(mvarMRUSpecificDate, "MRUSpecificDate")
+			strLine = strIndent & cXML.EncloseBool(mvarHTMLUnicode, "HtmlUnicode")
 			strData.AppendLine(strLine)
-			strLine = strDelim & cXML.EncloseTime(mvarMRUSpecificTime, "<MRUSpecificTime>", "</MRUSpecificTime>")
+			
+			strLine = strIndent & cXML.EncloseCData(mvarLatexHeaderFile, "LaTeXHeaderFile")
+			strData.AppendLine(strLine)
+			
+			strLine = strIndent & cXML.EncloseDate(mvarMRUSpecificDate, "MRUSpecificDate")
+			strData.AppendLine(strLine)
+			strLine = strIndent & cXML.EncloseTime(mvarMRUSpecificTime, "<MRUSpecificTime>", "</MRUSpecificTime>")
 			strData.AppendLine(strLine)
 
-			strLine = strDelim & cXML.EncloseInt(mvarLastViewedScID, "<LastViewedScID>", "</LastViewedScID>")
+			strLine = strIndent & cXML.EncloseInt(mvarLastViewedScID, "<LastViewedScID>", "</LastViewedScID>")
 			strData.AppendLine(strLine)
 			
 			' Deadlines 1..5 are saved, although the arrays hold 0..6.
 			For intIDX = 1 To 5
-				strLine = strDelim & cXML.EncloseDate(mvarDeadlineDate(intIDX), "DeadlineDate" & intIDX)
+				strLine = strIndent & cXML.EncloseDate(mvarDeadlineDate(intIDX), "DeadlineDate" & intIDX)
 				strData.AppendLine(strLine)
 			Next
 			For intIDX = 1 To 5
-				strLine = strDelim & cXML.EncloseDate(mvarDeadlineStartDate(intIDX), "DeadlineStartDate" & intIDX)
+				strLine = strIndent & cXML.EncloseDate(mvarDeadlineStartDate(intIDX), "DeadlineStartDate" & intIDX)
 				strData.AppendLine(strLine)
 			Next
 			strData.AppendLine(cFields.DataAsXML)
