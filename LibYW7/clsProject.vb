@@ -138,7 +138,7 @@ Public Class clsProject
 			' Version 5 stores scene text under its own RTF folder, which must exist before the
 			' save writes into it.
 			If NewVersion = 5 Then cFile.MkMissingDir(modSubs.RTFPathV5(ProjectPath))
-			If (NewVersion >= 5) And (NewVersion <= 7) Then
+			If (NewVersion >= MinYWFileVersion) And (NewVersion <= MaxYWFileVersion) Then
 				UnlockProject(FileWithPath)
 				mvarUsingYWVersion = NewVersion
 				CriticalSave()
@@ -1108,7 +1108,7 @@ Public Class clsProject
 			cChars.RemoveCharByID(ID)
 			RaiseEvent DidSomething(eDidWhat.Removed, eRecord.eCharacter, ID)
 		Catch ex As Exception
-			LibLorbeto.Globals.modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
+			cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
 		End Try
 	End Sub
 	
@@ -1134,7 +1134,7 @@ Public Class clsProject
 			End If
 			RaiseEvent DidSomething(eDidWhat.Removed, eRecord.eScene, ScID)
 		Catch ex As Exception
-			LibLorbeto.Globals.modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
+			cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
 		End Try
 	End Sub
 	
@@ -1150,7 +1150,7 @@ Public Class clsProject
 			cLocations.RemoveLocationByID(ID)
 			RaiseEvent DidSomething(eDidWhat.Removed, eRecord.eLocation, ID)
 		Catch ex As Exception
-			LibLorbeto.Globals.modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
+			cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
 		End Try
 	End Sub
 	
@@ -1165,7 +1165,7 @@ Public Class clsProject
 			cItems.RemoveByID(ID)
 			RaiseEvent DidSomething(eDidWhat.Removed, eRecord.eItem, ID)
 		Catch ex As Exception
-			LibLorbeto.Globals.modGlobals.cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
+			cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
 		End Try
 	End Sub
 	
@@ -1375,18 +1375,15 @@ Public Class clsProject
 	''' Writes immediately. RequestSave and QuickSave only queue the write for the autosave timer.
 	''' </summary>
 	Public Function CriticalSave() As Boolean
-		Dim ret As Boolean = Save(True)
-		Return ret
+		Return Save(True)
 	End Function
     
 	Public Function RequestSave() As Boolean
-		Dim ret As Boolean = Save(False)
-		Return ret
+		Return Save(False)
 	End Function
     
 	Public Function QuickSave() As Boolean
-		Dim ret As Boolean = Save(False)
-		Return ret
+		Return Save(False)
 	End Function
     
 	Private Function Save(ByVal CriticalSave As Boolean) As Boolean
@@ -1860,106 +1857,106 @@ Public Class clsProject
 	
 	Private Function DataAsXML() As String
 		Dim strData As System.Text.StringBuilder
-		Dim strDelim As String
+		Dim strIndent As String
 		Dim strLine As String
 		Dim ex As Exception
 		Dim intIDX As Integer
 		
 		strData = New System.Text.StringBuilder
-		strDelim = vbTab & vbTab
+		strIndent = vbTab & vbTab
 		strLine = ""
 		
 		Try
 			strData.AppendLine(vbTab & "<PROJECT>")
 			If mvarUsingYWVersion = 7 Then
-				strLine = strDelim & cXML.EncloseInt(7, "Ver")
+				strLine = strIndent & cXML.EncloseInt(7, "Ver")
 			Else
-				strLine = strDelim & cXML.EncloseInt(5, "Ver")
+				strLine = strIndent & cXML.EncloseInt(5, "Ver")
 			End If
 			strData.AppendLine(strLine)
 
-			strLine = strDelim & cXML.EncloseCData(mvarTitle, "<Title>", "</Title>")
+			strLine = strIndent & cXML.EncloseCData(mvarTitle, "<Title>", "</Title>")
 			strData.AppendLine(strLine)
 
-			strLine = strDelim & cXML.EncloseCData(mvarAuthorName, "<AuthorName>", "</AuthorName>")
+			strLine = strIndent & cXML.EncloseCData(mvarAuthorName, "<AuthorName>", "</AuthorName>")
 			strData.AppendLine(strLine)
 
-			strLine = strDelim & cXML.EncloseCData(mvarBio, "<Bio>", "</Bio>")
+			strLine = strIndent & cXML.EncloseCData(mvarBio, "<Bio>", "</Bio>")
 			strData.AppendLine(strLine)
 
-			strLine = strDelim & cXML.EncloseCData(mvarDesc, "<Desc>", "</Desc>")
+			strLine = strIndent & cXML.EncloseCData(mvarDesc, "<Desc>", "</Desc>")
 			strData.AppendLine(strLine)
 
 			' Only field titles 1..4 are saved, although the array holds 0..5.
 			For intIDX = 1 To 4
-				strLine = strDelim & cXML.EncloseCData(mvarFieldTitle(intIDX), "<FieldTitle" & intIDX & ">", "</FieldTitle" & intIDX & ">")
+				strLine = strIndent & cXML.EncloseCData(mvarFieldTitle(intIDX), "<FieldTitle" & intIDX & ">", "</FieldTitle" & intIDX & ">")
 				strData.AppendLine(strLine)
 			Next
 			
 			' The password and its flag are written only when a password is in use. On load, a
 			' missing UsePassword reads as False.
 			If mvarUsePassword = True Then
-				strLine = strDelim & cXML.EncloseBase64(mvarPassword, "<Password>", "</Password>")
+				strLine = strIndent & cXML.EncloseBase64(mvarPassword, "<Password>", "</Password>")
 				strData.AppendLine(strLine)
-				strLine = strDelim & cXML.EncloseBool(mvarUsePassword, "<UsePassword>", "</UsePassword>")
+				strLine = strIndent & cXML.EncloseBool(mvarUsePassword, "<UsePassword>", "</UsePassword>")
 				strData.AppendLine(strLine)
 			End If
 			
 			' Only the date part of the last full backup is stored, so the time of day is lost on
 			' each save and load.
-			strLine = strDelim & cXML.EncloseDate(mvarLastFullBackup.Date, "LastFullBackup")
+			strLine = strIndent & cXML.EncloseDate(mvarLastFullBackup.Date, "LastFullBackup")
 			strData.AppendLine(strLine)
             
-			strLine = strDelim & cXML.EncloseInt(mvarWordTarget, "WordTarget")
+			strLine = strIndent & cXML.EncloseInt(mvarWordTarget, "WordTarget")
 			strData.AppendLine(strLine)
-			strLine = strDelim & cXML.EncloseDate(mvarWordTargetStartDate, "WordTargetStartDate")
+			strLine = strIndent & cXML.EncloseDate(mvarWordTargetStartDate, "WordTargetStartDate")
 			strData.AppendLine(strLine)
-			strLine = strDelim & cXML.EncloseDate(mvarWordTargetEndDate, "WordTargetEndDate")
+			strLine = strIndent & cXML.EncloseDate(mvarWordTargetEndDate, "WordTargetEndDate")
 			strData.AppendLine(strLine)
-			strLine = strDelim & cXML.EncloseInt(mvarWordCountStart, "WordCountStart")
-			strData.AppendLine(strLine)
-			
-			strLine = strDelim & cXML.EncloseInt(mvarEndFrontMatterChID, "<EndFrontMatterChID>", "</EndFrontMatterChID>")
-			strData.AppendLine(strLine)
-			strLine = strDelim & cXML.EncloseInt(mvarEndMiddleChID, "<EndMiddleChID>", "</EndMiddleChID>")
-			strData.AppendLine(strLine)
-			strLine = strDelim & cXML.EncloseInt(mvarEndBeginningChID, "<EndBeginningChID>", "</EndBeginningChID>")
+			strLine = strIndent & cXML.EncloseInt(mvarWordCountStart, "WordCountStart")
 			strData.AppendLine(strLine)
 			
-			strLine = strDelim & cXML.EncloseBool(mvarLatexSingleQuotes, "LatexSingleQuotes")
+			strLine = strIndent & cXML.EncloseInt(mvarEndFrontMatterChID, "<EndFrontMatterChID>", "</EndFrontMatterChID>")
 			strData.AppendLine(strLine)
-			strLine = strDelim & cXML.EncloseBool(mvarLatexSuppressChapterTitles, "LatexSuppressChapterTitles")
+			strLine = strIndent & cXML.EncloseInt(mvarEndMiddleChID, "<EndMiddleChID>", "</EndMiddleChID>")
 			strData.AppendLine(strLine)
-			
-			strLine = strDelim & cXML.EncloseString(mvarLatexSceneDivider, "LatexSceneDivider")
-			strData.AppendLine(strLine)
-			strLine = strDelim & cXML.EncloseString(mvarHtmlSceneDivider, "HtmlSceneDivider")
+			strLine = strIndent & cXML.EncloseInt(mvarEndBeginningChID, "<EndBeginningChID>", "</EndBeginningChID>")
 			strData.AppendLine(strLine)
 			
-			strLine = strDelim & cXML.EncloseString(mvarHTMLEncoding, "HtmlEncoding")
+			strLine = strIndent & cXML.EncloseBool(mvarLatexSingleQuotes, "LatexSingleQuotes")
+			strData.AppendLine(strLine)
+			strLine = strIndent & cXML.EncloseBool(mvarLatexSuppressChapterTitles, "LatexSuppressChapterTitles")
 			strData.AppendLine(strLine)
 			
-			strLine = strDelim & cXML.EncloseBool(mvarHTMLUnicode, "HtmlUnicode")
+			strLine = strIndent & cXML.EncloseString(mvarLatexSceneDivider, "LatexSceneDivider")
+			strData.AppendLine(strLine)
+			strLine = strIndent & cXML.EncloseString(mvarHtmlSceneDivider, "HtmlSceneDivider")
 			strData.AppendLine(strLine)
 			
-			strLine = strDelim & cXML.EncloseCData(mvarLatexHeaderFile, "LaTeXHeaderFile")
+			strLine = strIndent & cXML.EncloseString(mvarHTMLEncoding, "HtmlEncoding")
 			strData.AppendLine(strLine)
 			
-			strLine = strDelim & cXML.EncloseDate(mvarMRUSpecificDate, "MRUSpecificDate")
+			strLine = strIndent & cXML.EncloseBool(mvarHTMLUnicode, "HtmlUnicode")
 			strData.AppendLine(strLine)
-			strLine = strDelim & cXML.EncloseTime(mvarMRUSpecificTime, "<MRUSpecificTime>", "</MRUSpecificTime>")
+			
+			strLine = strIndent & cXML.EncloseCData(mvarLatexHeaderFile, "LaTeXHeaderFile")
+			strData.AppendLine(strLine)
+			
+			strLine = strIndent & cXML.EncloseDate(mvarMRUSpecificDate, "MRUSpecificDate")
+			strData.AppendLine(strLine)
+			strLine = strIndent & cXML.EncloseTime(mvarMRUSpecificTime, "<MRUSpecificTime>", "</MRUSpecificTime>")
 			strData.AppendLine(strLine)
 
-			strLine = strDelim & cXML.EncloseInt(mvarLastViewedScID, "<LastViewedScID>", "</LastViewedScID>")
+			strLine = strIndent & cXML.EncloseInt(mvarLastViewedScID, "<LastViewedScID>", "</LastViewedScID>")
 			strData.AppendLine(strLine)
 			
 			' Deadlines 1..5 are saved, although the arrays hold 0..6.
 			For intIDX = 1 To 5
-				strLine = strDelim & cXML.EncloseDate(mvarDeadlineDate(intIDX), "DeadlineDate" & intIDX)
+				strLine = strIndent & cXML.EncloseDate(mvarDeadlineDate(intIDX), "DeadlineDate" & intIDX)
 				strData.AppendLine(strLine)
 			Next
 			For intIDX = 1 To 5
-				strLine = strDelim & cXML.EncloseDate(mvarDeadlineStartDate(intIDX), "DeadlineStartDate" & intIDX)
+				strLine = strIndent & cXML.EncloseDate(mvarDeadlineStartDate(intIDX), "DeadlineStartDate" & intIDX)
 				strData.AppendLine(strLine)
 			Next
 			strData.AppendLine(cFields.DataAsXML)
@@ -2030,7 +2027,7 @@ Public Class clsProject
 			' Empty data, as passed by Clear, always means a new version 7 project. Any other
 			' version outside 5..7 throws.
 			If XMLData.Length = 0 Then mvarUsingYWVersion = 7
-			If mvarUsingYWVersion < 5 Or mvarUsingYWVersion > 7 Then
+			If mvarUsingYWVersion < MinYWFileVersion Or mvarUsingYWVersion > MaxYWFileVersion Then
 				Throw New Exception("Version " & mvarUsingYWVersion & " invalid. Only yWriter " & MinYWFileVersion & " to " & MaxYWFileVersion & " projects are supported.")
 			End If
 
@@ -2145,15 +2142,15 @@ Public Class clsProject
 	''' backwards so that removing an entry does not shift the indexes still to be visited.
 	''' </summary>
 	Private Function ProjectIsSane() As Boolean
-		Dim lngItemIDX, lngCharIDX, lngSceneIDX, lngChapterIDX, lngLoopIDX As Integer
+		Dim lngItemCount, lngCount, lngSceneIDX, lngChapterIDX, lngLoopIDX As Integer
 		Dim lngItemID, lngCharID, lngSceneID, lngLocationID As Integer
 		' Checks for missing / invalid data
 		Try
 			ProjectIsSane = True
 			
 			For lngChapterIDX = 1 To cChapters.Count
-				lngCharIDX = Me.ChapterByIndex(lngChapterIDX).SceneCount
-				For lngSceneIDX = 1 To lngCharIDX
+				lngCount = Me.ChapterByIndex(lngChapterIDX).SceneCount
+				For lngSceneIDX = 1 To lngCount
 					lngSceneID = Me.ChapterByIndex(lngChapterIDX).SceneIDByIndex(lngSceneIDX)
 					' Trash chapters may list scenes that no longer exist, so they are not
 					' checked.
@@ -2169,8 +2166,8 @@ Public Class clsProject
 			Next
 			
 			For lngSceneIDX = 1 To cScenes.Count
-				lngCharIDX = Me.SceneByIndex(lngSceneIDX).CharCount
-				For lngLoopIDX = lngCharIDX To 1 Step -1
+				lngCount = Me.SceneByIndex(lngSceneIDX).CharCount
+				For lngLoopIDX = lngCount To 1 Step -1
 					lngCharID = Me.SceneByIndex(lngSceneIDX).CharID(lngLoopIDX)
 					If Me.CharByID(lngCharID).ID = 0 Then
 						cLog.AddAction("Character ID " & lngCharID & " is referenced by '" & Me.SceneByIndex(lngSceneIDX).Title & "', but doesn't exist in the project")
@@ -2179,8 +2176,8 @@ Public Class clsProject
 				Next
 			Next
 			For lngSceneIDX = 1 To cScenes.Count
-				lngCharIDX = Me.SceneByIndex(lngSceneIDX).LocationCount
-				For lngLoopIDX = lngCharIDX To 1 Step -1
+				lngCount = Me.SceneByIndex(lngSceneIDX).LocationCount
+				For lngLoopIDX = lngCount To 1 Step -1
 					lngLocationID = Me.SceneByIndex(lngSceneIDX).LocationID(lngLoopIDX)
 					If Me.LocationByID(lngLocationID).ID = 0 Then
 						cLog.AddAction("Location ID " & lngLocationID & " is referenced by '" & Me.SceneByIndex(lngSceneIDX).Title & "', but doesn't exist in the project")
@@ -2190,8 +2187,8 @@ Public Class clsProject
 			Next
 			
 			For lngSceneIDX = 1 To cScenes.Count
-				lngItemIDX = Me.SceneByIndex(lngSceneIDX).ItemCount
-				For lngLoopIDX = lngItemIDX To 1 Step -1
+				lngItemCount = Me.SceneByIndex(lngSceneIDX).ItemCount
+				For lngLoopIDX = lngItemCount To 1 Step -1
 					lngItemID = Me.SceneByIndex(lngSceneIDX).ItemID(lngLoopIDX)
 					If Me.ItemByID(lngItemID).ID = 0 Then
 						cLog.AddAction("Item ID " & lngItemID & " is referenced by '" & Me.SceneByIndex(lngSceneIDX).Title & "', but doesn't exist in the project")
@@ -3366,56 +3363,56 @@ Public Class clsProject
 	''' is set. A scene is skipped when ExportCondSpecific is set without ExportWhenText.
 	''' </summary>
 	Public Function ExportAsText(ByVal SaveSummaries As Boolean, ByVal SaveUnused As Boolean) As String
-		Dim xml As System.Text.StringBuilder
+		Dim strText As System.Text.StringBuilder
 		Dim intSceneID As Integer
 		Dim cChapter As clsChapter
 		Dim cScene As clsScene
 
-		xml = New System.Text.StringBuilder
+		strText = New System.Text.StringBuilder
 		For Each cChapter In Me.Chapters
 			If cChapter.RegularChapter Or SaveUnused Then
-				xml.AppendLine("")
-				xml.AppendLine("")
-				xml.AppendLine("[PB]")
-				xml.AppendLine("")
-				xml.AppendLine("")
-				xml.AppendLine("")
-				xml.AppendLine("")
-				xml.AppendLine("")
-				xml.AppendLine("")
-				xml.AppendLine("<center>*" & cChapter.Title & "*")
-				xml.AppendLine("")
-				xml.AppendLine("")
-				xml.AppendLine("")
+				strText.AppendLine("")
+				strText.AppendLine("")
+				strText.AppendLine("[PB]")
+				strText.AppendLine("")
+				strText.AppendLine("")
+				strText.AppendLine("")
+				strText.AppendLine("")
+				strText.AppendLine("")
+				strText.AppendLine("")
+				strText.AppendLine("<center>*" & cChapter.Title & "*")
+				strText.AppendLine("")
+				strText.AppendLine("")
+				strText.AppendLine("")
 				For lngSceneIDX As Integer = 1 To cChapter.SceneCount()
 					intSceneID = cChapter.SceneIDByIndex(lngSceneIDX)
 					cScene = Me.SceneByID(intSceneID)
 					If (Not (cScene.ExportCondSpecific And Not cScene.ExportWhenText)) _
 					 AndAlso (SaveUnused Or (Not cScene.Unused)) Then
 						If SaveSummaries Then
-							xml.AppendLine(cScene.Title)
-							xml.AppendLine("")
+							strText.AppendLine(cScene.Title)
+							strText.AppendLine("")
 							If SaveSummaries Then
-								xml.AppendLine(cScene.DescText)
-								xml.AppendLine("")
-								xml.AppendLine("")
+								strText.AppendLine(cScene.DescText)
+								strText.AppendLine("")
+								strText.AppendLine("")
 							End If
 						End If
-						xml.AppendLine(cScene.ConvertedToPlainText)
-						xml.AppendLine("")
+						strText.AppendLine(cScene.ConvertedToPlainText)
+						strText.AppendLine("")
 						' The divider depends only on the next scene's Unused flag, not on its
 						' export condition.
 						If lngSceneIDX < cChapter.SceneCount Then
 							If Not SceneByChIDAndIndex(cChapter.ID, lngSceneIDX + 1).Unused Then
-								xml.AppendLine("<center>* * *")
-								xml.AppendLine("")
+								strText.AppendLine("<center>* * *")
+								strText.AppendLine("")
 							End If
 						End If
 					End If
 				Next
 			End If
 		Next
-		ExportAsText = xml.ToString
+		ExportAsText = strText.ToString
 	End Function
 	
 	''' <summary>
@@ -3505,20 +3502,20 @@ Public Class clsProject
 	''' </summary>
 	Public Function GetHighestChapterNum() As Integer
 		Dim strChTitle As String
-		Dim intPosInt As Integer
-		Dim intLoopInt As Integer
+		Dim intSpacePos As Integer
+		Dim intTitleNum As Integer
 		Dim intHighestNum As Integer
 		
 		Try
 			For Each ch As Object In Me.Chapters
 				strChTitle = ch.Title.Trim & ""
-				intPosInt = InStrRev(strChTitle, " ")
-				If intPosInt > 0 Then
-					intLoopInt = CInt(Mid(strChTitle, intPosInt + 1))
+				intSpacePos = InStrRev(strChTitle, " ")
+				If intSpacePos > 0 Then
+					intTitleNum = CInt(Mid(strChTitle, intSpacePos + 1))
 					Try
-						If IsNumeric(intLoopInt) Then
-							If Val(intLoopInt) > intHighestNum Then
-								intHighestNum = Val(intLoopInt)
+						If IsNumeric(intTitleNum) Then
+							If Val(intTitleNum) > intHighestNum Then
+								intHighestNum = Val(intTitleNum)
 							End If
 						End If
 					Catch ex As Exception

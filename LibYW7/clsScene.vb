@@ -155,12 +155,12 @@ Public Class clsScene
     ''' </summary>
     Public Sub MarkExternalEditing()
         mvarEditingExternal = True
-        mvarlocked = True
+        mvarLocked = True
 
     End Sub
     Public Sub MarkNotExternalEditing()
         mvarEditingExternal = False
-        mvarlocked = False
+        mvarLocked = False
 
     End Sub
 
@@ -169,7 +169,7 @@ Public Class clsScene
 
         Get
 
-            StartDate = New Date(1, 1, 1, Hour_Renamed, Minute_Renamed, 0).AddDays(Day_Renamed)
+            StartDate = New Date(1, 1, 1, Hour, Minute, 0).AddDays(Day)
 
         End Get
     End Property
@@ -304,9 +304,9 @@ Public Class clsScene
     End Property
 
 
-    Public Property Minute_Renamed As Integer
+    Public Property Minute As Integer
         Get
-            Minute_Renamed = mvarMinute
+            Minute = mvarMinute
 
         End Get
         Set(value As Integer)
@@ -317,9 +317,9 @@ Public Class clsScene
 
     End Property
 
-    Public Property Hour_Renamed As Integer
+    Public Property Hour As Integer
         Get
-            Hour_Renamed = mvarHour
+            Hour = mvarHour
 
         End Get
         Set(value As Integer)
@@ -329,9 +329,9 @@ Public Class clsScene
         End Set
 
     End Property
-    Public Property Day_Renamed As Integer
+    Public Property Day As Integer
         Get
-            Day_Renamed = mvarDay
+            Day = mvarDay
 
         End Get
         Set(value As Integer)
@@ -705,7 +705,7 @@ Public Class clsScene
                 Result.AppendLine(strData)
             End If
 
-            If MvarMinute <> 0 Then
+            If mvarMinute <> 0 Then
                 strData = Ind2 & cXml.EncloseInt(mvarMinute, "Minute")
                 Result.AppendLine(strData)
             End If
@@ -903,8 +903,8 @@ Public Class clsScene
         Try
 
             Dim I As Integer
-            Dim J As Integer
-            Dim K As Integer
+            Dim NewCharID As Integer
+            Dim NewID As Integer
 
             Dim strData(1) As String
 
@@ -975,8 +975,8 @@ Public Class clsScene
                 ' Entries without an opening CharID tag are skipped rather than read as an ID.
                 For I = 0 To strData.Length - 1
                     If CompatStd.Instr(1, strData(I), "<CharID>", CompatStd.CompareMethod.Text) > 0 Then
-                        J = cXml.ExtractInt(strData(I), "<CharID>", "</CharID>")
-                        mvarCharIDs.Add(J, J)
+                        NewCharID = cXml.ExtractInt(strData(I), "<CharID>", "</CharID>")
+                        mvarCharIDs.Add(NewCharID, NewCharID)
 
                     End If
                 Next I
@@ -986,8 +986,8 @@ Public Class clsScene
 
                 For I = 0 To strData.Length - 1
                     If CompatStd.Instr(1, strData(I), "<LocID>", CompatStd.CompareMethod.Text) > 0 Then
-                        K = cXml.ExtractInt(strData(I), "<LocID>", "</LocID>")
-                        mvarLocIDs.Add(K, K)
+                        NewID = cXml.ExtractInt(strData(I), "<LocID>", "</LocID>")
+                        mvarLocIDs.Add(NewID, NewID)
                     End If
                 Next I
 
@@ -996,8 +996,8 @@ Public Class clsScene
 
                 For I = 0 To strData.Length - 1
                     If CompatStd.Instr(1, strData(I), "<ItemID>", CompatStd.CompareMethod.Text) > 0 Then
-                        K = cXml.ExtractInt(strData(I), "<ItemID>", "</ItemID>")
-                        mvarItemIDs.Add(K, K)
+                        NewID = cXml.ExtractInt(strData(I), "<ItemID>", "</ItemID>")
+                        mvarItemIDs.Add(NewID, NewID)
 
                     End If
                 Next I
@@ -1137,33 +1137,33 @@ Public Class clsScene
 
         LoadRTFV5 = False
 
-        Dim FileTxt As String
+        Dim FilePath As String
         Dim oRTF As New clsRTF
 
         Try
 
             If mvarRTFFile = "" Then Throw New Exception("No RTF filename in scene " & Title)
 
-            FileTxt = RTFFilePath(Projectpath)
+            FilePath = RTFFilePath(Projectpath)
 
-            If cFile.FileExists(FileTxt) = False Then
+            If cFile.FileExists(FilePath) = False Then
 
                 OverrideWordcount(0)
 
-                cLog.AddAction("Scene file " & FileTxt & " is missing.")
+                cLog.AddAction("Scene file " & FilePath & " is missing.")
                 Throw New Exception _
-                    ("Scene file " & FileTxt & " is missing. Project load cancelled")
+                    ("Scene file " & FilePath & " is missing. Project load cancelled")
 
             End If
             Dim FileBuf As String
             FileBuf = ""
 
-            If cFile.ReadTextFile(FileTxt, FileBuf, False) Then
+            If cFile.ReadTextFile(FilePath, FileBuf, False) Then
 
                 LoadRTFV5 = True
 
                 ' Records the file's date as the scene's update time before the markup is set.
-                MarkUpdated(cFile.FileDate(FileTxt))
+                MarkUpdated(cFile.FileDate(FilePath))
                 ' Goes through the Markup setter, so the text is stamped as changed,
                 ' RTFNeedsSaving is set and the counts become stale.
                 Markup = oRTF.RTFToMarkup(FileBuf)
@@ -1172,7 +1172,7 @@ Public Class clsScene
                 ' Recounts only when the XML supplied no count.
                 If mvarWordCount = 0 Then DoCount()
             Else
-                Throw (New Exception("An error occurred while trying to load " & FileTxt))
+                Throw (New Exception("An error occurred while trying to load " & FilePath))
 
             End If
 
@@ -1220,7 +1220,7 @@ Public Class clsScene
 
         Try
 
-            Dim FileTxt As String
+            Dim FilePath As String
 
             If RTFNeedsSaving Or mvarRTFFile = "" Then
 
@@ -1228,13 +1228,13 @@ Public Class clsScene
                 ' A scene saved for the first time gets the next free numbered name.
                 If mvarRTFFile = "" Then mvarRTFFile = GenerateRTFFilename(ProjectPath)
 
-                FileTxt = RTFFilePath(ProjectPath)
+                FilePath = RTFFilePath(ProjectPath)
 
-                If cFile.WriteTextFile(FileTxt, cRTF.MarkupToRTF(Markup), False) = True Then
+                If cFile.WriteTextFile(FilePath, cRTF.MarkupToRTF(Markup), False) = True Then
                     RTFNeedsSaving = False
 
                 Else
-                    cLog.AddAction("Could not save " & FileTxt)
+                    cLog.AddAction("Could not save " & FilePath)
                     ' A failed write of blank content is only logged and still returns True. With
                     ' content it throws and keeps RTFNeedsSaving set, so a later save tries again.
                     If Markup.Trim = "" Then
@@ -1242,7 +1242,7 @@ Public Class clsScene
                     Else
                         SaveRTFV5 = False
                         RTFNeedsSaving = True
-                        Throw (New Exception("Could not save scene file " & FileTxt))
+                        Throw (New Exception("Could not save scene file " & FilePath))
 
                     End If
 
