@@ -184,11 +184,11 @@ namespace yWriterMac
             ViewController.Init(cVarsGlobal, "Global Variables");
             NSApplication.SharedApplication.RunModalForWindow(Controller.Window);
 
-            StringBuilder sPath = new StringBuilder();
+            StringBuilder sXML = new StringBuilder();
             // The global variables are written back to GLOBALS_FILE however the dialog was closed.
             // Any edit made in the window is kept, and there is no cancel path.
-            cVarsGlobal.WriteXML(ref sPath);
-            cFile.WriteTextFile(GLOBALS_FILE, sPath.ToString(), false);
+            cVarsGlobal.WriteXML(ref sXML);
+            cFile.WriteTextFile(GLOBALS_FILE, sXML.ToString(), false);
         }
 
         [Action("validateMenuItem:")]
@@ -236,10 +236,10 @@ namespace yWriterMac
 
             // These paths depend on DATAPATH. If the setup above threw, they are built from
             // whatever DATAPATH held at that point.
-            string ExePath = cLocalVar.DATAPATH;
-            cLocalVar.SETTINGSFILE = Path.Combine(ExePath, "yWriterMac.ini");
-            LibYW7.modGlobals.GLOBALS_FILE = Path.Combine(ExePath, "GlobalVars.XML");
-            LibYW7.modGlobals.SERVERS_FILE = Path.Combine(ExePath, "MailServers.ini");
+            string DataPath = cLocalVar.DATAPATH;
+            cLocalVar.SETTINGSFILE = Path.Combine(DataPath, "yWriterMac.ini");
+            LibYW7.modGlobals.GLOBALS_FILE = Path.Combine(DataPath, "GlobalVars.XML");
+            LibYW7.modGlobals.SERVERS_FILE = Path.Combine(DataPath, "MailServers.ini");
 
             try
             {
@@ -314,11 +314,11 @@ namespace yWriterMac
             }
 
             cLog.Add("yWriter has finished loading");
-            bool blLoadPreview = cSettings.sGet("LoadPreviousOnStartup", false);
+            bool blLoadPrevious = cSettings.sGet("LoadPreviousOnStartup", false);
 
             // The menu check mark is synced to the stored setting so that mnuLoadOnStartup can
             // toggle it from the current state.
-            if (blLoadPreview)
+            if (blLoadPrevious)
             {
                 mnuLoadPrevious.State = NSCellStateValue.On;
             }
@@ -327,7 +327,7 @@ namespace yWriterMac
                 mnuLoadPrevious.State = NSCellStateValue.Off;
             }
 
-            if (blLoadPreview == true)
+            if (blLoadPrevious == true)
             {
                 string MostRecentProject = cSettings.sGet("MostRecentProject", "");
                 // The last project is only reopened if the setting is on, a path was stored, and
@@ -496,8 +496,8 @@ namespace yWriterMac
                 }
                 else
                 {
-                    clsUpdater uModuleUpdater = new clsUpdater();
-                    result = uModuleUpdater.NewVersionAvailable(SuppressForm, VersionLink, DetailsLink, Filename, cLocalVar.DATAPATH, AppVersion(), cLocalVar.strProgramName);
+                    clsUpdater cUpdater = new clsUpdater();
+                    result = cUpdater.NewVersionAvailable(SuppressForm, VersionLink, DetailsLink, Filename, cLocalVar.DATAPATH, AppVersion(), cLocalVar.strProgramName);
                 }
             }
             catch (Exception ex)
