@@ -434,9 +434,8 @@ namespace yWriterMac
             string folder = GetFolder("", "", false);
             if (folder.Length > 0)
             {
-                string Projectfolder = folder;
                 List<string> types = new List<string> { ".yw7" };
-                string filename = FindSoleFileWithExtensionInFolder(Projectfolder, types);
+                string filename = FindSoleFileWithExtensionInFolder(folder, types);
                 cLog.AddAction("yw7filename " + filename);
                 if (filename.Length > 0)
                 {

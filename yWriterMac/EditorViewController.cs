@@ -896,7 +896,6 @@ namespace yWriterMac
         [Action("ctxNew:")]
         private void ctxNew(NSObject sender)
         {
-            var oMenu = sender as NSMenuItem;
             var oSelectedTab = this.tabViewMain.Selected;
             if (oSelectedTab.Equals(this.tabViewChar))
                 this.AddNewCharacter(sender);
@@ -909,7 +908,6 @@ namespace yWriterMac
         [Action("ctxEdit:")]
         private void ctxEdit(NSObject sender)
         {
-            var oMenu = sender as NSMenuItem;
             var oSelectedTab = this.tabViewMain.Selected;
             // Edits the record selected in the tab's full list, as a double-click does.
             if (oSelectedTab.Equals(this.tabViewChar))
