@@ -158,9 +158,9 @@ namespace yWriterMac
                 int nChapterID = this.cProject.Scenes.get_ByID(this.ScID).BelongsToChID;
                 // The count is rebuilt only when the text length changes. An edit that keeps the
                 // same length, such as replacing one letter, leaves the shown counts as they were.
-                if ((int) this.txtMain.Value.Length != this.WordCountTextLength)
+                if (this.txtMain.Value.Length != this.WordCountTextLength)
                 {
-                    this.WordCountTextLength = (int) this.txtMain.Value.Length;
+                    this.WordCountTextLength = this.txtMain.Value.Length;
                     int nScWordcount = LibLorbetoMac.modGlobals.cText.Wordcount(this.txtMain.Value);
                     this.tssSceneWordCount.StringValue = "Scene: " + nScWordcount.ToString() + "w";
                     this.tssToday.StringValue = "Today: " + this.cProject.LatestWCDiff(false);

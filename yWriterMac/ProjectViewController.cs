@@ -775,7 +775,7 @@ namespace yWriterMac
         public void SetReportWidth_Clicked(NSMenuItem sender)
         {
             // 790 is the width used when no setting has been stored.
-            int NewWidth = (int)modGlobals.cSettings.sGet("ReportWidth", 790);
+            int NewWidth = modGlobals.cSettings.sGet("ReportWidth", 790);
             int Val = 0;
             try
             {
@@ -1101,8 +1101,8 @@ namespace yWriterMac
                         sourceString.Append(modProofing.ChapterProofAsMarkup(cProject, ChID, IncludeHidden));
                     }
                 }
-                string FontStr = modGlobals.cSettings.sGet("EditorFontName", cLocalVar.DEFAULT_EDITOR_FONT).ToString();
-                Single FontSize = (Single)modGlobals.cSettings.sGet("EditorFontSize", cLocalVar.DEFAULT_EDITOR_FONT_SIZE);
+                string FontStr = modGlobals.cSettings.sGet("EditorFontName", cLocalVar.DEFAULT_EDITOR_FONT);
+                Single FontSize = modGlobals.cSettings.sGet("EditorFontSize", cLocalVar.DEFAULT_EDITOR_FONT_SIZE);
                 string OutputFile = cFileSel.GetNewFilename("Specify the output filename", cProject.ExportFolder, "Exported Chapters.rtf", "*.rtf", false);
                 if (OutputFile.Length > 0)
                 {
@@ -1616,7 +1616,7 @@ namespace yWriterMac
             if (CriticalSave)
             {
                 clsBackupProject cBk = new clsBackupProject();
-                cBk.BackupProject(cProject, (string)modGlobals.cSettings.CurrentSettingsFile);
+                cBk.BackupProject(cProject, modGlobals.cSettings.CurrentSettingsFile);
                 return cProject.CriticalSave();
             }
             else

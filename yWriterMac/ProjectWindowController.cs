@@ -1367,7 +1367,7 @@ namespace yWriterMac
 
 		public override nint ItemCount (NSComboBox comboBox)
 		{
-			return (int)cVars.Count;
+			return cVars.Count;
 
 		}
 		public override NSObject ObjectValueForItem (NSComboBox comboBox, nint index)
