@@ -95,10 +95,10 @@ namespace yWriterMac
 		public void  CreateNewScene(int BelongsToChID,
 		                                    int InsertBeforeScID = 0, int InsertAfterScID = 0)
 		{
-			var fItem = cProject.get_ChapterByID (BelongsToChID);
+			var chapter = cProject.get_ChapterByID (BelongsToChID);
 
 			// get the ID of the scene that was added (or 0 if it failed)
-			var newScID = modChapterScenes.CreateNewScene(cProject, fItem, InsertBeforeScID, InsertAfterScID);
+			var newScID = modChapterScenes.CreateNewScene(cProject, chapter, InsertBeforeScID, InsertAfterScID);
 
 			if (newScID > 0) {
 				// Quick save only; no full backup is taken for each new scene.
@@ -565,14 +565,14 @@ namespace yWriterMac
 				try {
 
 				// create the scene ID key which is unique
-					int newScene;
+					int oldScene;
 
 
 
-				newScene  = (int)sender;
+				oldScene  = (int)sender;
 
 
-					var key = (PrefixScene + newScene.ToString());
+					var key = (PrefixScene + oldScene.ToString());
 
 					Console.WriteLine("Switching from scene " + key);
 
@@ -1122,11 +1122,11 @@ namespace yWriterMac
 			// show file in Finder (MacOS x)
 			try
 			{
-				var comsp = modGlobals.cFile.PathOnly(cProject.FileWithPath);
+				var folder = modGlobals.cFile.PathOnly(cProject.FileWithPath);
 				// Spaces are escaped before the path is passed as a command argument to open.
-				comsp = comsp.Replace(" ", "\\ ");
+				folder = folder.Replace(" ", "\\ ");
 
-				modGlobals.cFile.RunFile("/usr/bin/open", comsp, "-R");
+				modGlobals.cFile.RunFile("/usr/bin/open", folder, "-R");
 
 			}
 			catch (Exception ex)
@@ -1306,9 +1306,9 @@ namespace yWriterMac
 		{
 			// shared application run modal for window
 
-			var s = modGlobals.GetWindowController("frmProjectSettings","ProjectSettingsWindow") as ProjectSettingsWindowController;
+			var settingsWindow = modGlobals.GetWindowController("frmProjectSettings","ProjectSettingsWindow") as ProjectSettingsWindowController;
 
-			NSApplication.SharedApplication.RunModalForWindow (s.Window);
+			NSApplication.SharedApplication.RunModalForWindow (settingsWindow.Window);
 
 			// changes may have been made. Shouldn't assume.
 			cProject.QuickSave ();
