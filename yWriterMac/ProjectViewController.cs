@@ -742,10 +742,10 @@ namespace yWriterMac
             string RawVal = modGlobals.InputBox("How many words do you want to write today?", "Words to write today", "3000");
             if (RawVal.Length > 0 && CompatStd.IsNumeric(RawVal))
             {
-                string RawTime = modGlobals.InputBox("How many words per hour?", "Words per hour", "500");
-                if (RawTime.Length > 0 && CompatStd.IsNumeric(RawTime))
+                string RawPerHour = modGlobals.InputBox("How many words per hour?", "Words per hour", "500");
+                if (RawPerHour.Length > 0 && CompatStd.IsNumeric(RawPerHour))
                 {
-                    Ops.PerHour = (int)CompatStd.Val(RawTime);
+                    Ops.PerHour = (int)CompatStd.Val(RawPerHour);
                     Ops.TotalWords = (int)CompatStd.Val(RawVal);
                     // The PerHour test comes first so that the division never runs with zero. The
                     // division is integer division: 3000 words at 500 per hour gives 6 hours,
@@ -775,14 +775,14 @@ namespace yWriterMac
         public void SetReportWidth_Clicked(NSMenuItem sender)
         {
             // 790 is the width used when no setting has been stored.
-            int NewWidth = modGlobals.cSettings.sGet("ReportWidth", 790);
+            int CurrentWidth = modGlobals.cSettings.sGet("ReportWidth", 790);
             int Val = 0;
             try
             {
                 // Convert.ToInt16 throws on non-numeric text or values beyond the Int16 range, and
                 // the catch then leaves the setting unchanged. Numbers outside 600 to 1800 are
                 // ignored without a message.
-                Val = Convert.ToInt16(modGlobals.InputBox("Enter the new report width in pixels. Min 600, max 1800, default 790.", "Report Width", NewWidth.ToString()));
+                Val = Convert.ToInt16(modGlobals.InputBox("Enter the new report width in pixels. Min 600, max 1800, default 790.", "Report Width", CurrentWidth.ToString()));
                 if (Val >= 600 && Val <= 1800)
                 {
                     modGlobals.cSettings.sSet("ReportWidth", Val);
@@ -1568,7 +1568,7 @@ namespace yWriterMac
 
         }
 
-        private void LockMainScreenSceneEdits()
+        private void UnlockMainScreenSceneEdits()
         {
             this.txtGoal.Enabled = true;
             this.txtConflict.Enabled = true;
@@ -1578,7 +1578,7 @@ namespace yWriterMac
             this.txtTitle.Enabled = true;
         }
 
-        private void UnlockMainScreenSceneEdits()
+        private void LockMainScreenSceneEdits()
         {
             this.txtGoal.Enabled = false;
             this.txtConflict.Enabled = false;
