@@ -332,7 +332,7 @@ namespace yWriterMac
         {
             this.cProject = ProjectClass;
             this.cProject.DidSomething += cProject_DidSomething;
-            this.cProject.Progress += cSceneBackups_Progress;
+            this.cProject.Progress += cProject_Progress;
             this.SceneToForm(SceneClass);
         }
 
@@ -453,7 +453,7 @@ namespace yWriterMac
             // UpdateTitle adds the "Scene - " prefix later.
             View.Window.Title = this.Sc.Title;
         }
-        public void cSceneBackups_Progress (string Message)
+        public void cProject_Progress (string Message)
         {
             // Assume Main Thread (for now)
             this.tssStatus.StringValue = Message;
@@ -693,7 +693,7 @@ namespace yWriterMac
             if (dialogResult == LibLorbetoMac.DialogResult.None)
                 this.StoreSceneInProject();
             this.BackupTimer.Stop();
-            this.cProject.Progress -= cSceneBackups_Progress;
+            this.cProject.Progress -= cProject_Progress;
             this.cProject.DidSomething -= cProject_DidSomething;
             // Releases the scene so it can be opened in another editor window.
             this.Sc.Unlock();
