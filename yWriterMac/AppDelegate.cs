@@ -31,7 +31,7 @@ namespace yWriterMac
         private SplashWindowController SplashWindow;
         private SplashViewController SplashView;
         private clsCollection<ProjectWindowController> colProjects = new clsCollection<ProjectWindowController>();
-        private string mvarIsNewVersionAvailable = "";
+        private string mvarUpdateStatus = "";
         private Timer UpdateTimer = new Timer();
 
         public AppDelegate()
@@ -361,16 +361,16 @@ namespace yWriterMac
                     {
                         // This message is cached so that project windows and the splash opened
                         // later can show it through CreateOrLoadOrDisplayProject.
-                        mvarIsNewVersionAvailable = "A new version is available!";
+                        mvarUpdateStatus = "A new version is available!";
                     }
                     else
                     {
-                        mvarIsNewVersionAvailable = "You are using the latest version";
+                        mvarUpdateStatus = "You are using the latest version";
                     }
 
                     try
                     {
-                        SplashView.UpdateStatus(mvarIsNewVersionAvailable);
+                        SplashView.UpdateStatus(mvarUpdateStatus);
                     }
                     catch (Exception ex)
                     { cLog.AddAction(ex, MethodBase.GetCurrentMethod()); }
@@ -380,7 +380,7 @@ namespace yWriterMac
                     foreach (ProjectWindowController Controller in colProjects)
                     {
                         ProjectViewController ViewController = Controller.ContentViewController as ProjectViewController;
-                        ViewController.UpdateStatus(mvarIsNewVersionAvailable);
+                        ViewController.UpdateStatus(mvarUpdateStatus);
                     }
                 }
                 catch (Exception ex)
@@ -596,8 +596,8 @@ namespace yWriterMac
                             InvokeOnMainThread(delegate ()
                             {
                                 ProjectViewController ViewController = Controller.ContentViewController as ProjectViewController;
-                                ViewController.UpdateStatus(mvarIsNewVersionAvailable);
-                                SplashView.UpdateStatus(mvarIsNewVersionAvailable);
+                                ViewController.UpdateStatus(mvarUpdateStatus);
+                                SplashView.UpdateStatus(mvarUpdateStatus);
                             });
                         }
                         catch (Exception ex)
