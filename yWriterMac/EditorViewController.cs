@@ -158,9 +158,9 @@ namespace yWriterMac
                 int nChapterID = this.cProject.Scenes.get_ByID(this.ScID).BelongsToChID;
                 // The count is rebuilt only when the text length changes. An edit that keeps the
                 // same length, such as replacing one letter, leaves the shown counts as they were.
-                if ((int) this.txtMain.Value.Length != this.WordCountTextLength)
+                if (this.txtMain.Value.Length != this.WordCountTextLength)
                 {
-                    this.WordCountTextLength = (int) this.txtMain.Value.Length;
+                    this.WordCountTextLength = this.txtMain.Value.Length;
                     int nScWordcount = LibLorbetoMac.modGlobals.cText.Wordcount(this.txtMain.Value);
                     this.tssSceneWordCount.StringValue = "Scene: " + nScWordcount.ToString() + "w";
                     this.tssToday.StringValue = "Today: " + this.cProject.LatestWCDiff(false);
@@ -332,7 +332,7 @@ namespace yWriterMac
         {
             this.cProject = ProjectClass;
             this.cProject.DidSomething += cProject_DidSomething;
-            this.cProject.Progress += cSceneBackups_Progress;
+            this.cProject.Progress += cProject_Progress;
             this.SceneToForm(SceneClass);
         }
 
@@ -453,7 +453,7 @@ namespace yWriterMac
             // UpdateTitle adds the "Scene - " prefix later.
             View.Window.Title = this.Sc.Title;
         }
-        public void cSceneBackups_Progress (string Message)
+        public void cProject_Progress (string Message)
         {
             // Assume Main Thread (for now)
             this.tssStatus.StringValue = Message;
@@ -693,7 +693,7 @@ namespace yWriterMac
             if (dialogResult == LibLorbetoMac.DialogResult.None)
                 this.StoreSceneInProject();
             this.BackupTimer.Stop();
-            this.cProject.Progress -= cSceneBackups_Progress;
+            this.cProject.Progress -= cProject_Progress;
             this.cProject.DidSomething -= cProject_DidSomething;
             // Releases the scene so it can be opened in another editor window.
             this.Sc.Unlock();
@@ -896,7 +896,6 @@ namespace yWriterMac
         [Action("ctxNew:")]
         private void ctxNew(NSObject sender)
         {
-            var oMenu = sender as NSMenuItem;
             var oSelectedTab = this.tabViewMain.Selected;
             if (oSelectedTab.Equals(this.tabViewChar))
                 this.AddNewCharacter(sender);
@@ -909,7 +908,6 @@ namespace yWriterMac
         [Action("ctxEdit:")]
         private void ctxEdit(NSObject sender)
         {
-            var oMenu = sender as NSMenuItem;
             var oSelectedTab = this.tabViewMain.Selected;
             // Edits the record selected in the tab's full list, as a double-click does.
             if (oSelectedTab.Equals(this.tabViewChar))
