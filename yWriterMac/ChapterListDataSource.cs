@@ -184,7 +184,7 @@ namespace yWriterMac
                 tableView.BeginUpdates();
 
                 int SceneCounter = 0;
-                int SceneTotal = (int)SourceCh.SceneIDs.Count();
+                int SceneTotal = SourceCh.SceneIDs.Count();
                 //move front to back so the scenes keep their order; each one moved shifts the rest up one
                 for (int i = 0; i < SceneTotal; i++)
                 {

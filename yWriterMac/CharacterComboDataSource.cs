@@ -47,7 +47,7 @@ namespace yWriterMac
         
 		public override nint ItemCount(NSComboBox comboBox)
 		{
-			return (int)cProject.CharCount;
+			return cProject.CharCount;
 		}
         
 		public override NSObject ObjectValueForItem(NSComboBox comboBox, nint index)

@@ -56,7 +56,7 @@ namespace yWriterMac
 
 		public override nint GetRowCount(NSTableView tableView)
 		{
-			return (int)Characters.Count();
+			return Characters.Count();
 		}
 
         public override bool WriteRows(NSTableView tableView, NSIndexSet rowIndexes, NSPasteboard pboard)

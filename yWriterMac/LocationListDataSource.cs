@@ -52,7 +52,7 @@ namespace yWriterMac
 
         public override nint GetRowCount(NSTableView tableView)
         {
-            return (int)Locations.Count();
+            return Locations.Count();
         }
 
         public override bool WriteRows(NSTableView tableView, NSIndexSet rowIndexes, NSPasteboard pboard)

@@ -40,7 +40,7 @@ namespace yWriterMac
 			{
 				// Fill the chapter comboboxes
 				cmbFirstChapter.UsesDataSource = true;
-				this.cmbFirstChapter.DataSource = (NSComboBoxDataSource) new ChapterComboDataSource(this.cProject);
+				this.cmbFirstChapter.DataSource = new ChapterComboDataSource(this.cProject);
 				// SelectItem(0) on an empty source would point past the list, so a default is only
 				// selected when there is at least one chapter.
 				if (this.cProject.ChapterCount > 0)
@@ -49,7 +49,7 @@ namespace yWriterMac
 				}
 
 				cmbLastChapter.UsesDataSource = true;
-				this.cmbLastChapter.DataSource = (NSComboBoxDataSource) new ChapterComboDataSource(this.cProject);
+				this.cmbLastChapter.DataSource = new ChapterComboDataSource(this.cProject);
 				if (this.cProject.ChapterCount > 0)
 				{
 					// The last chapter combo defaults to the final chapter, so that with no change
@@ -59,7 +59,7 @@ namespace yWriterMac
 
 				cmbViewPoint.UsesDataSource = true;
 				// No character is selected, so the viewpoint filter applies only once the user picks one.
-				this.cmbViewPoint.DataSource = (NSComboBoxDataSource)new CharacterComboDataSource(this.cProject);
+				this.cmbViewPoint.DataSource = new CharacterComboDataSource(this.cProject);
 			}
 			catch (Exception e)
 			{
@@ -308,7 +308,7 @@ namespace yWriterMac
 			try
 			{
 				cmbPresets.UsesDataSource = true;
-				this.cmbPresets.DataSource = (NSComboBoxDataSource) new PresetComboDataSource(this.cProject);
+				this.cmbPresets.DataSource = new PresetComboDataSource(this.cProject);
 				if (cProject.cExports.Count > 0)
 				{
 					this.cmbPresets.SelectItem(0);
@@ -684,8 +684,8 @@ namespace yWriterMac
 				cOpt.UseAllPresets = false;
 				// The combo positions are mapped to chapter IDs and then to project indexes, so
 				// the range follows project order.
-				cOpt.FirstFile = cProject.ChapterIndex(((ChapterComboDataSource)cmbFirstChapter.DataSource).Chapter(cmbFirstChapter, (int)cmbFirstChapter.SelectedIndex).ID);
-				cOpt.LastFile = cProject.ChapterIndex(((ChapterComboDataSource)cmbLastChapter.DataSource).Chapter(cmbLastChapter, (int)cmbLastChapter.SelectedIndex).ID);
+				cOpt.FirstFile = cProject.ChapterIndex(((ChapterComboDataSource)cmbFirstChapter.DataSource).Chapter(cmbFirstChapter, cmbFirstChapter.SelectedIndex).ID);
+				cOpt.LastFile = cProject.ChapterIndex(((ChapterComboDataSource)cmbLastChapter.DataSource).Chapter(cmbLastChapter, cmbLastChapter.SelectedIndex).ID);
 				// A reversed range is collapsed so that LastFile is never below FirstFile.
 				if (cOpt.LastFile < cOpt.FirstFile)
 				{

@@ -375,7 +375,7 @@ namespace yWriterMac
 
                 tableView.BeginUpdates();
                 nint SelectedStartingIndex = (nint)indexSet.FirstIndex + 1; //1 based
-                nint droppedStartingIndex = (nint)indexDropped + 1; //1 based
+                nint droppedStartingIndex = indexDropped + 1; //1 based
                 clsChapter Selected;
                 for (int i = 1; i <= cProject.ChapterCount; i++)
                 {
@@ -498,7 +498,7 @@ namespace yWriterMac
         [Export("SelectionDidChange")]
         public override void SelectionDidChange(NSNotification notification)
         {
-            SelectionChanged?.Invoke((NSObject)notification, EventArgs.Empty);
+            SelectionChanged?.Invoke(notification, EventArgs.Empty);
         }
         public override NSView GetViewForItem(NSTableView tableView, NSTableColumn tableColumn, nint row)
         {

@@ -103,7 +103,7 @@ namespace yWriterMac
             {
                 if (ListVar.SelectedRows.Contains((uint)i))
                 {
-                    cVar = cVars.get_ByIndex((int)i + 1 - Removed++);
+                    cVar = cVars.get_ByIndex(i + 1 - Removed++);
                     cVars.RemoveByID(cVar.ID);
                 }
             }
@@ -220,7 +220,7 @@ namespace yWriterMac
                 int idx = (int)ListVar.SelectedRow + 1;
                 if (idx > 0 && idx <= cVars.Count)
                 {
-                    return cVars.get_ByIndex((int) idx);
+                    return cVars.get_ByIndex(idx);
                 }
                 else
                 {
