@@ -43,14 +43,14 @@ namespace yWriterMac
 
             Characters = new clsCollection<clsCharacter>();
             cProject = ProjectClass;
-            clsCharacter Ch;
+            clsCharacter ThisChar;
             // Builds a separate collection keyed by character ID, so edits to the scene's list are
             // not reflected until the source is rebuilt.
             for (int i = 1; i <= Sc.CharIDs.Count(); i++)
             {
-                int ChID = Sc.CharIDs.get_ByIndex(i);
-                Ch = cProject.get_CharByID(ChID);
-                Characters.Add(Ch, ChID.ToString());
+                int CharID = Sc.CharIDs.get_ByIndex(i);
+                ThisChar = cProject.get_CharByID(CharID);
+                Characters.Add(ThisChar, CharID.ToString());
             }
         }
 
@@ -80,8 +80,8 @@ namespace yWriterMac
                     }
                 }
                 System.Console.WriteLine("");
-                var selectedLocations = NSIndexSet.FromArray(intArray);
-                var data = NSKeyedArchiver.ArchivedDataWithRootObject(selectedLocations);
+                var selectedIDs = NSIndexSet.FromArray(intArray);
+                var data = NSKeyedArchiver.ArchivedDataWithRootObject(selectedIDs);
                 pboard.DeclareTypes(ParentScID != -1 ? new string[] { CharDropType, StringType } : new string[] { CharDropType }, this);
                 pboard.SetDataForType(data, CharDropType);
                 if (ParentScID != -1)
@@ -151,8 +151,8 @@ namespace yWriterMac
                     return false;
                 }
             }
-            clsScene ch = cProject.Scenes.get_ByID(intScID);
-            System.Console.WriteLine("DestScene Title: " + ch.Title);
+            clsScene Sc = cProject.Scenes.get_ByID(intScID);
+            System.Console.WriteLine("DestScene Title: " + Sc.Title);
             bool UpdateScene = false;
             if (checkParentScene)
             {
@@ -162,7 +162,7 @@ namespace yWriterMac
                     if (selectedObjs.Contains((nuint)ThisChar.ID))
                     {
                         System.Console.WriteLine("Adding character ID " + ThisChar.ID.ToString());
-                        ch.AddCharByID(ThisChar.ID);
+                        Sc.AddCharByID(ThisChar.ID);
                         UpdateScene = true;
                     }
                 }
@@ -174,7 +174,7 @@ namespace yWriterMac
                     if (selectedObjs.Contains((nuint)ThisChar.ID))
                     {
                         System.Console.WriteLine("Removing character ID " + ThisChar.ID.ToString());
-                        ch.RemoveCharByID(ThisChar.ID);
+                        Sc.RemoveCharByID(ThisChar.ID);
                         UpdateScene = true;
                     }
                 }
@@ -182,7 +182,7 @@ namespace yWriterMac
             // Notifies only when at least one character was added or removed.
             if (UpdateScene)
             {
-                cProject.NotifyChanged(eRecord.eScene, ch.ID);
+                cProject.NotifyChanged(eRecord.eScene, Sc.ID);
             }
             return true;
         }

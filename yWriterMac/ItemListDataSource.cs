@@ -40,12 +40,12 @@ namespace yWriterMac
             Items = new clsCollection<clsItem>();
 
             cProject = ProjectClass;
-            clsItem Ch;
+            clsItem ThisItem;
             // Copies the scene's item IDs into a collection keyed by ID, in the scene's own order.
             for (int i = 1; i <= Sc.ItemIDs.Count(); i++)
             {
-                Ch = cProject.Items.get_ByID(Sc.ItemIDs.get_ByIndex(i));
-                Items.Add(Ch, Ch.ID.ToString());
+                ThisItem = cProject.Items.get_ByID(Sc.ItemIDs.get_ByIndex(i));
+                Items.Add(ThisItem, ThisItem.ID.ToString());
             }
         }
 
@@ -151,29 +151,29 @@ namespace yWriterMac
                 }
             }
 
-            clsScene ch = cProject.Scenes.get_ByID(intScID);
+            clsScene Sc = cProject.Scenes.get_ByID(intScID);
 
             tableView.BeginUpdates();
 
             if (checkParentScene)
             {
-                foreach (clsItem ThisLoc in cProject.Items)
+                foreach (clsItem ThisItem in cProject.Items)
                 {
                     // Selection is compared by item ID.
-                    if (selectedObjs.Contains((nuint)ThisLoc.ID))
+                    if (selectedObjs.Contains((nuint)ThisItem.ID))
                     {
-                        ch.AddItemByID(ThisLoc.ID);
+                        Sc.AddItemByID(ThisItem.ID);
                     }
                 }
             }
             else
             {
-                foreach (clsItem ThisLoc in cProject.Items)
+                foreach (clsItem ThisItem in cProject.Items)
                 {
-                    if (selectedObjs.Contains((nuint)ThisLoc.ID))
+                    if (selectedObjs.Contains((nuint)ThisItem.ID))
                     {
-                        System.Console.WriteLine("Removing item ID " + ThisLoc.ID.ToString());
-                        ch.RemoveItemByID(ThisLoc.ID);
+                        System.Console.WriteLine("Removing item ID " + ThisItem.ID.ToString());
+                        Sc.RemoveItemByID(ThisItem.ID);
                     }
                 }
             }
@@ -183,7 +183,7 @@ namespace yWriterMac
             tableView.EndUpdates();
 
             // Notified even when nothing in the set matched.
-            cProject.NotifyChanged(eRecord.eScene, ch.ID);
+            cProject.NotifyChanged(eRecord.eScene, Sc.ID);
 
             return true;
         }

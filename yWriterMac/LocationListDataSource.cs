@@ -40,13 +40,13 @@ namespace yWriterMac
             Locations = new clsCollection<clsLocation>();
 
             cProject = ProjectClass;
-            clsLocation Ch;
+            clsLocation Loc;
             // Builds the scene's list from its location IDs, 1-based, keyed by ID.
             for (int i = 1; i <= Sc.LocIDs.Count(); i++)
             {
-                int ChID = Sc.LocIDs.get_ByIndex(i);
-                Ch = cProject.Locations.get_ByID(ChID);
-                Locations.Add(Ch, Ch.ID.ToString());
+                int LocID = Sc.LocIDs.get_ByIndex(i);
+                Loc = cProject.Locations.get_ByID(LocID);
+                Locations.Add(Loc, Loc.ID.ToString());
             }
         }
 
@@ -154,7 +154,7 @@ namespace yWriterMac
                 }
             }
 
-            clsScene ch = cProject.Scenes.get_ByID(intScID);
+            clsScene Sc = cProject.Scenes.get_ByID(intScID);
 
             tableView.BeginUpdates();
             if (checkParentScene)
@@ -165,7 +165,7 @@ namespace yWriterMac
                     // ID.
                     if (selectedObjs.Contains((nuint)ThisLoc.ID))
                     {
-                        ch.AddLocationByID(ThisLoc.ID);
+                        Sc.AddLocationByID(ThisLoc.ID);
                     }
                 }
             }
@@ -176,7 +176,7 @@ namespace yWriterMac
                     if (selectedObjs.Contains((nuint)ThisLoc.ID))
                     {
                         System.Console.WriteLine("Removing Location ID " + ThisLoc.ID.ToString());
-                        ch.RemoveLocationByID(ThisLoc.ID);
+                        Sc.RemoveLocationByID(ThisLoc.ID);
                     }
                 }
             }
@@ -185,7 +185,7 @@ namespace yWriterMac
             tableView.EndUpdates();
 
             // Always notifies the scene's relationships, even if no location changed.
-            cProject.NotifyChanged(eRecord.eScene, ch.ID);
+            cProject.NotifyChanged(eRecord.eScene, Sc.ID);
 
             return true;
         }
