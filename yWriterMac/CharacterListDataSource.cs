@@ -35,10 +35,6 @@ namespace yWriterMac
 
         public CharacterListDataSource(clsProject ProjectClass, clsScene Sc)
         {
-            CharDropType = typeof(clsCharacter).FullName;
-            StringType = typeof(string).FullName;
-            ParentScID = -1;
-
             ParentScID = Sc.ID;
 
             Characters = new clsCollection<clsCharacter>();

@@ -32,9 +32,6 @@ namespace yWriterMac
 
         public ItemListDataSource(clsProject ProjectClass, clsScene Sc)
         {
-            ParentScID = -1;
-            ItemDropType = typeof(clsItem).FullName;
-            StringType = typeof(string).FullName;
             ParentScID = Sc.ID;
 
             Items = new clsCollection<clsItem>();

@@ -32,9 +32,6 @@ namespace yWriterMac
 
         public LocationListDataSource(clsProject ProjectClass, clsScene Sc)
         {
-            LocationDropType = typeof(clsLocation).FullName;
-            StringType = typeof(string).FullName;
-            ParentScID = -1;
             ParentScID = Sc.ID;
 
             Locations = new clsCollection<clsLocation>();
