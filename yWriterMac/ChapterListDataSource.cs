@@ -173,13 +173,13 @@ namespace yWriterMac
                 }
 
                 // Zero means no source chapter was supplied, so the drop is refused.
-                if (Scene = (SourceChID == 0)) {
+                if (SourceChID == 0) {
                     return false;
                 }
 
                 clsChapter SourceCh = cProject.Chapters.get_ByID(SourceChID);
-                int DropListIdx2 = (int)row;
-                clsChapter DestCh = cProject.Chapters.ChapterByIndex(DropListIdx2 + 1);
+                int DestListIdx = (int)row;
+                clsChapter DestCh = cProject.Chapters.ChapterByIndex(DestListIdx + 1);
 
                 tableView.BeginUpdates();
 
