@@ -81,21 +81,21 @@ namespace yWriterMac
 				{
 					return false;
 				}
-				var ctype = 0;
+				var sourceChID = 0;
 				var sourceIdData = info.DraggingPasteboard.GetDataForType(this.StringType);
 				if (sourceIdData == null)
 				{
 					return false;
 				}
-				ctype = Convert.ToInt32(sourceIdData.ToString());
+				sourceChID = Convert.ToInt32(sourceIdData.ToString());
 				//Unarchive the rows being dragged
 				var rowIndexes = NSKeyedUnarchiver.UnarchiveObject(data) as NSIndexSet;
-				var sourceChapter = cProject.get_ChapterByID(ctype);
+				var sourceChapter = cProject.get_ChapterByID(sourceChID);
 				int sourcefirstindex = (int)rowIndexes.FirstIndex;
 				int destrow = (int)row;
 				// Table rows are zero-based while chapter scene indexes are one-based, so row 2
 				// becomes index 3.
-				int destrowheba = destrow + 1;
+				int destIndex = destrow + 1;
 				if (destrow == sourcefirstindex)
 				{
 					return true;
@@ -109,23 +109,23 @@ namespace yWriterMac
 				{
 					if (rowIndexes.Contains((nuint)cIndex))
 					{
-						draggedIDs.Add(cProject.SceneByChIDAndIndex(ctype, cIndex + 1).ID);
-						if (cIndex < destrow) destrowheba--;
+						draggedIDs.Add(cProject.SceneByChIDAndIndex(sourceChID, cIndex + 1).ID);
+						if (cIndex < destrow) destIndex--;
 					}
 				}
 				foreach (int ScID in draggedIDs)
 					modChapterScenes.RemoveSceneFromChapter(cProject, sourceChapter, ScID);
 				foreach (int ScID in draggedIDs)
 				{
-					if (destrowheba > sourceChapter.SceneCount)
+					if (destIndex > sourceChapter.SceneCount)
 					{
 						modChapterScenes.AddSceneToChapter(cProject, sourceChapter, ScID);
 					}
 					else
 					{
-						modChapterScenes.InsertSceneIDBeforeIndex(cProject, sourceChapter, ScID, destrowheba);
+						modChapterScenes.InsertSceneIDBeforeIndex(cProject, sourceChapter, ScID, destIndex);
 					}
-					destrowheba++;
+					destIndex++;
 				}
 				tableView.ReloadData();
 				tableView.EndUpdates();
