@@ -20,16 +20,16 @@ public class WinDelegate : NSWindowDelegate
     public override bool WindowShouldClose(NSObject sender)
     {
         NSAlert Answer = NSAlert.WithMessage("Closing Application", "Yes", "No", null, "Are you sure you want to exit?");
-        nint A;
-        bool x = false;
-        A = Answer.RunModal();
+        nint Result;
+        bool ShouldClose = false;
+        Result = Answer.RunModal();
         // The legacy alert returns 1 for the default "Yes" button and 0 for "No"; only Yes
         // terminates the application.
-        if (A != 0)
+        if (Result != 0)
         {
             NSApplication.SharedApplication.Terminate(this);
-            x = true;
+            ShouldClose = true;
         }
-        return x;
+        return ShouldClose;
     }
 }
