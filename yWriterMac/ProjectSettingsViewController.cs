@@ -149,8 +149,8 @@ namespace yWriterMac
 		void optYWVersion_Clicked(Object sender, EventArgs e)
 		{
 			// make sender an NSButton and we can find its tag.
-			NSButton Stupid = (NSButton) sender;
-			SetVersion((int)Stupid.Tag);
+			NSButton VersionButton = (NSButton) sender;
+			SetVersion((int)VersionButton.Tag);
 		}
 
 		#region DataToForm
