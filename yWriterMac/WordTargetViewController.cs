@@ -165,7 +165,7 @@ namespace yWriterMac
 				Calculating = true;
 
 				int days_left = 0;
-				int divided_value = 0;
+				int words_per_day = 0;
 				int start_count = 0;
 				int words_done = 0;
 				int words_target = 0;
@@ -231,8 +231,8 @@ namespace yWriterMac
 
 				// Integer division drops the remainder; e.g. 7500 words left over 30 days gives
 				// 250 per day.
-				divided_value = (words_target - words_done) / days_left;
-                if (divided_value < 0)
+				words_per_day = (words_target - words_done) / days_left;
+                if (words_per_day < 0)
 				{
 					// already exceeded the target
 					// but idk if that is negative or positive in the calc
@@ -241,7 +241,7 @@ namespace yWriterMac
 					return true;
 				}
 				
-				lblWordsPerDay.StringValue = divided_value.ToString();
+				lblWordsPerDay.StringValue = words_per_day.ToString();
 
 
 
