@@ -292,12 +292,12 @@ namespace yWriterMac
                 if (tableView.SelectedRowCount == 0)
                     return false;
 
-                //create string setter
-                string setter = "";
+                //name the source list
+                string SourceList = "";
                 if (IsDoNotExportList)
-                    setter = "NoExport";
+                    SourceList = "NoExport";
                 else
-                    setter = "Export";
+                    SourceList = "Export";
                 
                 // The array is sized from the dragged rows, which need not be the table selection.
                 int[] arrSelected = new int[(int)rowIndexes.Count];
@@ -323,7 +323,7 @@ namespace yWriterMac
                 pboard.SetDataForType(data, ChapterDropType);
                 // The source list is tagged "Export" or "NoExport" under the string type so
                 // ValidateDrop can refuse a drop back onto the list it came from.
-                pboard.SetDataForType((NSData)setter, StringType);
+                pboard.SetDataForType((NSData)SourceList, StringType);
                 
                 return true;
             }
@@ -339,7 +339,7 @@ namespace yWriterMac
             try
             {
                 tableView.SetDropRowDropOperation(row, dropOperation);
-                //get setter
+                //get the source list
                 NSData source = info.DraggingPasteboard.GetDataForType(StringType);
 
                 // A drop onto the list the drag started from returns None; any exception,
@@ -517,12 +517,12 @@ namespace yWriterMac
             }
 
             // Notes are 1 based, so row 0 shows note 1.
-            clsNote cVar = DataSource.cProject.Notes.ByIndex((int)row + 1);
+            clsNote cNote = DataSource.cProject.Notes.ByIndex((int)row + 1);
             string ColumnID = tableColumn.Title;
             switch (ColumnID)
             {
                 case "Note":
-                    view.StringValue = cVar.Title;
+                    view.StringValue = cNote.Title;
                     break;
             }
             return view;
