@@ -29,8 +29,8 @@ namespace yWriterMac
             get
             {
                 var nsr = new Foundation.NSRange(0, Value.Length);
-                Foundation.NSData htmldata = RtfFromRange(nsr);
-                var txt = modGlobals.cRTF.NStoHTM(htmldata);
+                Foundation.NSData rtfdata = RtfFromRange(nsr);
+                var txt = modGlobals.cRTF.NStoHTM(rtfdata);
                 return txt;
             }
             set
