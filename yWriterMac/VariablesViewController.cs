@@ -130,7 +130,7 @@ namespace yWriterMac
                     if (cVar.Title == txtVarName.StringValue)
                     {
                         SaveVar(cVar);
-                        blnFound = true; ;
+                        blnFound = true;
                     }
                 }
 
