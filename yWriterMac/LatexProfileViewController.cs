@@ -32,8 +32,7 @@ namespace yWriterMac
 		/// </summary>
 		public string FormToData()
 		{
-			string strOut = modGlobals.cXML.EncloseString(txtTitle.StringValue, "Title") + "\n";
-			return strOut;
+			return modGlobals.cXML.EncloseString(txtTitle.StringValue, "Title") + "\n";
 		}
 
 		private void DataToForm(string strXML)
