@@ -166,10 +166,10 @@ namespace yWriterMac
 
                 // The source chapter ID travels as a string on the pasteboard; without it the
                 // scenes' origin is unknown.
-                NSData tmpData = info.DraggingPasteboard.GetDataForType(StringType);
-                if (tmpData != null)
+                NSData sourceIdData = info.DraggingPasteboard.GetDataForType(StringType);
+                if (sourceIdData != null)
                 {
-                    SourceChID = Convert.ToInt32(tmpData.ToString());
+                    SourceChID = Convert.ToInt32(sourceIdData.ToString());
                 }
 
                 // Zero means no source chapter was supplied, so the drop is refused.

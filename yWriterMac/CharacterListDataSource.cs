@@ -117,10 +117,10 @@ namespace yWriterMac
             // adds to its own scene.
             if (ParentScID == -1)
             {
-                NSData tmpData = info.DraggingPasteboard.GetDataForType(StringType);
-                if (tmpData != null)
+                NSData sourceIdData = info.DraggingPasteboard.GetDataForType(StringType);
+                if (sourceIdData != null)
                 {
-                    intScID = Convert.ToInt32(tmpData.ToString());
+                    intScID = Convert.ToInt32(sourceIdData.ToString());
                 }
                 else
                 {
