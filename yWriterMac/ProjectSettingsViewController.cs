@@ -247,8 +247,6 @@ namespace yWriterMac
 		#region FormToData
 		bool FormToData()
 		{
-			bool off = false;
-
 			cProject.DescText = txtProjectDesc.StringValue;
 			cProject.Title = txtTitle.StringValue;
 			cProject.AuthorName = txtAuthorName.StringValue;
@@ -313,7 +311,7 @@ namespace yWriterMac
 				cProject.QuickSave();
 			}
 
-			return off;
+			return false;
 		}
 
 		#endregion
