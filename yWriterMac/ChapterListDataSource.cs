@@ -166,25 +166,25 @@ namespace yWriterMac
 
                 // The source chapter ID travels as a string on the pasteboard; without it the
                 // scenes' origin is unknown.
-                NSData tmpData = info.DraggingPasteboard.GetDataForType(StringType);
-                if (tmpData != null)
+                NSData sourceIdData = info.DraggingPasteboard.GetDataForType(StringType);
+                if (sourceIdData != null)
                 {
-                    SourceChID = Convert.ToInt32(tmpData.ToString());
+                    SourceChID = Convert.ToInt32(sourceIdData.ToString());
                 }
 
                 // Zero means no source chapter was supplied, so the drop is refused.
-                if (Scene = (SourceChID == 0)) {
+                if (SourceChID == 0) {
                     return false;
                 }
 
                 clsChapter SourceCh = cProject.Chapters.get_ByID(SourceChID);
-                int DropListIdx2 = (int)row;
-                clsChapter DestCh = cProject.Chapters.ChapterByIndex(DropListIdx2 + 1);
+                int DestListIdx = (int)row;
+                clsChapter DestCh = cProject.Chapters.ChapterByIndex(DestListIdx + 1);
 
                 tableView.BeginUpdates();
 
                 int SceneCounter = 0;
-                int SceneTotal = (int)SourceCh.SceneIDs.Count();
+                int SceneTotal = SourceCh.SceneIDs.Count();
                 //move front to back so the scenes keep their order; each one moved shifts the rest up one
                 for (int i = 0; i < SceneTotal; i++)
                 {

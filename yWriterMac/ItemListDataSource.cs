@@ -32,20 +32,17 @@ namespace yWriterMac
 
         public ItemListDataSource(clsProject ProjectClass, clsScene Sc)
         {
-            ParentScID = -1;
-            ItemDropType = typeof(clsItem).FullName;
-            StringType = typeof(string).FullName;
             ParentScID = Sc.ID;
 
             Items = new clsCollection<clsItem>();
 
             cProject = ProjectClass;
-            clsItem Ch;
+            clsItem ThisItem;
             // Copies the scene's item IDs into a collection keyed by ID, in the scene's own order.
             for (int i = 1; i <= Sc.ItemIDs.Count(); i++)
             {
-                Ch = cProject.Items.get_ByID(Sc.ItemIDs.get_ByIndex(i));
-                Items.Add(Ch, Ch.ID.ToString());
+                ThisItem = cProject.Items.get_ByID(Sc.ItemIDs.get_ByIndex(i));
+                Items.Add(ThisItem, ThisItem.ID.ToString());
             }
         }
 
@@ -119,10 +116,10 @@ namespace yWriterMac
             // rejected.
             if (ParentScID == -1)
             {
-                NSData tmpData = info.DraggingPasteboard.GetDataForType(StringType);
-                if (tmpData != null)
+                NSData sourceIdData = info.DraggingPasteboard.GetDataForType(StringType);
+                if (sourceIdData != null)
                 {
-                    intScID = Convert.ToInt32(tmpData.ToString());
+                    intScID = Convert.ToInt32(sourceIdData.ToString());
                 }
                 else
                 {
@@ -151,29 +148,29 @@ namespace yWriterMac
                 }
             }
 
-            clsScene ch = cProject.Scenes.get_ByID(intScID);
+            clsScene Sc = cProject.Scenes.get_ByID(intScID);
 
             tableView.BeginUpdates();
 
             if (checkParentScene)
             {
-                foreach (clsItem ThisLoc in cProject.Items)
+                foreach (clsItem ThisItem in cProject.Items)
                 {
                     // Selection is compared by item ID.
-                    if (selectedObjs.Contains((nuint)ThisLoc.ID))
+                    if (selectedObjs.Contains((nuint)ThisItem.ID))
                     {
-                        ch.AddItemByID(ThisLoc.ID);
+                        Sc.AddItemByID(ThisItem.ID);
                     }
                 }
             }
             else
             {
-                foreach (clsItem ThisLoc in cProject.Items)
+                foreach (clsItem ThisItem in cProject.Items)
                 {
-                    if (selectedObjs.Contains((nuint)ThisLoc.ID))
+                    if (selectedObjs.Contains((nuint)ThisItem.ID))
                     {
-                        System.Console.WriteLine("Removing item ID " + ThisLoc.ID.ToString());
-                        ch.RemoveItemByID(ThisLoc.ID);
+                        System.Console.WriteLine("Removing item ID " + ThisItem.ID.ToString());
+                        Sc.RemoveItemByID(ThisItem.ID);
                     }
                 }
             }
@@ -183,7 +180,7 @@ namespace yWriterMac
             tableView.EndUpdates();
 
             // Notified even when nothing in the set matched.
-            cProject.NotifyChanged(eRecord.eScene, ch.ID);
+            cProject.NotifyChanged(eRecord.eScene, Sc.ID);
 
             return true;
         }

@@ -32,27 +32,24 @@ namespace yWriterMac
 
         public LocationListDataSource(clsProject ProjectClass, clsScene Sc)
         {
-            LocationDropType = typeof(clsLocation).FullName;
-            StringType = typeof(string).FullName;
-            ParentScID = -1;
             ParentScID = Sc.ID;
 
             Locations = new clsCollection<clsLocation>();
 
             cProject = ProjectClass;
-            clsLocation Ch;
+            clsLocation Loc;
             // Builds the scene's list from its location IDs, 1-based, keyed by ID.
             for (int i = 1; i <= Sc.LocIDs.Count(); i++)
             {
-                int ChID = Sc.LocIDs.get_ByIndex(i);
-                Ch = cProject.Locations.get_ByID(ChID);
-                Locations.Add(Ch, Ch.ID.ToString());
+                int LocID = Sc.LocIDs.get_ByIndex(i);
+                Loc = cProject.Locations.get_ByID(LocID);
+                Locations.Add(Loc, Loc.ID.ToString());
             }
         }
 
         public override nint GetRowCount(NSTableView tableView)
         {
-            return (int)Locations.Count();
+            return Locations.Count();
         }
 
         public override bool WriteRows(NSTableView tableView, NSIndexSet rowIndexes, NSPasteboard pboard)
@@ -121,10 +118,10 @@ namespace yWriterMac
             // drop is refused.
             if (ParentScID == -1)
             {
-                NSData tmpData = info.DraggingPasteboard.GetDataForType(StringType);
-                if (tmpData != null)
+                NSData sourceIdData = info.DraggingPasteboard.GetDataForType(StringType);
+                if (sourceIdData != null)
                 {
-                    intScID = Convert.ToInt32(tmpData.ToString());
+                    intScID = Convert.ToInt32(sourceIdData.ToString());
                 }
                 else
                 {
@@ -154,7 +151,7 @@ namespace yWriterMac
                 }
             }
 
-            clsScene ch = cProject.Scenes.get_ByID(intScID);
+            clsScene Sc = cProject.Scenes.get_ByID(intScID);
 
             tableView.BeginUpdates();
             if (checkParentScene)
@@ -165,7 +162,7 @@ namespace yWriterMac
                     // ID.
                     if (selectedObjs.Contains((nuint)ThisLoc.ID))
                     {
-                        ch.AddLocationByID(ThisLoc.ID);
+                        Sc.AddLocationByID(ThisLoc.ID);
                     }
                 }
             }
@@ -176,7 +173,7 @@ namespace yWriterMac
                     if (selectedObjs.Contains((nuint)ThisLoc.ID))
                     {
                         System.Console.WriteLine("Removing Location ID " + ThisLoc.ID.ToString());
-                        ch.RemoveLocationByID(ThisLoc.ID);
+                        Sc.RemoveLocationByID(ThisLoc.ID);
                     }
                 }
             }
@@ -185,7 +182,7 @@ namespace yWriterMac
             tableView.EndUpdates();
 
             // Always notifies the scene's relationships, even if no location changed.
-            cProject.NotifyChanged(eRecord.eScene, ch.ID);
+            cProject.NotifyChanged(eRecord.eScene, Sc.ID);
 
             return true;
         }

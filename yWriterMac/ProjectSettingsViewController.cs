@@ -149,8 +149,8 @@ namespace yWriterMac
 		void optYWVersion_Clicked(Object sender, EventArgs e)
 		{
 			// make sender an NSButton and we can find its tag.
-			NSButton Stupid = (NSButton) sender;
-			SetVersion((int)Stupid.Tag);
+			NSButton VersionButton = (NSButton) sender;
+			SetVersion((int)VersionButton.Tag);
 		}
 
 		#region DataToForm
@@ -247,8 +247,6 @@ namespace yWriterMac
 		#region FormToData
 		bool FormToData()
 		{
-			bool off = false;
-
 			cProject.DescText = txtProjectDesc.StringValue;
 			cProject.Title = txtTitle.StringValue;
 			cProject.AuthorName = txtAuthorName.StringValue;
@@ -313,7 +311,7 @@ namespace yWriterMac
 				cProject.QuickSave();
 			}
 
-			return off;
+			return false;
 		}
 
 		#endregion
