@@ -189,8 +189,8 @@ Public Class clsWordLogs
     ''' 03:59 and 04:00 on the 10th all count as the 9th, while 04:00:01 stays on the 10th.
     ''' </summary>
     Private Function WorkingLate(dDate As Date, tTime As TimeSpan) As Date
-        Dim pm4 As New TimeSpan(4, 0, 0)
-        If tTime <= pm4 Then
+        Dim am4 As New TimeSpan(4, 0, 0)
+        If tTime <= am4 Then
             dDate = dDate.Date.AddDays(-1)
         End If
         Return dDate

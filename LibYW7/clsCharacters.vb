@@ -96,14 +96,14 @@ Public Class clsCharacters
     ''' appended stays in SBP.
     ''' </summary>
     Public Function WriteXML(ByRef SBP As System.Text.StringBuilder) As Boolean
-        Dim ThisChapter As clsCharacter
+        Dim ThisChar As clsCharacter
 
         Try
             WriteXML = True
 
             SBP.AppendLine(vbTab & "<CHARACTERS>")
-            For Each ThisChapter In MyBase.colObjects
-                SBP.AppendLine(ThisChapter.DataAsXML)
+            For Each ThisChar In MyBase.colObjects
+                SBP.AppendLine(ThisChar.DataAsXML)
             Next
             SBP.AppendLine(vbTab & "</CHARACTERS>")
         Catch ex As Exception
