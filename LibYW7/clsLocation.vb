@@ -74,11 +74,11 @@ Public Class clsLocations
    Public Event DidSomething(DidWhat As eDidWhat, ToWhat As eRecord, ID As Integer)
 
    Public Function LocationByID(ByVal ID As Integer) As clsLocation
-      LocationByID = CType(MyBase.ByID(ID), clsLocation)
+      LocationByID = MyBase.ByID(ID)
    End Function
 
    Public Function LocationByIndex(ByVal Index As Integer) As clsLocation
-      LocationByIndex = CType(MyBase.ByIndex(Index), clsLocation)
+      LocationByIndex = MyBase.ByIndex(Index)
    End Function
 
    ''' <summary>
@@ -192,7 +192,7 @@ Public Class clsLocations
                ' project.
                If Not AddLocation(cLoc) Then
                   cLog.AddAction("Unable to add location " & cLoc.Title & " to project.")
-                  uPDATEFromXML = False
+                  UpdateFromXML = False
                   GoTo Exitit
                Else
                   If TriggerSaveEvent Then cLoc.TriggerSaveEvent()
@@ -221,8 +221,8 @@ Exitit:
          Do
             booSorted = True
             For Count = 1 To Me.Count - 1
-               cLoc1 = CType(Me.ByIndex(Count), clsLocation)
-               cLoc2 = CType(Me.ByIndex(Count + 1), clsLocation)
+               cLoc1 = Me.ByIndex(Count)
+               cLoc2 = Me.ByIndex(Count + 1)
                If cLoc2.Title < cLoc1.Title Then
                   booSorted = False
                   'It was out of order
@@ -260,8 +260,8 @@ Exitit:
       Do
          booSorted = True
          For Count = 1 To Me.Count - 1
-            cLoc1 = CType(Me.ByIndex(Count), clsLocation)
-            cLoc2 = CType(Me.ByIndex(Count + 1), clsLocation)
+            cLoc1 = Me.ByIndex(Count)
+            cLoc2 = Me.ByIndex(Count + 1)
             If cLoc2.SortOrder < cLoc1.SortOrder Then
                booSorted = False
                'It was out of order

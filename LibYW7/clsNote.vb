@@ -186,8 +186,8 @@ Exitit:
       Do
          booSorted = True
          For Count = 1 To Me.Count - 1
-            cNote1 = CType(Me.ByIndex(Count), clsNote)
-            cNote2 = CType(Me.ByIndex(Count + 1), clsNote)
+            cNote1 = Me.ByIndex(Count)
+            cNote2 = Me.ByIndex(Count + 1)
             If cNote2.SortOrder < cNote1.SortOrder Then
                booSorted = False
                'It was out of order
