@@ -210,7 +210,7 @@ Exitit:
 
    Public Function AlphaSort() As Boolean
       Dim booSorted As Boolean
-      Dim Count As Integer
+      Dim I As Integer
       Dim cLoc1, cLoc2 As clsLocation
 
       AlphaSort = False
@@ -220,14 +220,14 @@ Exitit:
          ' swap. An empty or single-item list finishes after one pass.
          Do
             booSorted = True
-            For Count = 1 To Me.Count - 1
-               cLoc1 = Me.ByIndex(Count)
-               cLoc2 = Me.ByIndex(Count + 1)
+            For I = 1 To Me.Count - 1
+               cLoc1 = Me.ByIndex(I)
+               cLoc2 = Me.ByIndex(I + 1)
                If cLoc2.Title < cLoc1.Title Then
                   booSorted = False
                   'It was out of order
                   Me.RemoveByID(cLoc2.ID)
-                  If Not Me.Inserted(cLoc2, Count) Then 'It was out of order
+                  If Not Me.Inserted(cLoc2, I) Then 'It was out of order
                      MyBase.Added(cLoc2)
                      cLog.AddAction("Error while sorting Locs - could not put " & cLoc2.Title & " back.")
                      GoTo Exitit
@@ -237,10 +237,10 @@ Exitit:
 
          Loop Until booSorted
          ' Renumbers SortOrder 1..n to match the new positions, so Resort later keeps this order.
-         Count = 0
+         I = 0
          For Each cLoc2 In Me.colObjects
-            Count += 1
-            cLoc2.SortOrder = Count
+            I += 1
+            cLoc2.SortOrder = I
          Next
          AlphaSort = True
       Catch ex As Exception
@@ -254,19 +254,19 @@ Exitit:
    ''' </summary>
    Public Sub Resort()
       Dim booSorted As Boolean
-      Dim Count As Integer
+      Dim I As Integer
       Dim cLoc1, cLoc2 As clsLocation
 
       Do
          booSorted = True
-         For Count = 1 To Me.Count - 1
-            cLoc1 = Me.ByIndex(Count)
-            cLoc2 = Me.ByIndex(Count + 1)
+         For I = 1 To Me.Count - 1
+            cLoc1 = Me.ByIndex(I)
+            cLoc2 = Me.ByIndex(I + 1)
             If cLoc2.SortOrder < cLoc1.SortOrder Then
                booSorted = False
                'It was out of order
                Me.RemoveByID(cLoc2.ID)
-               If Not Me.Inserted(cLoc2, Count) Then 'It was out of order
+               If Not Me.Inserted(cLoc2, I) Then 'It was out of order
                   MyBase.Added(cLoc2)
                   cLog.AddAction("Error while sorting Locations - could not put " & cLoc2.Title & " back.")
                   GoTo Exitit
@@ -274,10 +274,10 @@ Exitit:
             End If
          Next
       Loop Until booSorted
-      Count = 0
+      I = 0
       For Each cLoc2 In Me.colObjects
-         Count += 1
-         cLoc2.SortOrder = Count
+         I += 1
+         cLoc2.SortOrder = I
       Next
 Exitit:
    End Sub

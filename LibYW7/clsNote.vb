@@ -180,19 +180,19 @@ Exitit:
    ''' </summary>
    Public Sub Resort()
       Dim booSorted As Boolean
-      Dim Count As Integer
+      Dim I As Integer
       Dim cNote1, cNote2 As clsNote
 
       Do
          booSorted = True
-         For Count = 1 To Me.Count - 1
-            cNote1 = Me.ByIndex(Count)
-            cNote2 = Me.ByIndex(Count + 1)
+         For I = 1 To Me.Count - 1
+            cNote1 = Me.ByIndex(I)
+            cNote2 = Me.ByIndex(I + 1)
             If cNote2.SortOrder < cNote1.SortOrder Then
                booSorted = False
                'It was out of order
                Me.RemoveByID(cNote2.ID)
-               If Not Me.Inserted(cNote2, Count) Then 'It was out of order
+               If Not Me.Inserted(cNote2, I) Then 'It was out of order
                   Me.AddNote(cNote2)
                   cLog.AddAction("Error while sorting Notes - could not put " & cNote2.Title & " back.")
                   Exit Sub
