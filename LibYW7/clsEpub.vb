@@ -24,14 +24,14 @@ Public Class clsEpub
     ''' Moves each .ybebk file from the project folder into EBKFolder, keeping its name.
     ''' </summary>
     Public Shared Sub MoveEBKFiles(cProject As clsProject)
-        Dim FlsEBD As New LibLorbeto.clsCollection(Of String)
-        Dim EBDfl As String
+        Dim colEBKFiles As New LibLorbeto.clsCollection(Of String)
+        Dim EBKFile As String
         ' Entries are combined with ProjectPath below, so they are used as names relative to that
         ' folder.
-        cFile.FillFiles(cProject.ProjectPath, "*.ybebk", FlsEBD)
-        If FlsEBD.Count > 0 Then
-            For Each EBDfl In FlsEBD
-                cFile.MoveFile(IO.Path.Combine(cProject.ProjectPath, EBDfl), IO.Path.Combine(cProject.EBKFolder, EBDfl))
+        cFile.FillFiles(cProject.ProjectPath, "*.ybebk", colEBKFiles)
+        If colEBKFiles.Count > 0 Then
+            For Each EBKFile In colEBKFiles
+                cFile.MoveFile(IO.Path.Combine(cProject.ProjectPath, EBKFile), IO.Path.Combine(cProject.EBKFolder, EBKFile))
             Next
         End If
     End Sub
