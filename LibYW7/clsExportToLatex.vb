@@ -44,7 +44,7 @@ Public Class clsExportToLaTeX
             Dim outLaTeX As New StringBuilder
             Dim colSel As New clsCollection(Of Integer)
             Dim UsePreset As Boolean = False
-            Dim Suppress As Boolean = cProject.LatexSingleQuotes
+            Dim SingleQuotes As Boolean = cProject.LatexSingleQuotes
             cSettings.sGet("EditorFontName", "Segoe UI")
             cSettings.sGet("EditorFontSize", CSng(10))
 
@@ -83,23 +83,23 @@ Public Class clsExportToLaTeX
             outLaTeX.AppendLine("\begin{document}")
             outLaTeX.AppendLine("\frontmatter")
 
-            Dim NoMainMatter As Boolean
+            Dim InMainMatter As Boolean
             Dim SuppressChTitles As Boolean = cProject.LatexSuppressChapterTitles
             Dim AdHeading As Boolean
             Dim LastSceneUsed As Boolean = False
             Dim SeparatorSceneAddedOK As Boolean = False
 
 
-            ' NoMainMatter becomes True once \mainmatter has been written. From then on it enables
+            ' InMainMatter becomes True once \mainmatter has been written. From then on it enables
             ' chapter headings and scene separators.
             For Each c As clsChapter In cProject.Chapters
                 If colSel.Contains(c.ID) Then
                     ' With no end-of-frontmatter chapter set, or an ID that no chapter uses, main
                     ' matter starts before the first picked chapter.
-                    If NoMainMatter = False And (cProject.EndFrontmatterChID = 0 Or Not cProject.Chapters.IDUsed(cProject.EndFrontmatterChID)) Then
+                    If InMainMatter = False And (cProject.EndFrontmatterChID = 0 Or Not cProject.Chapters.IDUsed(cProject.EndFrontmatterChID)) Then
                         outLaTeX.AppendLine("\mainmatter")
                         outLaTeX.AppendLine("\pagestyle{plain}")
-                        NoMainMatter = True
+                        InMainMatter = True
                     End If
                     ' A title starting with "@", or the per-chapter flag, gives an empty
                     ' \chapter{} when the title contains "Chapter" (case-sensitive). Otherwise it
@@ -114,7 +114,7 @@ Public Class clsExportToLaTeX
                         If IsEmptyChapter(cProject, c) = False Then
                             ' Only normal chapters get a heading, and only after main matter has
                             ' started.
-                            If NoMainMatter = True And c.Type = ChapterTypes.ChapterNormal Then
+                            If InMainMatter = True And c.Type = ChapterTypes.ChapterNormal Then
                                 If AdHeading = False Then
                                     If SuppressChTitles = True Then
                                         outLaTeX.AppendLine("\chapter{}")
@@ -141,7 +141,7 @@ Public Class clsExportToLaTeX
                                     ' matter, and never when the scene appends to the previous
                                     ' one. Once due, it stays due until a scene that appends or
                                     ' the next chapter resets it.
-                                    If NoMainMatter = True Then
+                                    If InMainMatter = True Then
                                         If LastSceneUsed = True Then
                                             If s.AppendToPrevious = False Then
                                                 SeparatorSceneAddedOK = True
@@ -164,7 +164,7 @@ Public Class clsExportToLaTeX
                                             LastSceneUsed = True
                                             ' Before main matter, each written scene starts a new
                                             ' page instead of getting a separator.
-                                            If NoMainMatter = False Then
+                                            If InMainMatter = False Then
                                                 outLaTeX.AppendLine("\newpage")
                                             Else
                                                 If SeparatorSceneAddedOK = True Then
@@ -182,7 +182,7 @@ Public Class clsExportToLaTeX
                                         Else
 
                                             LastSceneUsed = True
-                                            If NoMainMatter = False Then
+                                            If InMainMatter = False Then
                                                 outLaTeX.AppendLine("\newpage")
                                             Else
                                                 If SeparatorSceneAddedOK = True Then
@@ -224,7 +224,7 @@ Public Class clsExportToLaTeX
                                                                            CompatStd.Chr(96) & CompatStd.Chr(96))
                                                         ' With LatexSingleQuotes set, the pairs shrink to
                                                         ' single ` and ' marks.
-                                                        If Suppress Then
+                                                        If SingleQuotes Then
                                                             L = CompatStd.Replace(L, CompatStd.Chr(96) & CompatStd.Chr(96), CompatStd.Chr(96))
                                                             L = CompatStd.Replace(L, CompatStd.Chr(39) & CompatStd.Chr(39), CompatStd.Chr(39))
                                                         End If
@@ -252,7 +252,7 @@ Public Class clsExportToLaTeX
                 If c.ID = cProject.EndFrontmatterChID Then
                     outLaTeX.AppendLine("\mainmatter")
                     outLaTeX.AppendLine("\pagestyle{plain}")
-                    NoMainMatter = True
+                    InMainMatter = True
                 End If
 
             Next
@@ -473,26 +473,26 @@ Public Class clsExportToLaTeX
 
                 Dim intOpenTags As Integer
                 Dim intCloseTags As Integer
-                Dim width As Integer
-                Dim strOpenTag As Boolean
+                Dim MissingCloses As Integer
+                Dim ReopenTag As Boolean
 
                 Dim Lines() As String = CompatStd.Split(strMarkup, vbCrLf)
                 For iLine As Integer = 0 To Lines.Length - 1
                     Dim l As String = Lines(iLine)
-                    If strOpenTag = True Then
+                    If ReopenTag = True Then
                         l = OpenTag & l
                     End If
 
                     intOpenTags = cText.CountStringInString(l, OpenTag, CompatStd.CompareMethod.Text)
                     intCloseTags = cText.CountStringInString(l, CloseTag, CompatStd.CompareMethod.Text)
                     If intOpenTags > intCloseTags Then
-                        width = intOpenTags - intCloseTags
-                        For i As Integer = 1 To width
+                        MissingCloses = intOpenTags - intCloseTags
+                        For i As Integer = 1 To MissingCloses
                             l &= CloseTag
                         Next
-                        strOpenTag = True
+                        ReopenTag = True
                     Else
-                        strOpenTag = False
+                        ReopenTag = False
                     End If
                     Lines(iLine) = l
                 Next
@@ -517,18 +517,18 @@ Public Class clsExportToLaTeX
         Try
 
             Dim TexNumber As Integer = 0
-            Dim TexStart1 As Integer = CompatStd.InStr(Markup, TexInlineStart, CompatStd.CompareMethod.Text)
+            Dim TexStart As Integer = CompatStd.InStr(Markup, TexInlineStart, CompatStd.CompareMethod.Text)
             Dim TexEnd As Integer
             Dim curTex As String
 
-            Do Until TexStart1 <= 0
+            Do Until TexStart <= 0
                 TexEnd = CompatStd.InStr(Markup, TexInlineEnd, CompatStd.CompareMethod.Text)
                 If TexEnd <= 0 Then Exit Do
 
                 ' The extra length works only because the end tag is one character longer than the
                 ' start tag. For example, "a<TEXx/TEX>" gives start 2, end 7 and length 10, which
                 ' is "<TEXx/TEX>".
-                curTex = CompatStd.Mid(Markup, TexStart1, TexEnd - TexStart1 + CompatStd.Len(TexInlineStart) + 1)
+                curTex = CompatStd.Mid(Markup, TexStart, TexEnd - TexStart + CompatStd.Len(TexInlineStart) + 1)
                 If curTex.Length > 0 Then
 
                     Dim strTemp As String = curTex
@@ -544,7 +544,7 @@ Public Class clsExportToLaTeX
                     ' is case-sensitive and changes every identical copy.
                     Markup = Markup.Replace(curTex, "<t!" & TexNumber & "!>")
                 End If
-                TexStart1 = CompatStd.InStr(Markup, TexInlineStart, CompatStd.CompareMethod.Text)
+                TexStart = CompatStd.InStr(Markup, TexInlineStart, CompatStd.CompareMethod.Text)
             Loop
 
         Catch ex As Exception
