@@ -556,12 +556,10 @@ Public Class clsExportToLaTeX
 
     Private Sub RestoreInlineTex(ByRef Markup As String)
         Try
-            Dim strTemp As String
 
             ' Placeholder numbers are 1-based and match the order of colTex.
             For i As Integer = 1 To colTex.Count
-                strTemp = colTex.Item(i)
-                Markup = CompatStd.Replace(Markup, "<t!" & i & "!>", strTemp)
+                Markup = CompatStd.Replace(Markup, "<t!" & i & "!>", colTex.Item(i))
             Next
 
         Catch ex As Exception

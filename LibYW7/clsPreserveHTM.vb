@@ -148,12 +148,10 @@ Public Class clsPreserveHTM
     End Function
 
     Public Function RestoreHTML(ByVal Markup As String) As String
-        Dim Preserve As String
         ' Counter and colHtml grow together, so placeholder n matches item n. The closing "!PSV]]"
         ' keeps 1 from matching inside 10.
         For I = 1 To colHtml.Count
-            Preserve = colHtml(I)
-            Markup = Replace(Markup, PreserveTagOpen & I & PreserveTagClose, Preserve)
+            Markup = Replace(Markup, PreserveTagOpen & I & PreserveTagClose, colHtml(I))
         Next
         Return Markup
     End Function
