@@ -94,7 +94,7 @@ Public Class clsImportWorkInProgress
 
                     Dim lngChapterID As Integer = cCpt.ID
 
-                    Dim straScenes() As String = Split(straChapters(intChapterIndex), "* * *", False)   ' was strContent
+                    Dim straScenes() As String = Split(straChapters(intChapterIndex), "* * *", False)
                     Dim x As Integer
                     ' Scenes are visited last to first, but x still holds each scene's own
                     ' position, which Cleanup and the "Scene n" titles use.
