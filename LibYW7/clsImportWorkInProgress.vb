@@ -55,7 +55,7 @@ Public Class clsImportWorkInProgress
                 Dim straChapters() As String = cText.Split(strMarkup, ChapterHeading, True)
 
                 ' At least two pieces are needed, which means at least one heading was found.
-                If straChapters.Count <= 1 AndAlso straChapters.Count <= 1 Then
+                If straChapters.Count <= 1 Then
                     Throw New Exception("I can't see any chapter headings in your file." & vbCrLf & HelpText)
                 End If
 
