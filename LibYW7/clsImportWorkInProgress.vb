@@ -61,9 +61,9 @@ Public Class clsImportWorkInProgress
 
                 ' This character is added before any scene, and every imported scene below sets
                 ' its viewpoint to ID 1.
-                Dim cCh As New clsCharacter
-                cCh.Title = "Unnamed"
-                Call cProject.AddChar(cCh)
+                Dim cCharacter As New clsCharacter
+                cCharacter.Title = "Unnamed"
+                Call cProject.AddChar(cCharacter)
 
                 For intChapterIndex = 0 To straChapters.Length - 1
                     Dim cCpt As New clsChapter

@@ -32,9 +32,9 @@ Public Module modImportOutlineToScenes
                 ' Blank lines are skipped below, so an empty file yields no chapters or scenes,
                 ' yet the project is still saved.
                 Dim strLines() As String = Split(s, vbCrLf, False)
-                Dim cCh As New clsCharacter
-                cCh.Title = "Unnamed"
-                cProject.AddChar(cCh)
+                Dim cCharacter As New clsCharacter
+                cCharacter.Title = "Unnamed"
+                cProject.AddChar(cCharacter)
 
                 Dim x As Integer
                 For x = 0 To strLines.Length - 1
@@ -57,11 +57,11 @@ Public Module modImportOutlineToScenes
                         ' therefore give chapters 1 to 3, holding 3, 3 and 1 scenes.
                         If intSceneCount Mod 3 = 0 Then
                             intChapterIndex += 1
-                            Dim cCh2 As New clsChapter
-                            cCh2.Title = "Chapter " & intChapterIndex
-                            cCh2.DescText = ""
-                            cProject.AddChapter(cCh2)
-                            lngChapterID = cCh2.ID
+                            Dim cChapter As New clsChapter
+                            cChapter.Title = "Chapter " & intChapterIndex
+                            cChapter.DescText = ""
+                            cProject.AddChapter(cChapter)
+                            lngChapterID = cChapter.ID
                         End If
 
                         Dim cSc As New clsScene
