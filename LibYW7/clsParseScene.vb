@@ -18,8 +18,8 @@ Public Class clsParseScene
                                        FinalExportType As eFinalExportType) As String
     Try
       Dim sMarkup As String = Scene.Markup
-      Dim sTemp As String = ""
-      Dim sTemp2 As String = ""
+      Dim sIncludeText As String = ""
+      Dim sIncludeTag As String = ""
       Dim iIndexOpen As Integer = 0
       Dim iIndexClose As Integer = 0
 
@@ -29,9 +29,9 @@ Public Class clsParseScene
       Do Until iIndexOpen = 0
         iIndexClose = Instr(iIndexOpen, sMarkup, "]", CompareMethod.Text)
         If iIndexClose > 0 Then
-          sTemp2 = Mid(sMarkup, iIndexOpen, iIndexClose - iIndexOpen + 1)
-          sTemp = HandleIncludeFile(cProject.ProjectPath, sTemp2)
-          sMarkup = Replace(sMarkup, sTemp2, sTemp)
+          sIncludeTag = Mid(sMarkup, iIndexOpen, iIndexClose - iIndexOpen + 1)
+          sIncludeText = HandleIncludeFile(cProject.ProjectPath, sIncludeTag)
+          sMarkup = Replace(sMarkup, sIncludeTag, sIncludeText)
           iIndexOpen = Instr(sMarkup, "[include=", CompareMethod.Text)
         Else
           iIndexOpen = 0
@@ -85,20 +85,20 @@ Public Class clsParseScene
     Dim cRTF As New LibLorbeto.clsRTF
     Dim sVal As String = ""
     Dim sVar As String = ""
-    Dim cBwide As New clsCollection(Of clsVar)
+    Dim colAllVars As New clsCollection(Of clsVar)
 
     Try
       ' Global variables come before project ones. For a shared title the global value is
       ' substituted first, so the project value finds nothing left to replace.
       For Each i As clsVar In cVarsGlobal
-        cBwide.Add(i)
+        colAllVars.Add(i)
       Next
 
       For Each i As clsVar In cProject.cVars
-        cBwide.Add(i)
+        colAllVars.Add(i)
       Next
 
-      For Each cVar As clsVar In cBwide
+      For Each cVar As clsVar In colAllVars
         'ignore common vars for epub and mobi export
         If Not (cVar.Title.ToLower.StartsWith("epub_") Or cVar.Title.ToLower.StartsWith("mobi_")) Then
 
