@@ -142,7 +142,7 @@ Public Class clsParseScene
     Dim sBetween2 As String = ""
     Dim bSub As Boolean = False
     Dim bYW7 As Boolean = False
-    Dim sScID As String = ""
+    Dim sLookupID As String = ""
     Dim bSceneLookup As Boolean
     Dim bChapterLookup As Boolean
 
@@ -166,14 +166,14 @@ Public Class clsParseScene
       ElseIf Markup.IndexOf("SCID=", IgnoreCase) >= 0 Then
         sTags = Split(Markup, ",")
         Markup = sTags(0)
-        sScID = sTags(1)
-        sScID = Replace(sScID, "SCID=", "", ,, CompareMethod.Text)
+        sLookupID = sTags(1)
+        sLookupID = Replace(sLookupID, "SCID=", "", ,, CompareMethod.Text)
         bSceneLookup = True
       ElseIf Markup.IndexOf("CHID=", IgnoreCase) >= 0 Then
         sTags = Split(Markup, ",")
         Markup = sTags(0)
-        sScID = sTags(1)
-        sScID = Replace(sScID, "CHID=", "", ,, CompareMethod.Text)
+        sLookupID = sTags(1)
+        sLookupID = Replace(sLookupID, "CHID=", "", ,, CompareMethod.Text)
         bChapterLookup = True
       End If
 
@@ -226,10 +226,10 @@ Public Class clsParseScene
           cIncludeProject.ExtractEntireProjectFromXML(cFile.PathOnly(sFilename), Filecontent)
           If bSceneLookup Then
             ' The scene ID must be numeric, otherwise CInt throws.
-            Filecontent = cIncludeProject.SceneByID(CInt(sScID)).Markup
+            Filecontent = cIncludeProject.SceneByID(CInt(sLookupID)).Markup
           ElseIf bChapterLookup Then
             ' The chapter's scenes in their order, one line apart.
-            Dim cChapter As clsChapter = cIncludeProject.ChapterByID(CInt(sScID))
+            Dim cChapter As clsChapter = cIncludeProject.ChapterByID(CInt(sLookupID))
             Filecontent = ""
             For nSc As Integer = 1 To cChapter.SceneCount
               If nSc > 1 Then Filecontent &= vbCrLf
