@@ -16,8 +16,8 @@ Public Class clsPrintChapterNotes
             cLog.Add("Report filename not specified in " & System.Reflection.MethodBase.GetCurrentMethod.Name)
             Throw New Exception("Report filename not specified in " & System.Reflection.MethodBase.GetCurrentMethod.Name)
         End If
-        Dim strItem As String
-        strItem = cOpts.ReportFile
+        Dim ReportFilename As String
+        ReportFilename = cOpts.ReportFile
         Dim colChapters As clsCollection(Of Integer)
         colChapters = cOpts.colPickedChIDs
         Dim buf As String
@@ -30,9 +30,9 @@ Public Class clsPrintChapterNotes
             End If
             BusyMouse()
             Dim rep As New clsReport("Chapter Notes from " & cProject.Title)
-            ' Unused becomes True once any chapter is written. With an empty picked list it stays
+            ' PrintedAny becomes True once any chapter is written. With an empty picked list it stays
             ' False, and the exception below is thrown instead of creating a file.
-            Dim Unused As Boolean
+            Dim PrintedAny As Boolean
             rep.AddTitle()
             rep.AddBR(2)
             rep.OpenTable("cellpadding=5")
@@ -49,14 +49,14 @@ Public Class clsPrintChapterNotes
                 rep.AddBR()
                 rep.AddText(buf, True)
                 rep.AddBR(2)
-                Unused = True
+                PrintedAny = True
             Next
             rep.CloseCell()
             rep.CloseRow()
             rep.CloseTable()
             rep.AddFooter(App.Title)
-            If Unused Then
-                rep.CreateAndShow(strItem)
+            If PrintedAny Then
+                rep.CreateAndShow(ReportFilename)
                 RaiseEvent PrintProgress("Printing Complete")
             Else
                 Throw New Exception("There are no chapter notes to print")
