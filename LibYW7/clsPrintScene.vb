@@ -104,7 +104,7 @@ Public Class clsPrintScene
     ''' </summary>
     Private Sub LocalPrintScene(cProject As clsProject, ScID As Integer, ByRef Report As clsReport)
         Dim cSc As clsScene
-        Dim ChID As Integer
+        Dim i As Integer
         Dim cCharacter As clsCharacter
         Dim cCh As clsChapter
 
@@ -139,11 +139,11 @@ Public Class clsPrintScene
             ' with commas, so three characters give "B, C".
             If cSc.CharCount > 1 Then
                 Report.AddText(".  Also Present: ", True)
-                For ChID = 2 To cSc.CharCount
-                    cCharacter = cProject.CharByID(cSc.CharID(ChID))
+                For i = 2 To cSc.CharCount
+                    cCharacter = cProject.CharByID(cSc.CharID(i))
                     Report.AddText(cCharacter.Title, True)
 
-                    If ChID < cSc.CharCount Then
+                    If i < cSc.CharCount Then
                         Report.AddText(", ", True)
                     End If
                 Next
@@ -155,12 +155,11 @@ Public Class clsPrintScene
             If cSc.LocationCount > 0 Then
                 Report.AddText("Location(s): ", True)
 
-                ' ChID is only a 1-based loop index here. The comma goes between entries, never
-                ' after the last.
-                For ChID = 1 To cSc.LocationCount
-                    Report.AddText(cProject.LocationByID(cSc.LocationID(ChID)).Title, True)
+                ' The comma goes between entries, never after the last.
+                For i = 1 To cSc.LocationCount
+                    Report.AddText(cProject.LocationByID(cSc.LocationID(i)).Title, True)
 
-                    If ChID < cSc.LocationCount Then
+                    If i < cSc.LocationCount Then
                         Report.AddText(", ", True)
                     End If
                 Next
@@ -171,10 +170,10 @@ Public Class clsPrintScene
             If cSc.ItemCount > 0 Then
                 Report.AddText("Item(s): ", True)
 
-                For ChID = 1 To cSc.ItemCount
-                    Report.AddText(cProject.ItemByID(cSc.ItemID(ChID)).Title, True)
+                For i = 1 To cSc.ItemCount
+                    Report.AddText(cProject.ItemByID(cSc.ItemID(i)).Title, True)
 
-                    If ChID < cSc.ItemCount Then
+                    If i < cSc.ItemCount Then
                         Report.AddText(", ", True)
                     End If
                 Next
@@ -184,10 +183,10 @@ Public Class clsPrintScene
 
             ' The four custom fields are printed with the project's titles and the scene's values
             ' for indexes 1 to 4, joined by commas.
-            For ChID = 1 To 4
-                Report.AddText(cProject.FieldTitle(ChID) & ": " & cSc(ChID).ToString, True)
+            For i = 1 To 4
+                Report.AddText(cProject.FieldTitle(i) & ": " & cSc(i).ToString, True)
 
-                If ChID < 4 Then
+                If i < 4 Then
                     Report.AddText(", ", True)
                 End If
             Next
