@@ -183,10 +183,10 @@ Public Class clsPrintScene
 
             ' The four custom fields are printed with the project's titles and the scene's values
             ' for indexes 1 to 4, joined by commas.
-            For i = 1 To 4
+            For i = 1 To YW7Const.MAX_FIELD_COUNT
                 Report.AddText(cProject.FieldTitle(i) & ": " & cSc(i).ToString, True)
 
-                If i < 4 Then
+                If i < YW7Const.MAX_FIELD_COUNT Then
                     Report.AddText(", ", True)
                 End If
             Next
