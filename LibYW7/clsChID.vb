@@ -139,7 +139,7 @@ Public Class clsExports
     Public Function IDByTitle(Title As String, CaseSensitive As Boolean) As Integer
         Dim Item As clsExport
 
-        IDByTitle = -1
+        IDByTitle = YW7Const.NOT_FOUND
 
         For Each Item In Me.colObjects
             If (Item.Title = Title) Or (Not CaseSensitive And (Item.Title.ToLower = Title.ToLower)) Then
