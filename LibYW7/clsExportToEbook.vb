@@ -168,8 +168,8 @@ Public Class clsExportToEbook
             End Try
 
             '   Not used here
-            Dim strFontName As String = cSettings.sGet("EditorFontName", "Segoe UI")
-            Dim sngFontSize As Single = cSettings.sGet("EditorFontSize", 10.0F)
+            Dim strFontName As String = cSettings.sGet("EditorFontName", DEFAULT_EDITOR_FONT)
+            Dim sngFontSize As Single = cSettings.sGet("EditorFontSize", DEFAULT_EDITOR_FONT_SIZE)
             Dim ChapterBreak = ""
             Dim SceneBreak = "<center>" & cProject.HtmlSceneDivider & "</center>"
 

@@ -19,8 +19,8 @@ Public Class clsExportToHTML
     Public Sub ExportToHTML(cProject As clsProject, cOpt As clsPickOpts)
         Const CHAPTERPADDING As String = "<p align='justify'><i>&nbsp;</i></p>"
 
-        cSettings.sGet("EditorFontName", "Segoe UI")
-        cSettings.sGet("EditorFontSize", 10.0F)
+        cSettings.sGet("EditorFontName", DEFAULT_EDITOR_FONT)
+        cSettings.sGet("EditorFontSize", DEFAULT_EDITOR_FONT_SIZE)
 
         If cProject.ChapterCount = 0 Then Exit Sub
         Dim iSce As Integer, sHtml As String

@@ -45,8 +45,8 @@ Public Class clsExportToLaTeX
             Dim colSel As New clsCollection(Of Integer)
             Dim UsePreset As Boolean = False
             Dim SingleQuotes As Boolean = cProject.LatexSingleQuotes
-            cSettings.sGet("EditorFontName", "Segoe UI")
-            cSettings.sGet("EditorFontSize", CSng(10))
+            cSettings.sGet("EditorFontName", DEFAULT_EDITOR_FONT)
+            cSettings.sGet("EditorFontSize", DEFAULT_EDITOR_FONT_SIZE)
 
             Dim OutFolder As String = cProject.LatexFolder
             cFile.MkMissingDir(OutFolder)

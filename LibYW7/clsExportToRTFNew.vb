@@ -13,8 +13,8 @@ Public Class clsExportToRTFNew
     ''' Font name and size come from the editor settings when the object is created, falling back to
     ''' Segoe UI at 10 points.
     ''' </summary>
-    Dim DefaultFontName As String = Globals.cSettings.sGet("EditorFontName", "Segoe UI")
-    Dim DefaultFontSize As Single = Globals.cSettings.sGet("EditorFontSize", 10.0F)
+    Dim DefaultFontName As String = Globals.cSettings.sGet("EditorFontName", DEFAULT_EDITOR_FONT)
+    Dim DefaultFontSize As Single = Globals.cSettings.sGet("EditorFontSize", DEFAULT_EDITOR_FONT_SIZE)
     Dim SaveUnused As Boolean
     Dim cProject As clsProject
 
