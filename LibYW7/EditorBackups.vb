@@ -108,7 +108,7 @@ Public Module EditorBackups
             If bOK Then
                 P.RaiseProgress("Last Autosave: " & CompatStd.Format(CompatStd.Now, "HH:mm:ss"))
                 Dim Z As New clsZipFile
-                Dim ZipFilename = Path.Combine(strDir, "SequentialSceneBackups.zip")
+                Dim ZipFilename = Path.Combine(strDir, ZIPPED_SCENES_FILENAME)
                 ' Both modes zip into the same archive. The loose file is left on disk if zipping
                 ' fails.
                 If Z.Zip(ZipFilename, strFile, cFile.PathOnly(strFile)) Then

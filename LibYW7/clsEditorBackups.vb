@@ -95,7 +95,7 @@ Public Class clsEditorBackups
         RaiseEvent Progress("Last Autosave: " & Format(Now, "HH:mm:ss"))
         ' The loose .rtf is erased only after it has been added to the zip.
         If cZip.AddFileToZip(Path.Combine(DestinationFolder,
-                               "SequentialSceneBackups.zip"), SceneOnly) = True Then
+                               ZIPPED_SCENES_FILENAME), SceneOnly) = True Then
           cFile.EraseFile(SceneOnly)
         End If
       End If
