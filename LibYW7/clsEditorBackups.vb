@@ -25,7 +25,7 @@ Public Class clsEditorBackups
     Dim bReturn As Boolean
     Dim bAutoSaveOK As Boolean
     Dim DestinationFolder As String = ""
-    Dim SceneOnly As String = ""
+    Dim BackupFile As String = ""
     Dim cAutoBackups As New clsBackupProject
 
     Try
@@ -69,25 +69,25 @@ Public Class clsEditorBackups
         If SequentialBackupTimer >= cSettings.sGet("SequentialFrequency", 5) Or FirstBackup = True Then
           SequentialBackupTimer = 0
           ' Example name: "<project> [ID-12] 14.05.33 <title>.rtf".
-          SceneOnly = Path.Combine(DestinationFolder, cFile.FileOnly(cFile.FileWithoutExt(cProject.FileWithPath)))
-          SceneOnly = SceneOnly & " [ID-" & SceneID
-          SceneOnly = SceneOnly & "] " & CurrentTime & " " & CleanSceneTitle & ".rtf"
+          BackupFile = Path.Combine(DestinationFolder, cFile.FileOnly(cFile.FileWithoutExt(cProject.FileWithPath)))
+          BackupFile = BackupFile & " [ID-" & SceneID
+          BackupFile = BackupFile & "] " & CurrentTime & " " & CleanSceneTitle & ".rtf"
 
-          bAutoSaveOK = cFile.WriteTextFile(SceneOnly, strContent, False)
+          bAutoSaveOK = cFile.WriteTextFile(BackupFile, strContent, False)
           ' If the write fails, it is retried without the title part of the name.
           If bAutoSaveOK = False Then
-            SceneOnly = Replace(SceneOnly, " " & CleanSceneTitle, "")
-            bAutoSaveOK = cFile.WriteTextFile(SceneOnly, strContent, False)
+            BackupFile = Replace(BackupFile, " " & CleanSceneTitle, "")
+            bAutoSaveOK = cFile.WriteTextFile(BackupFile, strContent, False)
           End If
           FirstBackup = False
         End If
       Else
         ' Non-sequential mode reuses "Sc<ID> <title>.rtf", so each save replaces the last one.
-        SceneOnly = Path.Combine(DestinationFolder, FullScid & " " & CleanSceneTitle & ".rtf")
-        bAutoSaveOK = cFile.WriteTextFile(SceneOnly, strContent, False)
+        BackupFile = Path.Combine(DestinationFolder, FullScid & " " & CleanSceneTitle & ".rtf")
+        bAutoSaveOK = cFile.WriteTextFile(BackupFile, strContent, False)
         If bAutoSaveOK = False Then
-          SceneOnly = Replace(SceneOnly, " " & CleanSceneTitle, "")
-          bAutoSaveOK = cFile.WriteTextFile(SceneOnly, strContent, False)
+          BackupFile = Replace(BackupFile, " " & CleanSceneTitle, "")
+          bAutoSaveOK = cFile.WriteTextFile(BackupFile, strContent, False)
         End If
       End If
 
@@ -95,8 +95,8 @@ Public Class clsEditorBackups
         RaiseEvent Progress("Last Autosave: " & Format(Now, "HH:mm:ss"))
         ' The loose .rtf is erased only after it has been added to the zip.
         If cZip.AddFileToZip(Path.Combine(DestinationFolder,
-                               ZIPPED_SCENES_FILENAME), SceneOnly) = True Then
-          cFile.EraseFile(SceneOnly)
+                               ZIPPED_SCENES_FILENAME), BackupFile) = True Then
+          cFile.EraseFile(BackupFile)
         End If
       End If
       If bAutoSaveOK Then strPreviousContent = strContent
