@@ -16,7 +16,7 @@ Public Module modExportToNano
             Dim rgLowerCase As New Regex("[a-z]")
             Dim rgTitleCase As New Regex("[A-Z]")
             Dim ChapterText As String
-            Dim intChapID As Integer
+            Dim intSceneID As Integer
             Dim strFName As String = Path.Combine(cProject.ProjectPath, "Exported Nano Text.txt")
             Dim ExportString As New Text.StringBuilder
 
@@ -24,10 +24,9 @@ Public Module modExportToNano
                 If cOpts.WithUnused = True Or CurChapter.Unused = False Then
                     ChapterText = ""
                     For intScene = 1 To CurChapter.SceneCount
-                        ' Despite its name, intChapID holds a scene ID here.
-                        intChapID = CurChapter.SceneIDByIndex(intScene)
-                        If cOpts.WithUnused = True Or cProject.SceneByID(intChapID).Unused = False Then
-                            ChapterText &= cProject.SceneByID(intChapID).ConvertedToPlainText & vbCrLf
+                        intSceneID = CurChapter.SceneIDByIndex(intScene)
+                        If cOpts.WithUnused = True Or cProject.SceneByID(intSceneID).Unused = False Then
+                            ChapterText &= cProject.SceneByID(intSceneID).ConvertedToPlainText & vbCrLf
                         End If
                     Next
                     ChapterText = rgLowerCase.Replace(ChapterText, "n")
