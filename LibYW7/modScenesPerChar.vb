@@ -49,17 +49,17 @@ Public Module modScenesPerChar
                 [cChar].SceneCount = 0
             Next
             For Each cScene As clsScene In cProject.Scenes
-                Dim blnUnused As Boolean = False
+                Dim blnInUse As Boolean = False
 
-                ' blnUnused is True only when the scene and its chapter are both in use.
+                ' blnInUse is True only when the scene and its chapter are both in use.
                 ' VPSceneCount therefore counts in-use scenes, and VPSceneCountUnused counts the
                 ' rest.
                 If cScene.Unused = False AndAlso cProject.ChapterByID(cScene.BelongsToChID).Unused = False Then
-                    blnUnused = True
+                    blnInUse = True
                 End If
 
                 Dim lngVPCharID As Integer = cScene.ViewPointID
-                If blnUnused Then
+                If blnInUse Then
                     cProject.CharByID(lngVPCharID).VPSceneCount += 1
                 Else
                     cProject.CharByID(lngVPCharID).VPSceneCountUnused += 1
@@ -72,7 +72,7 @@ Public Module modScenesPerChar
                 For intIndex As Integer = 2 To cScene.CharCount
                     lngID = cScene.CharIDByIndex(intIndex)
                     ' Counted only for scenes where both the scene and its chapter are in use.
-                    If blnUnused Then cProject.CharByID(lngID).SceneCount += 1
+                    If blnInUse Then cProject.CharByID(lngID).SceneCount += 1
                 Next
             Next
         Catch ex As Exception
