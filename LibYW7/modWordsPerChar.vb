@@ -18,14 +18,14 @@ Public Module modWordsPerChar
             Dim OutputText As String = ""
             Dim Percent As String
             Dim ProjectWords As Integer = cProject.Wordcount
-            For Each cCh As clsCharacter In cProject.Chars
-                If cCh.WordCount = 0 Then
+            For Each cCharacter As clsCharacter In cProject.Chars
+                If cCharacter.WordCount = 0 Then
                     Percent = "(0.00%)"
                 Else
                     ' The "%" format multiplies by 100, so 1250 of 5000 words gives "(25.00%)".
-                    Percent = Format((cCh.WordCount / ProjectWords), "(0.00%)")
+                    Percent = Format((cCharacter.WordCount / ProjectWords), "(0.00%)")
                 End If
-                OutputText &= cCh.Title & ": " & cCh.WordCount & " " & Percent & vbCrLf
+                OutputText &= cCharacter.Title & ": " & cCharacter.WordCount & " " & Percent & vbCrLf
             Next
             If OutputText = "" Then
                 Return "There are no characters in this project"
@@ -48,15 +48,15 @@ Public Module modWordsPerChar
             For Each [cChar] As clsCharacter In cProject.Chars
                 [cChar].WordCount = 0
             Next
-            Dim cCh As clsCharacter
-            For Each cCr As clsChapter In cProject.Chapters
-                If cCr.Unused = False And cCr.Type = ChapterTypes.ChapterNormal Then
-                    For i = 1 To cCr.SceneCount
+            Dim cVPChar As clsCharacter
+            For Each cChapter As clsChapter In cProject.Chapters
+                If cChapter.Unused = False And cChapter.Type = ChapterTypes.ChapterNormal Then
+                    For i = 1 To cChapter.SceneCount
                         Dim cScene As clsScene
-                        cScene = cProject.SceneByID(cCr.SceneIDByIndex(i))
+                        cScene = cProject.SceneByID(cChapter.SceneIDByIndex(i))
                         If cScene.Unused = False Then
-                            cCh = cProject.CharByID(cScene.ViewPointID)
-                            cCh.WordCount += cScene.Wordcount
+                            cVPChar = cProject.CharByID(cScene.ViewPointID)
+                            cVPChar.WordCount += cScene.Wordcount
                         End If
                     Next
                 End If
