@@ -17,7 +17,7 @@ Public Module modProofing
             Dim Finish As Integer
             Dim Bit As String
             Dim Crumbs() As String
-            Dim SIDb As String
+            Dim strScID As String
             Dim SceneContent As String
             Dim ScID As Integer
             Dim sScene As clsScene
@@ -40,11 +40,11 @@ Public Module modProofing
                 ' Looks like [ScID:###]
                 Crumbs = CompatStd.Split(Bit, ":", False)
                 If Crumbs.Length >= 2 Then
-                    SIDb = Crumbs(1)
-                    SIDb = CompatStd.Replace(SIDb, ":", "")
-                    SIDb = CompatStd.Replace(SIDb, "]", "")
-                    If CompatStd.IsNumeric(SIDb) Then
-                        ScID = CInt(CompatStd.Val(SIDb))
+                    strScID = Crumbs(1)
+                    strScID = CompatStd.Replace(strScID, ":", "")
+                    strScID = CompatStd.Replace(strScID, "]", "")
+                    If CompatStd.IsNumeric(strScID) Then
+                        ScID = CInt(CompatStd.Val(strScID))
                         If P.SceneByID(ScID).ID > 0 Then
                             sScene = P.SceneByID(ScID)
                             Start = Finish
