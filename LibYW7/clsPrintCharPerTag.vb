@@ -23,7 +23,7 @@ Public Class clsPrintCharPerTag
         Dim colTags As clsCollection(Of String) = cOpts.colTags
 
         Dim nCount As Integer, sTag As String
-        Dim cReport As clsReport, cCh As clsCharacter
+        Dim cReport As clsReport, cCharacter As clsCharacter
 
         Try
             BusyMouse()
@@ -40,11 +40,11 @@ Public Class clsPrintCharPerTag
                 cReport.OpenRow("")
                 cReport.AddCell(cReport.Bold(sTag), "align=left")
                 cReport.CloseRow()
-                For Each cCh In cProject.Chars
-                    If cCh.PassesTagFilter(sTag) Then
+                For Each cCharacter In cProject.Chars
+                    If cCharacter.PassesTagFilter(sTag) Then
                         nCount += 1
                         cReport.OpenRow("")
-                        cReport.AddCell(cCh.Title, "")
+                        cReport.AddCell(cCharacter.Title, "")
                         cReport.CloseRow()
                     End If
                 Next
