@@ -22,7 +22,7 @@ Public Class clsPrintSceneList
         Dim ChID As Integer
         Dim FirstTitle As Boolean
         Dim ScenesListed As Boolean
-        Dim ChCount As Integer
+        Dim nScenes As Integer
 
         If cOpts.ReportFile.Length = 0 Then
             cLog.Add("Report filename not specified in " & Reflection.MethodBase.GetCurrentMethod().Name)
@@ -54,11 +54,11 @@ Public Class clsPrintSceneList
                 If cOpts.WithUnused = False And Ch.Unused = True Then Continue For
 
                 FirstTitle = False
-                ChCount = Ch.SceneCount
+                nScenes = Ch.SceneCount
 
                 ' s is the scene's position in the chapter, skipped scenes included, so the
                 ' numbers can have gaps such as 1) then 3).
-                For s = 1 To ChCount
+                For s = 1 To nScenes
                     Sc = cProject.SceneByID(Ch(s))
 
                     If cOpts.WithUnused = False And Sc.Unused = True Then Continue For

@@ -17,13 +17,13 @@ Public Class clsPrintSceneNotes
         Dim colChIDs As clsCollection(Of Integer)
         Dim Ch As clsChapter
         Dim Sc As clsScene
-        Dim Ch2 As clsCharacter
+        Dim cVP As clsCharacter
         Dim rep As clsReport
         Dim i As Integer
         Dim ChID As Integer
         Dim Anyinchap As Boolean
         Dim ScenesListed As Boolean
-        Dim ChCount As Integer
+        Dim nScenes As Integer
 
         sReportFile = cOpts.ReportFile
         colChIDs = cOpts.colPickedChIDs
@@ -44,9 +44,9 @@ Public Class clsPrintSceneNotes
 
                 If cOpts.WithUnused = False And Ch.Unused = True Then Continue For
 
-                ChCount = Ch.SceneCount
+                nScenes = Ch.SceneCount
 
-                For i = 1 To ChCount
+                For i = 1 To nScenes
                     Sc = cProject.SceneByID(Ch(i))
 
                     If cOpts.WithUnused = False And Sc.Unused = True Then Continue For
@@ -67,8 +67,8 @@ Public Class clsPrintSceneNotes
                     ' i counts every scene in the chapter, skipped ones included, so the numbers
                     ' match the scene list report.
                     rep.AddText("Scene <B>" & i & "</B>, ", True)
-                    Ch2 = cProject.CharByID(Sc.ViewPointID)
-                    rep.AddText("Viewpoint: <B>" & Ch2.Title & "</B>", True)
+                    cVP = cProject.CharByID(Sc.ViewPointID)
+                    rep.AddText("Viewpoint: <B>" & cVP.Title & "</B>", True)
                     rep.CloseCell()
 
                     rep.CloseRow()
