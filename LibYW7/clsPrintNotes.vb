@@ -14,7 +14,7 @@ Public Class clsPrintNotes
 
     ' Customize your print code as needed.
     Public Sub Print(cProject As clsProject, cOpts As clsPickOpts) Implements IReport.Print
-        Dim colChIDs As clsCollection(Of Integer)
+        Dim colNoteIDs As clsCollection(Of Integer)
 
 
         If cOpts.ReportFile.Length = 0 Then
@@ -22,23 +22,23 @@ Public Class clsPrintNotes
             Throw New Exception("Report filename not specified in " & Reflection.MethodBase.GetCurrentMethod().Name)
         End If
 
-        colChIDs = New clsCollection(Of Integer)
+        colNoteIDs = New clsCollection(Of Integer)
         ' Takes every note ID in project order, so Print always reports all notes.
         For Each Note As clsNote In cProject.Notes
-            colChIDs.Add(Note.ID)
+            colNoteIDs.Add(Note.ID)
         Next
 
-        PrintNotes(cProject, colChIDs, cOpts.ReportFile)
+        PrintNotes(cProject, colNoteIDs, cOpts.ReportFile)
     End Sub
 
-    Public Sub PrintNotes(cProject As clsProject, NoteIDs As clsCollection(Of Integer), Tempfile As String)
+    Public Sub PrintNotes(cProject As clsProject, NoteIDs As clsCollection(Of Integer), ReportFile As String)
         Dim rReport As clsReport
         Dim cNote As clsNote
         Dim NoteID As Integer
 
         ' An empty filename is logged and thrown before the busy cursor is set, so the cursor is
         ' never left busy on this path.
-        If Tempfile.Length = 0 Then
+        If ReportFile.Length = 0 Then
             cLog.Add("Report filename not specified in " & Reflection.MethodBase.GetCurrentMethod().Name)
             Throw New Exception("Report filename not specified in " & Reflection.MethodBase.GetCurrentMethod().Name)
         End If
@@ -72,7 +72,7 @@ Public Class clsPrintNotes
             Next
             rReport.CloseTable()
             rReport.AddFooter(App.Title)
-            rReport.CreateAndShow(Tempfile)
+            rReport.CreateAndShow(ReportFile)
 
             RaiseEvent PrintProgress("Printing Complete")
 
