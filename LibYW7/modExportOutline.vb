@@ -19,11 +19,11 @@ Public Module modExportOutline
 
             For Each CurChapter In cProject.Chapters
                 OutFile.AppendLine("[chapter] " & CurChapter.Title & ".")
-                For SceneCount = 1 To CurChapter.SceneCount
+                For intScene = 1 To CurChapter.SceneCount
                     ' A scene that fails is logged and skipped, so the rest of the outline still
                     ' exports.
                     Try
-                        CurScene = cProject.SceneByChIDAndIndex(CurChapter.ID, SceneCount)
+                        CurScene = cProject.SceneByChIDAndIndex(CurChapter.ID, intScene)
                         OutFile.AppendLine("[scene] " & CurScene.Title & ".")
                         OutFile.AppendLine(CurScene.DescText)
                         OutFile.AppendLine("")
