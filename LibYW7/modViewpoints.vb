@@ -6,10 +6,10 @@ Public Module modViewpoints
     Public Function IsViewpointSomewhere(P As clsProject, CharID As Integer) As Boolean
         Try
 
-            For Each f As clsScene In P.Scenes
+            For Each cScene As clsScene In P.Scenes
                 ' Every scene is checked, including unused ones, and the search stops at the first
                 ' match.
-                If f.ViewPointID = CharID Then
+                If cScene.ViewPointID = CharID Then
                     Return True
                 End If
             Next
