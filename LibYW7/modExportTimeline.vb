@@ -13,12 +13,12 @@ Public Module modExportTimeline
             Dim strTimeline As String
             Dim CharSpacer As Integer
             Dim ColNumber As Integer
-            Dim DescLines As Integer
-            Dim ColCount As Integer
+            Dim NumColumns As Integer
+            Dim EmptyCol As Integer
             Dim CurChapter As clsChapter
             Dim CurScene As clsScene
             Dim OutFile As New Text.StringBuilder
-            DescLines = colCharIDs.Count
+            NumColumns = colCharIDs.Count
 
             ' ProjectPath has no trailing separator, so the name is joined with Path.Combine.
             strTimeline = IO.Path.Combine(cProject.ProjectPath, "Timeline.html")
@@ -57,7 +57,7 @@ Public Module modExportTimeline
                     Next
                     If CharSpacer > 0 Then
                         OutFile.AppendLine("<TR>")
-                        For ColCount = 1 To CharSpacer - 1
+                        For EmptyCol = 1 To CharSpacer - 1
                             OutFile.AppendLine("<td>&nbsp;</td>")
                         Next
 
@@ -69,7 +69,7 @@ Public Module modExportTimeline
                             OutFile.AppendLine("<td>" & CurScene.DescText & "</td>")
                         End If
 
-                        For ColCount = CharSpacer + 1 To DescLines
+                        For EmptyCol = CharSpacer + 1 To NumColumns
                             OutFile.AppendLine("<td>&nbsp;</td>")
                         Next
                         OutFile.AppendLine("</TR>")
