@@ -410,7 +410,7 @@ Public Class clsExportToEbook
             End If
 
             Dim cRTF As New clsRTF
-            Dim CalibreFolder As String
+            Dim CalibrePath As String
             Dim ExporterFile As String
             Dim InputFileMobi As String
             Dim InputFileEpub As String
@@ -432,8 +432,8 @@ Public Class clsExportToEbook
             cExporter.LoadSettings(ExporterFile)
 
             '   Get EXE Path for creation utility and verify it exists
-            CalibreFolder = cSettings.sGet("CalibrePath", "")
-            MobiExePath = CalibreFolder
+            CalibrePath = cSettings.sGet("CalibrePath", "")
+            MobiExePath = CalibrePath
             If App.IsWindows Then MobiExePath &= ".exe"
 
             If cFile.FileExists(MobiExePath) = False Then
