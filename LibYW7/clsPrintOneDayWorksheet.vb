@@ -16,7 +16,7 @@ Public Class clsPrintOneDayWorksheet
         Dim sReportFile As String
         Dim colChIDs As clsCollection(Of Integer)
         Dim rReport As clsReport
-        Dim dimHrs As DateTime
+        Dim dHour As DateTime
 
         If cOpts.ReportFile.Length = 0 Then
             cLog.Add("Report filename not specified in " & Reflection.MethodBase.GetCurrentMethod().Name)
@@ -51,16 +51,16 @@ Public Class clsPrintOneDayWorksheet
             rReport.AddCell("Net +/-")
             rReport.CloseRow()
 
-            dimHrs = cOpts.StartTime
+            dHour = cOpts.StartTime
             ' The loop body runs at least once, so there is always one row. With PerHour 500 and
             ' TotalWords 1800 the rows read 500, 1000, 1500 and 2000, and the last row overshoots
             ' the total.
             Do
-                dimHrs = dimHrs.AddHours(1)
+                dHour = dHour.AddHours(1)
                 rReport.OpenRow()
                 ' Only the hour is shown, and DateTime wraps past midnight, so 23:00 is followed
                 ' by 00:00.
-                rReport.AddCell(dimHrs.Hour.ToString("00") & ":00")
+                rReport.AddCell(dHour.Hour.ToString("00") & ":00")
                 rReport.AddCell("")
                 rReport.AddCell("")
                 progressiveTgt += cOpts.PerHour ' projected wordcount target for each hour elapsed.
