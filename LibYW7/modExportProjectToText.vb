@@ -7,7 +7,7 @@ Public Module modExportProjectToText
 
     Public Function ProjectAsText(P As clsProject, SaveSummaries As Boolean, SaveUnused As Boolean) As String
 
-        Dim chCnt As Integer
+        Dim nScene As Integer
         Dim ScID As Integer
         Dim sCh As clsChapter
         Dim sSc As clsScene
@@ -34,8 +34,8 @@ Public Module modExportProjectToText
                     sb.AppendLine("")
                     sb.AppendLine("")
                     sb.AppendLine("")
-                    For chCnt = 1 To sCh.SceneCount
-                        ScID = sCh(chCnt)
+                    For nScene = 1 To sCh.SceneCount
+                        ScID = sCh(nScene)
                         sSc = P.SceneByID(ScID)
                         ' These scenes are left out entirely, even when SaveUnused is set.
                         If sSc.ExportCondSpecific = True And sSc.ExportWhenText = False Then
@@ -55,12 +55,12 @@ Public Module modExportProjectToText
                                 sb.AppendLine("")
                                 ' This gets the "* * *" between scenes
                                 ' when the next scene is not unused.
-                                If chCnt < sCh.SceneCount Then
+                                If nScene < sCh.SceneCount Then
                                     ' The separator depends only on whether the next scene is
                                     ' used, not on its export flags. An unused next scene gets no
                                     ' separator even when SaveUnused writes it, and a used next
                                     ' scene may get one and then be skipped by its export flags.
-                                    If Not P.SceneByChIDAndIndex(sCh.ID, chCnt + 1).Unused Then
+                                    If Not P.SceneByChIDAndIndex(sCh.ID, nScene + 1).Unused Then
                                         sb.AppendLine("<center>* * *")
                                         sb.AppendLine("")
                                     End If
