@@ -1,4 +1,3 @@
-Imports System.Data.SqlTypes
 Imports LibLorbeto
 
 Public Module modFilteredScenesChapters
