@@ -30,7 +30,7 @@ Public Class clsPrintChapter
             End If
             cReport.AddBR()
             For Each ChID In cOpts.colPickedChIDs
-                LocalPrintChapter(ProjectClass, cReport, CInt(ChID), cOpts)
+                LocalPrintChapter(ProjectClass, cReport, ChID, cOpts)
             Next
             cReport.AddFooter(App.Title)
             cReport.CreateAndShow(cOpts.ReportFile)
