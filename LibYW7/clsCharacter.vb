@@ -115,28 +115,28 @@ Public Class clsCharacter
 
         Try
             Indent = vbTab & vbTab
-            SBP.AppendLine(vbTab & "<" & "CHARACTER" & ">")
+            SBP.AppendLine(vbTab & "<CHARACTER>")
             SBP.Append(BaseDataAsXML())
             If mvarBio.Length > 0 Then
                 ' Free text goes in CDATA so markup characters in it do not break the surrounding
                 ' XML.
-                XMLData = Indent & cXml.EncloseCData(mvarBio, "<" & "Bio" & ">", "</" & "Bio" & ">")
+                XMLData = Indent & cXml.EncloseCData(mvarBio, "<Bio>", "</Bio>")
                 SBP.AppendLine(XMLData)
             End If
             If mvarGoals.Length > 0 Then
-                XMLData = Indent & cXml.EncloseCData(mvarGoals, "<" & "Goals" & ">", "</" & "Goals" & ">")
+                XMLData = Indent & cXml.EncloseCData(mvarGoals, "<Goals>", "</Goals>")
                 SBP.AppendLine(XMLData)
             End If
             If mvarFullName.Length > 0 Then
-                XMLData = Indent & cXml.EncloseCData(mvarFullName, "<" & "FullName" & ">", "</" & "FullName" & ">")
+                XMLData = Indent & cXml.EncloseCData(mvarFullName, "<FullName>", "</FullName>")
                 SBP.AppendLine(XMLData)
             End If
             If mvarMajor Then
-                XMLData = Indent & cXml.EncloseBool(mvarMajor, "<" & "Major" & ">", "</" & "Major" & ">")
+                XMLData = Indent & cXml.EncloseBool(mvarMajor, "<Major>", "</Major>")
                 SBP.AppendLine(XMLData)
             End If
 
-            SBP.AppendLine(vbTab & "</" & "CHARACTER" & ">")
+            SBP.AppendLine(vbTab & "</CHARACTER>")
             DataAsXML = SBP.ToString()
         Catch ex As Exception
             DataAsXML = ""
@@ -152,10 +152,10 @@ Public Class clsCharacter
         Try
             Clear()
             If BaseCreateFromXML(XMLData) Then
-                mvarMajor = cXml.ExtractBool(XMLData, "<" & "Major" & ">", "</" & "Major" & ">")
-                mvarFullName = cXml.ExtractCData(XMLData, "<" & "FullName" & ">", "</" & "FullName" & ">")
-                mvarBio = cXml.ExtractCData(XMLData, "<" & "Bio" & ">", "</" & "Bio" & ">")
-                mvarGoals = cXml.ExtractCData(XMLData, "<" & "Goals" & ">", "</" & "Goals" & ">")
+                mvarMajor = cXml.ExtractBool(XMLData, "<Major>", "</Major>")
+                mvarFullName = cXml.ExtractCData(XMLData, "<FullName>", "</FullName>")
+                mvarBio = cXml.ExtractCData(XMLData, "<Bio>", "</Bio>")
+                mvarGoals = cXml.ExtractCData(XMLData, "<Goals>", "</Goals>")
                 CreateFromXML = True
             Else
                 CreateFromXML = False
