@@ -16,15 +16,15 @@ Public Module modScenesPerChar
             If Count = 0 Then Throw New Exception("All scenes in this project have been marked unused")
             cSubs.BusyMouse()
 
-            For Each cch As clsCharacter In cProject.Chars
+            For Each cCharacter As clsCharacter In cProject.Chars
                 Dim Pct As String
-                If cch.VPSceneCount = 0 Then
+                If cCharacter.VPSceneCount = 0 Then
                     Pct = "(0.00%)"
                 Else
                     ' The percent format multiplies by 100, so 3 of 12 scenes gives "(25.00%)".
-                    Pct = (cch.VPSceneCount / Count).ToString("(0.00%)")
+                    Pct = (cCharacter.VPSceneCount / Count).ToString("(0.00%)")
                 End If
-                strMsg &= cch.Title & ": " & cch.VPSceneCount & " " & Pct & vbCrLf
+                strMsg &= cCharacter.Title & ": " & cCharacter.VPSceneCount & " " & Pct & vbCrLf
             Next
 
             If strMsg = "" Then
