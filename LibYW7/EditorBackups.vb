@@ -47,11 +47,11 @@ Public Module EditorBackups
             ' ###############################################################################
             ' # Okay, so the scene HAS changed. Let's strip out filename-illegal 
             ' # characters to append to our backup file when we save it in a moment.
-            Dim SceneTitle2 As String = SceneTitle
-            If SceneTitle2 <> "" Then
-                SceneTitle2 = cFile.StripBadFileChar(SceneTitle2).Trim
+            Dim CleanSceneTitle As String = SceneTitle
+            If CleanSceneTitle <> "" Then
+                CleanSceneTitle = cFile.StripBadFileChar(CleanSceneTitle).Trim
                 ' The cleaned title is cut to 50 characters to keep the backup file name short.
-                If SceneTitle2.Length > 50 Then SceneTitle2 = SceneTitle2.Substring(0, 50)
+                If CleanSceneTitle.Length > 50 Then CleanSceneTitle = CleanSceneTitle.Substring(0, 50)
             End If
 
             Dim strTimeNow As String
@@ -76,12 +76,12 @@ Public Module EditorBackups
                     SequentialBackupTimer = 0
                     strFile = Path.Combine(strDir, cFile.FileOnly(cFile.FileWithoutExt(P.FileWithPath)))
                     strFile &= " [ID-" & SceneID
-                    strFile &= "] " & strTimeNow & " " & SceneTitle2 & ".rtf"
+                    strFile &= "] " & strTimeNow & " " & CleanSceneTitle & ".rtf"
                     ' If the name with the title cannot be written, the write is retried once with
                     ' the title dropped from the name.
                     bOK = cFile.WriteAsciiForced(strFile, strRTF)
                     If bOK = False Then
-                        strFile = CompatStd.Replace(strFile, " " & SceneTitle2, "")
+                        strFile = CompatStd.Replace(strFile, " " & CleanSceneTitle, "")
                         bOK = cFile.WriteAsciiForced(strFile, strRTF)
                     End If
                     FirstBackup = False
@@ -95,11 +95,11 @@ Public Module EditorBackups
                 ' # the same filename each time - in this case *** "ScX <Title>.rtf" ***
 
 
-                strFile = Path.Combine(strDir, strSc & " " & SceneTitle2 & ".rtf")
+                strFile = Path.Combine(strDir, strSc & " " & CleanSceneTitle & ".rtf")
                 ' In this mode the same file name is reused, so each save overwrites the last.
                 bOK = cFile.WriteTextFile(strFile, strRTF, False)
                 If bOK = False Then
-                    strFile = CompatStd.Replace(strFile, " " & SceneTitle2, "")
+                    strFile = CompatStd.Replace(strFile, " " & CleanSceneTitle, "")
                     bOK = cFile.WriteTextFile(strFile, strRTF, False)
                 End If
             End If
