@@ -75,7 +75,7 @@ Public Class clsExportToRTFNew
         Dim strExportFile As New Text.StringBuilder
         Dim cParser As New clsParseScene
         Dim colChapterIDs As clsCollection(Of Integer) = cOpt.colPickedChIDs
-        Dim RTFF As New RTB.Font(DefaultFontName, DefaultFontSize)
+        Dim RTFFont As New RTB.Font(DefaultFontName, DefaultFontSize)
 
         Dim intChapterProcessed As Integer = 0
 
@@ -152,7 +152,7 @@ Public Class clsExportToRTFNew
             If cOpt.ByChapter Then
                 If strExportFile.Length <> 0 Then
                     cOpt.ExportFilename = Path.Combine(cProject.ExportFolder, cFile.StripBadFileChar(CurChapter.Title)) & ".rtf"
-                    cFile.WriteTextFile(cOpt.ExportFilename, RTF.MarkupToRTF(strExportFile.ToString, RTFF), True)
+                    cFile.WriteTextFile(cOpt.ExportFilename, RTF.MarkupToRTF(strExportFile.ToString, RTFFont), True)
                 End If
                 strExportFile.Clear()
             End If
@@ -160,7 +160,7 @@ Public Class clsExportToRTFNew
         ' In the other modes the whole book is converted once at the end and written, even when
         ' nothing was collected.
         If cOpt.ByChapter = False Then
-            cFile.WriteTextFile(cOpt.ExportFilename, RTF.MarkupToRTF(strExportFile.ToString, RTFF), True)
+            cFile.WriteTextFile(cOpt.ExportFilename, RTF.MarkupToRTF(strExportFile.ToString, RTFFont), True)
         End If
     End Sub
 
