@@ -11,7 +11,7 @@ Public Class clsPrintChapter
 
     Public Event PrintProgress As IReport.PrintProgressEventHandler Implements IReport.PrintProgress
 
-    Private cPC As New clsPrintScene
+    Private cPrintScene As New clsPrintScene
 
     Public Sub Print(ProjectClass As clsProject, cOpts As clsPickOpts) Implements IReport.Print
         If cOpts.ReportFile.Length = 0 Then
@@ -102,7 +102,7 @@ Public Class clsPrintChapter
                         If sTxt = "" And cOpts.SceneTextOnly Then
                             Report.AddCentered("No scene content")
                         Else
-                            cPC.PrintScene(ProjectClass, cOpts, SID, Report)
+                            cPrintScene.PrintScene(ProjectClass, cOpts, SID, Report)
                             If sTxt = "" Then
                                 Report.AddCentered("No scene content")
                             End If
