@@ -66,8 +66,8 @@ Public Class clsImportWorkInProgress
                 Call cProject.AddChar(cCharacter)
 
                 For intChapterIndex = 0 To straChapters.Length - 1
-                    Dim cCpt As New clsChapter
-                    ' cpt may contain sub scenes
+                    Dim cChapter As New clsChapter
+                    ' the chapter may contain sub scenes
 
                     Dim strContent As String
                     Dim intChapterNumber As Integer = intChapterIndex + 1
@@ -81,18 +81,18 @@ Public Class clsImportWorkInProgress
                     ' Piece 0 becomes the Prologue, unless the file starts with a heading.
                     If intChapterIndex = 0 AndAlso strContent.Trim = "" Then Continue For
                     If intChapterIndex = 0 Then
-                        cCpt.Title = cLang.GetTranslation("Prologue")
-                        cCpt.DescText = cLang.GetTranslation("This 'chapter' contains everything before the first '" & ChapterHeading & "' heading")
+                        cChapter.Title = cLang.GetTranslation("Prologue")
+                        cChapter.DescText = cLang.GetTranslation("This 'chapter' contains everything before the first '" & ChapterHeading & "' heading")
                     Else
                         ' Subtraction binds tighter than &, so piece 1 with heading "Chapter"
                         ' gives "Chapter 1".
-                        cCpt.Title = ChapterHeading & " " & intChapterNumber - 1
-                        cCpt.DescText = ""
+                        cChapter.Title = ChapterHeading & " " & intChapterNumber - 1
+                        cChapter.DescText = ""
                     End If
 
-                    Call cProject.AddChapter(cCpt)
+                    Call cProject.AddChapter(cChapter)
 
-                    Dim lngChapterID As Integer = cCpt.ID
+                    Dim lngChapterID As Integer = cChapter.ID
 
                     Dim straScenes() As String = Split(straChapters(intChapterIndex), "* * *", False)
                     Dim x As Integer
@@ -111,7 +111,7 @@ Public Class clsImportWorkInProgress
                             Dim strBookIntro As String = ChapterHeading & Left(straScenes(x), InStr(straScenes(x) & vbLf, vbLf, CompatStd.CompareMethod.Text) - 1)
                             strBookIntro = cRTF.StripMarkupFormatting(strBookIntro)
                             strBookIntro = cText.StripCRLF(strBookIntro)
-                            cCpt.Title = strBookIntro
+                            cChapter.Title = strBookIntro
                         End If
 
                         Dim strPlainText As String = cRTF.StripMarkupFormatting(cSc.Markup)
