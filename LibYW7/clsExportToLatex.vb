@@ -85,7 +85,7 @@ Public Class clsExportToLaTeX
 
             Dim InMainMatter As Boolean
             Dim SuppressChTitles As Boolean = cProject.LatexSuppressChapterTitles
-            Dim AdHeading As Boolean
+            Dim SuppressTitle As Boolean
             Dim LastSceneUsed As Boolean = False
             Dim SeparatorSceneAddedOK As Boolean = False
 
@@ -105,9 +105,9 @@ Public Class clsExportToLaTeX
                     ' \chapter{} when the title contains "Chapter" (case-sensitive). Otherwise it
                     ' gives just \newpage.
                     If c.Title.StartsWith("@") Or c.Bools(ChapterFieldNames.SuppressChapterTitle) Then
-                        AdHeading = True
+                        SuppressTitle = True
                     Else
-                        AdHeading = False
+                        SuppressTitle = False
                     End If
                     ' As in the RTF export: a used chapter of normal type, or any chapter WithUnused.
                     If (c.Unused = False And c.Type = ChapterTypes.ChapterNormal) Or cOpt.WithUnused Then
@@ -115,14 +115,14 @@ Public Class clsExportToLaTeX
                             ' Only normal chapters get a heading, and only after main matter has
                             ' started.
                             If InMainMatter = True And c.Type = ChapterTypes.ChapterNormal Then
-                                If AdHeading = False Then
+                                If SuppressTitle = False Then
                                     If SuppressChTitles = True Then
                                         outLaTeX.AppendLine("\chapter{}")
                                     Else
                                         outLaTeX.AppendLine("\chapter{" & MarkupToLatex(c.Title) & "}")
                                     End If
                                 Else
-                                    If AdHeading = True And c.Title.Contains("Chapter") = True Then
+                                    If SuppressTitle = True And c.Title.Contains("Chapter") = True Then
                                         outLaTeX.AppendLine("\chapter{}")
                                     Else
                                         outLaTeX.AppendLine("\newpage")
