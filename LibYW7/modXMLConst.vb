@@ -81,8 +81,8 @@ Public Module modXMLConst
   Public Const XMLOpenItemsTag As String = "<ITEMS>"
   Public Const XMLCloseItemsTag As String = "</ITEMS>"
 
-  Public Const XMLOpenitemTag As String = "<ITEM>"
-  Public Const XMLCloseitemTag As String = "</ITEM>"
+  Public Const XMLOpenItemTag As String = "<ITEM>"
+  Public Const XMLCloseItemTag As String = "</ITEM>"
 
 
 End Module
