@@ -271,32 +271,32 @@ Public Class clsChapter
         DataAsXML = ""
         Try
             Indent = vbTab & vbTab
-            SBP.AppendLine(vbTab & "<" & "CHAPTER" & ">")
+            SBP.AppendLine(vbTab & "<CHAPTER>")
             SBP.Append(BaseDataAsXML())
 
             ' The SectionStart tag is written only when True. The Scenes block is written only
             ' when there are scenes.
             If mvarSectionStart Then
-                XMLData = Indent & cXml.EncloseBool(mvarSectionStart, "<" & "SectionStart" & ">", "</" & "SectionStart" & ">")
+                XMLData = Indent & cXml.EncloseBool(mvarSectionStart, "<SectionStart>", "</SectionStart>")
                 SBP.AppendLine(XMLData)
             End If
-            XMLData = Indent & cXml.EncloseInt(mvarType, "<" & "Type" & ">", "</" & "Type" & ">")
+            XMLData = Indent & cXml.EncloseInt(mvarType, "<Type>", "</Type>")
             SBP.AppendLine(XMLData)
 
             ' Scene IDs are written in list order, so reading them back restores the scene order.
             If SceneIDs.Count > 0 Then
-                XMLData = Indent & "<" & "Scenes" & ">"
+                XMLData = Indent & "<Scenes>"
                 SBP.AppendLine(XMLData)
                 For CurIndex = 1 To SceneIDs.Count
                     CurSceneID = SceneIDs(CurIndex)
-                    XMLData = Indent & vbTab & cXml.EncloseInt(CurSceneID, "<" & "ScID" & ">", "</" & "ScID" & ">")
+                    XMLData = Indent & vbTab & cXml.EncloseInt(CurSceneID, "<ScID>", "</ScID>")
                     SBP.AppendLine(XMLData)
                 Next CurIndex
-                XMLData = Indent & "</" & "Scenes" & ">"
+                XMLData = Indent & "</Scenes>"
                 SBP.AppendLine(XMLData)
             End If
 
-            SBP.AppendLine(vbTab & "</" & "CHAPTER" & ">")
+            SBP.AppendLine(vbTab & "</CHAPTER>")
             DataAsXML = SBP.ToString
         Catch ex As Exception
             cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
@@ -312,17 +312,17 @@ Public Class clsChapter
             Clear()
 
             If BaseCreateFromXML(XMLData) Then
-                mvarType = cXml.ExtractInt(XMLData, "<" & "Type" & ">", "</" & "Type" & ">")
-                mvarSectionStart = cXml.ExtractBool(XMLData, "<" & "SectionStart" & ">", "</" & "SectionStart" & ">")
+                mvarType = cXml.ExtractInt(XMLData, "<Type>", "</Type>")
+                mvarSectionStart = cXml.ExtractBool(XMLData, "<SectionStart>", "</SectionStart>")
                 Dim ScenesList As String() = New String(1) {}
                 Dim i As Integer
                 Dim NewSceneID As Integer
                 ' Tags are written as Scenes and ScID but looked up here as SCENES and SCID. The
                 ' round trip depends on cXml matching tags without regard to case.
-                If cXml.ExtractXMLArray(XMLData, "<" & "SCENES" & ">", "</" & "SCENES" & ">", "</" & "SCID" & ">", ScenesList) Then
+                If cXml.ExtractXMLArray(XMLData, "<SCENES>", "</SCENES>", "</SCID>", ScenesList) Then
                     For i = 0 To ScenesList.Length - 1
-                        If ScenesList(i).IndexOf("<" & "SCID" & ">", 0, IgnoreCase) >= 0 Then
-                            NewSceneID = cXml.ExtractInt(ScenesList(i), "<" & "SCID" & ">", "</" & "SCID" & ">")
+                        If ScenesList(i).IndexOf("<SCID>", 0, IgnoreCase) >= 0 Then
+                            NewSceneID = cXml.ExtractInt(ScenesList(i), "<SCID>", "</SCID>")
                             ' Scene IDs of zero or less are skipped.
                             If NewSceneID > 0 Then SceneIDs.Add(NewSceneID, NewSceneID)
                         End If

@@ -109,12 +109,12 @@ Public Class clsChapters
 
         Try
             Dim ChapsArray As String() = New String(1) {}
-            cXml.ExtractXMLArray(XMLData, "<" & "CHAPTERS" & ">", "</" & "CHAPTERS" & ">", "</" & "CHAPTER" & ">", ChapsArray)
+            cXml.ExtractXMLArray(XMLData, "<CHAPTERS>", "</CHAPTERS>", "</CHAPTER>", ChapsArray)
 
             Dim NewChapter As clsChapter
             For i = 0 To ChapsArray.Length - 1
                 ' Pieces without an opening CHAPTER tag are skipped.
-                If ChapsArray(i).IndexOf("<" & "CHAPTER" & ">", 0, IgnoreCase) >= 0 Then
+                If ChapsArray(i).IndexOf("<CHAPTER>", 0, IgnoreCase) >= 0 Then
                     NewChapter = New clsChapter
                     NewChapter.CreateFromXML(ChapsArray(i))
                     ' A missing or non-positive SortOrder takes the block's position; the third
